@@ -1,0 +1,13 @@
+Option Compare Text
+Public Class clsKML
+
+	Private Powner As String = "KML"
+	''' <summary>
+	''' The private constructor keeps this class from being created outside itself.
+	''' </summary>
+	Private Sub New()
+
+
+	End Sub
+
+End Class

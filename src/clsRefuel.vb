@@ -1,0 +1,15 @@
+Option Compare Text
+
+Public Class clsRefuel
+    Private Shared lz As String = "REFUEL"
+
+    Private _refuelRate As Integer = 400
+    Private Sub tmrRefuel_tickEH()
+    End Sub
+
+    Private tmrRefuel_tickDL As New System.Threading.TimerCallback(AddressOf tmrRefuel_tickEH)
+
+    Public Sub New()
+        Dim tmrRefuel As New System.Threading.Timer(tmrRefuel_tickDL, Nothing, 0, 1000)
+    End Sub
+End Class
