@@ -71,6 +71,8 @@ Public Class clsFDR
     End Sub
 
     Public Sub New()
+        checkDir()
+        setTimer(1000)
     End Sub
 
     Private Class Estructura

@@ -123,6 +123,11 @@ Public Class clsLandPerformance
         End Try
     End Function
 
+    'Parses the stored raw reply into LResult, which landTpl renders
+    Public Sub process()
+        LResult = New _LResult(_result, myLInfo)
+    End Sub
+
     Public Sub calculate()
         Dim modeTXT As String = ""
         Dim modeWIND As String = ""

@@ -117,6 +117,7 @@ Public Class clsMessages
             CLD
             CLX
             CPDLC
+            ATC
 
             ' ACARS
             PERFORMANCE

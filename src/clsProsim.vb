@@ -6,6 +6,11 @@ Imports ProSimSDK
 
 Public Class clsProsim
 
+    Public Enum prosimFlightPlanError
+        ALL_OK = 0
+        VALIDATION_ERROR = 1
+        PATH_NOT_FOUND = 2
+    End Enum
     ''' <summary>
     ''' Info is a field, so callers change it in place. lblStatus also writes status and address.
     ''' </summary>

@@ -9,6 +9,20 @@ Public Class clsTOPCATDatabase
         myDBPath = Application.StartupPath & "\database\"
     End Sub
 
+    ''' <summary>
+    ''' Reads the database file at path and fills general from its [General] section (the
+    ''' key=value lines up to the next section).
+    ''' </summary>
+    Public Sub New(path As String)
+        myDBPath = path
+        Try
+            Dim m = System.Text.RegularExpressions.Regex.Match(System.IO.File.ReadAllText(path), "\[General\]([^\[]*)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            general = New _general(m.Groups(1).Value)
+        Catch ex As Exception
+            HandleException(ex, conMod, "NEW")
+        End Try
+    End Sub
+
     Public Structure _general
         Public status As Boolean
         Public Name As String

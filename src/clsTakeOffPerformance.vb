@@ -252,6 +252,11 @@ Public Class clsTakeOffPerformance
         End Try
     End Function
 
+    'Parses the stored raw reply into parsedResult, which takeOffTpl renders
+    Public Sub process()
+        parsedResult = New _TOresult(myRawResult, toInfo)
+    End Sub
+
     'Requests a takeoff calculation and stores the rawResult !!
     Public Sub calculate()
         Dim req1 As String = ""

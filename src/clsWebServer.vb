@@ -547,7 +547,7 @@ Public Class clsWebServer
                 .AppendLine("</head>")
                 .AppendLine("<body style=""font-family: sans-serif;"">")
 
-                .AppendLine(makeTable("STATUS", status.messages))
+                .AppendLine(makeTable("STATUS", mySYS.status.messages))
 
                 .AppendLine("</body>")
                 .AppendLine("</html>")
@@ -585,10 +585,10 @@ Public Class clsWebServer
 
                 _return.AppendLine("<tr><td colspan=""2"">&nbsp;</td></tr>")
                 _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "ID", msgID))
-                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "Type", status.applicationMessages(msgID).type))
-                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "Message", status.applicationMessages(msgID).message))
-                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "Description", status.applicationMessages(msgID).description))
-                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "To Clear", status.applicationMessages(msgID).clear))
+                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "Type", mySYS.status.applicationMessages(msgID).type))
+                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "Message", mySYS.status.applicationMessages(msgID).message))
+                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "Description", mySYS.status.applicationMessages(msgID).description))
+                _return.AppendLine(String.Format("<tr><th>{0}</th><td>{1}</td></tr>", "To Clear", mySYS.status.applicationMessages(msgID).clear))
 
             Next
         End If
@@ -800,7 +800,7 @@ Public Class clsWebServer
 
         Catch ex As Exception
             log.addlog("Unable to create table: " & ex.Message, clsLog2.Level.ERROR, myModule)
-            debug.WriteToErrorLog(ex.Message, ex.ToString, myModule)
+            mySYS.debug.WriteToErrorLog(ex.Message, ex.ToString, myModule)
             Return ex.ToString
         End Try
 

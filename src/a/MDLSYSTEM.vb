@@ -5,7 +5,7 @@ Namespace Global.a
 ''' <summary>
 ''' Holds the shared subsystem instances and runs the startup and shutdown sequence.
 ''' </summary>
-Module mdlSystem
+Module mySYS
     'GUI
     Private systemModule As String = "SYSTEM"
     ''' <summary>
@@ -16,20 +16,49 @@ Module mdlSystem
     Public myFrmMain As frmMain = Nothing
     Public myFrmDatabase As frmDatabase = Nothing
 
-    Public WithEvents myLog As clsLog
-    Public myConfig As clsConfig2
-    Public WithEvents ProSim As clsProsim 'This is the key class to manage ProSim
-    Public myFS As clsFS
-    Public myMessages As clsMessages
-    Public myACARS As clsACARS
+    Public log As clsLog2
+    Public config As clsConfig2
+    Public WithEvents prosim As clsProsim 'This is the key class to manage ProSim
+    Public fs As clsFS
+    Public messages As clsMessages
+    Public ACARS As clsACARS
     Public myWebServer As clsWebServer
-    Public myIVAO As clsIVAO
-    Public myVATSIM As clsVATSIM
-    Public myTOPCAT As clsTOPCAT
-    Public myHoppie As clsHoppie
-    Public myDatabase As clsDatabase
-    Public myPFPX As clsPFPX
-    Public myCPDLC As clsCPDLC
+    Public IVAO As clsIVAO
+    Public VATSIM As clsVATSIM
+    Public TOPCAT As clsTOPCAT
+    Public hoppie As clsHoppie
+    Public DATABASE As clsDatabase
+    Public PFPX As clsPFPX
+    Public CPDLC As clsCPDLC
+    Public FMS As clsFMS
+    Public ATIS As clsATIS
+    Public ADSC As clsADSC
+    Public SATCOM As clsSATCOM
+    Public VA As clsVirtualAirline
+    Public WeatherService As clsWeatherService
+    Public Aircraft As clsAircraft
+    Public status As clsStatus
+    Public debug As New clsDebugger
+    Public PSUServer As clsPSUServer
+    Public FDR As clsFDR
+    Public cSettings As New _SETTINGS
+    Public Info As _INFO
+    Public airline As _AIRLINE
+
+    Public Structure _INFO
+        Public status As Integer
+        Public message As String
+        Public Shared IPs As Net.IPHostEntry
+        Public Function lblStatus() As String
+            Return "HTTPD: " & If(status = 0, "LISTENING", "STOPPED " & message)
+        End Function
+    End Structure
+    Public Class _SETTINGS
+        Public DatabasePath As String = databasePath
+    End Class
+    Public Structure _AIRLINE
+        Public code As String
+    End Structure
 
     ''' <summary>
     ''' Keys are set only after each constructor returns; the ACARS module is recorded as "dlm900".
@@ -37,11 +66,11 @@ Module mdlSystem
     Public modulesStatus As New Dictionary(Of String, Boolean)
 
     'System Information
-    Friend appName As String = "ProSimUtils"
+    Friend name As String = "ProSimUtils"
     ''' <summary>
     ''' Major.Minor.Revision; the build number is left out.
     ''' </summary>
-    Friend appVersion As String = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Revision
+    Friend appVersion As String = Global.ProSimUtils.My.Application.Info.Version.Major & "." & Global.ProSimUtils.My.Application.Info.Version.Minor & "." & Global.ProSimUtils.My.Application.Info.Version.Revision
     Friend statusMessage As String = "SYSTEM: Starting..."
     Friend loadingCompleted As Boolean = False
 
@@ -67,6 +96,18 @@ Module mdlSystem
             Return False
         End Try
     End Function
+    ''' <summary>
+    ''' Program start: the main window calls startLoading once it is shown.
+    ''' </summary>
+    Public Sub Main()
+        Application.EnableVisualStyles()
+        AddHandler Application.ThreadException, AddressOf New ThreadExceptionHandler().Application_ThreadException
+        myFrmMain = New frmMain
+        Application.Run(myFrmMain)
+    End Sub
+    Friend Function getTimeStamp() As String
+        Return Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
+    End Function
     Friend Sub startLoading()
         ' Background thread, so the process can exit without waiting for loading to finish.
         Dim loading_thread As New Threading.Thread(AddressOf loadApplication)
@@ -78,7 +119,11 @@ Module mdlSystem
             'Be sure to give time to the main form to come up
             Threading.Thread.Sleep(500)
             statusMessage = "LOG: Initilizing..."
-            myLog = New clsLog
+            log = New clsLog2
+            status = New clsStatus
+            For Each folder In {tmpPath, configPath, logPath, wwwPath, templatesPath, databasePath}
+                IO.Directory.CreateDirectory(folder)
+            Next
             setModuleStatus("log", True)
             Threading.Thread.Sleep(sleepTime)
             '===========================
@@ -87,7 +132,7 @@ Module mdlSystem
             'Display useful info
             showSystemInfo()
             statusMessage = "CONFIG: Loading..."
-            myConfig = New clsConfig2
+            config = New clsConfig2
             setModuleStatus("config", True)
             Threading.Thread.Sleep(sleepTime)
             'Local HTTPD sever for helpsystem and MCDU
@@ -97,37 +142,41 @@ Module mdlSystem
             Threading.Thread.Sleep(sleepTime)
             'Local database. Optional for future enhancements. Currently used to store config files for MCDU
             statusMessage = "DATABASE: Loading..."
-            myDatabase = New clsDatabase
+            DATABASE = New clsDatabase
             setModuleStatus("database", True)
             Threading.Thread.Sleep(sleepTime)
             statusMessage = "PROSIM: Loading..."
             'ProSim (industry agnostic)
-            ProSim = New clsProsim
+            prosim = New clsProsim
+            FMS = New clsFMS
             setModuleStatus("prosim", True)
             Threading.Thread.Sleep(sleepTime)
             statusMessage = "FS: Loading..."
             'FS interface
-            myFS = New clsFS
+            fs = New clsFS
+            Aircraft = New clsAircraft
             setModuleStatus("fs", True)
             Threading.Thread.Sleep(sleepTime)
             statusMessage = "ACARS: Loading..."
-            myACARS = New clsACARS
+            ACARS = New clsACARS
             setModuleStatus("dlm900", True)
             Threading.Thread.Sleep(sleepTime)
             statusMessage = "MESSAGES: Loading..."
-            myMessages = New clsMessages
+            messages = New clsMessages
             setModuleStatus("messages", True)
             Threading.Thread.Sleep(sleepTime)
             '===========================
             'LOAD DATA LINK MODULES
             '===========================
             loadDataLinkModules()
+            prosim.connect()
+            myWebServer.startServer()
             'End
             statusMessage = "SYSTEM: Ready!"
             Threading.Thread.Sleep(sleepTime)
             ' Set only after every step, including the data link modules, has run.
             loadingCompleted = True
-            myLog.addLog("Loading completed!", clsLog.Level.INFO, systemModule)
+            log.addlog("Loading completed!", clsLog2.Level.INFO, systemModule)
         Catch ex As Exception
             ' Any startup failure ends the whole process after showing the stack trace.
             MsgBox("ERROR LOADING THE APPLICATION!" & ControlChars.CrLf & ex.StackTrace, MsgBoxStyle.Critical)
@@ -145,10 +194,39 @@ Module mdlSystem
     End Sub
 
     Public Sub loadDataLinkModules()
-
+        WeatherService = New clsWeatherService
+        IVAO = New clsIVAO
+        VATSIM = New clsVATSIM
+        TOPCAT = New clsTOPCAT
+        hoppie = New clsHoppie
+        PFPX = New clsPFPX
+        CPDLC = New clsCPDLC
+        ADSC = New clsADSC
+        ATIS = New clsATIS
+        SATCOM = New clsSATCOM
+        VA = New clsVirtualAirline
+        PSUServer = New clsPSUServer
+        ' The recorder's Windows Forms timer ticks on the UI thread.
+        myFrmMain.Invoke(Sub() FDR = New clsFDR)
+        For Each m In {"weather", "ivao", "vatsim", "topcat", "hoppie", "pfpx", "cpdlc", "adsc", "atis", "satcom", "va", "psu", "fdr"}
+            setModuleStatus(m, True)
+        Next
     End Sub
     Public Sub unloadDataLinkModules()
-
+        If Not IsNothing(ATIS) AndAlso ATIS.isRunning Then ATIS.stop()
+        WeatherService = Nothing
+        IVAO = Nothing
+        VATSIM = Nothing
+        TOPCAT = Nothing
+        hoppie = Nothing
+        PFPX = Nothing
+        CPDLC = Nothing
+        ADSC = Nothing
+        ATIS = Nothing
+        SATCOM = Nothing
+        VA = Nothing
+        PSUServer = Nothing
+        FDR = Nothing
     End Sub
     Public Sub showSystemInfo()
         Dim OSVersion As String
@@ -163,18 +241,20 @@ Module mdlSystem
     ''' Requires myDatabase to be set; if it is Nothing, the unload call throws.
     ''' </summary>
     Public Sub unloadInfrastructure()
-        myMessages = Nothing
-        myACARS = Nothing
-        myFS = Nothing
-        ProSim = Nothing
-        myDatabase.unload()
-        myDatabase = Nothing
+        messages = Nothing
+        ACARS = Nothing
+        fs = Nothing
+        prosim = Nothing
+        DATABASE.unload()
+        DATABASE = Nothing
+        myWebServer.stopServer()
         myWebServer = Nothing
     End Sub
     Public Sub unloadApplication()
         ' Data link modules go first, then the infrastructure they were loaded on.
         unloadDataLinkModules()
         unloadInfrastructure()
+        log.save()
     End Sub
 End Module
 End Namespace

@@ -71,7 +71,7 @@ Module mdlInstallACARS
                 Dim message_backupOK As String
                 message_backupOK = "ACARS Files installation and configuration completed!"
                 ' The restart hint is added only when ProSim reports STATUS_STARTED.
-                If mySYS.prosim.Info.status() = ProSimUtils.mdlDeclarations.PROSIM_STATUS.STATUS_STARTED Then
+                If mySYS.prosim.Info.status = ProSimUtils.mdlDeclarations.PROSIM_STATUS.STATUS_STARTED Then
                     message_backupOK = message_backupOK & ControlChars.CrLf & "Restart ProSim to make changes effective."
                 End If
                 MsgBox(message_backupOK, MsgBoxStyle.OkOnly + MsgBoxStyle.Information, installModule)
