@@ -35,14 +35,10 @@ Public Class frmMain
             If config.hp("General.StartMinimized") Then WindowState = FormWindowState.Minimized
         End If
         Dim lines As New List(Of String) From {mySYS.Info.lblStatus()}
-        For Each m As Object In New Object() {prosim, fs, FMS, ACARS, messages, hoppie, IVAO, VATSIM, TOPCAT, PFPX, CPDLC, ADSC, ATIS, SATCOM}
-            If IsNothing(m) Then Continue For
-            Try
-                lines.Add(m.Info.lblStatus())
-            Catch
-                lines.Add(TypeName(m) & ": " & m.Info.status)
-            End Try
+        For Each m As Object In New Object() {prosim, fs, ACARS, hoppie, IVAO, VATSIM, TOPCAT, PFPX, CPDLC, ADSC, ATIS, SATCOM}
+            If Not IsNothing(m) Then lines.Add(m.Info.lblStatus())
         Next
+        If Not IsNothing(FMS) Then lines.Add("FMS: " & FMS.Info.status)
         For Each id In mySYS.status.messages.items.ToArray
             lines.Add(String.Format("{0} {1}: {2}", id, mySYS.status.applicationMessages(id).type, mySYS.status.applicationMessages(id).message))
         Next

@@ -54,7 +54,11 @@ Module mySYS
         End Function
     End Structure
     Public Class _SETTINGS
-        Public DatabasePath As String = databasePath
+        Public ReadOnly Property DatabasePath As String
+            Get
+                Return mySYS.databasePath
+            End Get
+        End Property
     End Class
     Public Structure _AIRLINE
         Public code As String

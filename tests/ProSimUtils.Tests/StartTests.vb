@@ -1,0 +1,68 @@
+Imports System.IO
+Imports System.Windows.Forms
+
+<Collection("program")>
+Public Class StartTests
+
+    Private Shared Function mainWindowText() As String
+        Threading.Thread.Sleep(1500)
+        Return ProgramFixture.onUI(Function() myFrmMain.Controls.OfType(Of TextBox).First.Text)
+    End Function
+
+    <Fact>
+    Public Sub StartEndsReadyWithModulesListedAndServing()
+        Assert.Equal("SYSTEM: Ready!", statusMessage)
+        Dim text As String = mainWindowText()
+        Assert.Contains("HTTPD: LISTENING", text)
+        Assert.Contains("FS NOT RUNNING", text)
+        Assert.Equal("TEST OK", ProgramFixture.get("/test").Trim)
+        Assert.Contains("<html>", ProgramFixture.get("/"))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigWindowSaveIsReadOnNextStart()
+        ProgramFixture.onUI(Function()
+                                Dim frm As New frmConfig
+                                frm.Show()
+                                Dim page As TabPage = frm.TabControl1.TabPages("General")
+                                Dim level As ComboBox = page.Controls.OfType(Of ComboBox).First(Function(c) c.Tag = "LogLevel")
+                                level.SelectedItem = "DEBUG"
+                                frm.Controls.OfType(Of Button).First.PerformClick()
+                                Return True
+                            End Function)
+        Dim saved As String = File.ReadAllText(Path.Combine(ProgramFixture.Folder, "config", "config.xml"))
+        Assert.Contains("<WWWPort>8085</WWWPort>", saved)
+        clsLog2.minLevel = clsLog2.Level.INFO
+        Dim reread As New clsConfig2
+        Assert.Equal("DEBUG", reread.hp("General.LogLevel"))
+        Assert.Equal(clsLog2.Level.DEBUG, clsLog2.minLevel)
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseWindowShowsBothTables()
+        Dim rows As Integer() = ProgramFixture.onUI(Function()
+                                                        Dim frm As New frmDatabase
+                                                        frm.Show()
+                                                        Dim tabs As TabControl = frm.Controls(0)
+                                                        Return tabs.TabPages.Cast(Of TabPage).Select(Function(p) CType(p.Controls(0), DataGridView).RowCount).ToArray
+                                                    End Function)
+        Assert.Equal(2, rows.Length)
+        Assert.All(rows, Sub(n) Assert.True(n > 1))
+    End Sub
+
+    <Fact>
+    Public Sub LogSaveWritesEntries()
+        log.addlog("entry to keep", clsLog2.Level.FATAL, "TEST")
+        log.save()
+        Dim saved = Directory.GetFiles(mdlSettings.appDataPath).Select(Function(f) File.ReadAllText(f))
+        Assert.Contains(saved, Function(t) t.Contains("entry to keep"))
+    End Sub
+
+    <Fact>
+    Public Sub StatusMessageShowsAndGoes()
+        mySYS.status.messages.set(781)
+        Assert.Contains("781 ERROR", mainWindowText())
+        mySYS.status.messages.unset(781)
+        Assert.DoesNotContain("781 ERROR", mainWindowText())
+    End Sub
+End Class
