@@ -3,7 +3,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Starts the program once, as Sub Main does (main window on its own UI thread, which starts the loading),
+''' Starts the program once through Sub Main, on its own UI thread,
 ''' with ProSim737.Folder pointed at a folder holding what clsProsim checks for.
 ''' </summary>
 Public Class ProgramFixture
@@ -25,10 +25,7 @@ Public Class ProgramFixture
         Next
         Directory.CreateDirectory(Path.Combine(Folder, "config"))
         File.WriteAllText(Path.Combine(Folder, "config", "config.xml"), "<Config><ProSim737><Folder>" & prosimDir & "</Folder></ProSim737></Config>")
-        Dim ui As New Thread(Sub()
-                                 myFrmMain = New frmMain
-                                 Windows.Forms.Application.Run(myFrmMain)
-                             End Sub)
+        Dim ui As New Thread(AddressOf mySYS.Main)
         ui.IsBackground = True
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()

@@ -59,6 +59,31 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub UiExceptionShowsDialogAndRetryKeepsRunning()
+        Dim dialogTitle As String = Nothing
+        ProgramFixture.onUI(Function()
+                                Dim retry As New Timer With {.Interval = 300}
+                                AddHandler retry.Tick, Sub()
+                                                           For Each f As Form In Application.OpenForms
+                                                               Dim b = f.Controls.OfType(Of Button).FirstOrDefault(Function(c) c.Text.Replace("&", "") = "Retry")
+                                                               If b IsNot Nothing Then
+                                                                   retry.Stop()
+                                                                   dialogTitle = f.Text
+                                                                   b.PerformClick()
+                                                                   Exit For
+                                                               End If
+                                                           Next
+                                                       End Sub
+                                retry.Start()
+                                Application.OnThreadException(New InvalidOperationException("boom"))
+                                Return True
+                            End Function)
+        Assert.Equal("Application Error", dialogTitle)
+        Assert.False(myFrmMain.IsDisposed)
+        Assert.Equal("TEST OK", ProgramFixture.get("/test").Trim)
+    End Sub
+
+    <Fact>
     Public Sub StatusMessageShowsAndGoes()
         mySYS.status.messages.set(781)
         Assert.Contains("781 ERROR", mainWindowText())
