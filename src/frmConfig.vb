@@ -17,7 +17,7 @@ Public Class frmConfig
     End Sub
 
     Public Sub New()
-        Text = name & " - Configuration" & If(lastActivity = Nothing, "", " (last CDU activity " & lastActivity.ToString("HH:mm:ss") & ")")
+        Text = mySYS.name & " - Configuration" & If(lastActivity = Nothing, "", " (last CDU activity " & lastActivity.ToString("HH:mm:ss") & ")")
         Size = New Size(560, 600)
         For Each key As String In config.configurationElements.Keys
             Dim item As clsConfig2.cItem = config.configurationElements(key)

@@ -5,7 +5,7 @@ Public Class frmDatabase
     Inherits Form
 
     Public Sub New()
-        Text = name & " - Database"
+        Text = mySYS.name & " - Database"
         Size = New Size(700, 400)
         Dim tabs As New TabControl With {.Dock = DockStyle.Fill}
         For Each t As KeyValuePair(Of String, clsDatabase.clsTable) In mySYS.DATABASE.tables

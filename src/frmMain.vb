@@ -15,7 +15,7 @@ Public Class frmMain
     Private settingsApplied As Boolean = False
 
     Public Sub New()
-        Text = name
+        Text = mySYS.name
         Size = New Size(520, 420)
         pnlButtons.Controls.AddRange({btnConfig, btnDatabase, btnInstall, btnExit})
         Controls.AddRange({txtModules, pnlButtons, lblStatus})
@@ -70,7 +70,7 @@ Public Class frmMain
 
     Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If Not loadingCompleted Then Exit Sub
-        If config.hp("General.WarnWhenClose") AndAlso MsgBox("Exit " & name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
+        If config.hp("General.WarnWhenClose") AndAlso MsgBox("Exit " & mySYS.name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
             e.Cancel = True
             Exit Sub
         End If
