@@ -3,28 +3,35 @@ Imports System.Threading
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Starts the program once through Sub Main, on its own UI thread,
-''' with ProSim737.Folder pointed at a folder holding what clsProsim checks for.
+''' Starts the host stand-ins (stubs/Hosts), which point the program's config at them, then the program once
+''' through Sub Main on its own UI thread. The test host's folder is the program folder (Application.StartupPath).
 ''' </summary>
 Public Class ProgramFixture
+    Implements IDisposable
     Public Shared ReadOnly Folder As String = Windows.Forms.Application.StartupPath
+    Public Shared hostOutput As New Text.StringBuilder
+    Private hosts As Process
 
     Public Sub New()
-        Dim prosimDir As String = Path.Combine(Folder, "prosim")
-        Directory.CreateDirectory(Path.Combine(prosimDir, "ACARS"))
-        For Each f In {"prosim737.exe", "ACARS/ProSimUtils.xml", "ACARS/menu.xml"}
-            File.WriteAllText(Path.Combine(prosimDir, f), "")
-        Next
-        File.WriteAllText(Path.Combine(prosimDir, "config.xml"), "<config><acars profile=""ProSimUtils""/></config>")
-        ' The test host's folder is the program folder (Application.StartupPath): the build copies the database
-        ' seed files beside the tests, the fixture puts them there.
+        instance = Me
+        ' The build copies the database seed files beside the tests; the fixture puts them in the program folder.
         Dim seeds As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "database", "default")
         Directory.CreateDirectory(Path.Combine(Folder, "database", "default"))
         For Each f In Directory.GetFiles(seeds)
             File.Copy(f, Path.Combine(Folder, "database", "default", Path.GetFileName(f)), True)
         Next
-        Directory.CreateDirectory(Path.Combine(Folder, "config"))
-        File.WriteAllText(Path.Combine(Folder, "config", "config.xml"), "<Config><ProSim737><Folder>" & prosimDir & "</Folder></ProSim737></Config>")
+        File.Delete(Path.Combine(Folder, "config", "config.xml"))
+        Dim exe As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/Hosts/bin/Debug/net48/Hosts.exe"))
+        hosts = Process.Start(New ProcessStartInfo("mono", """" & exe & """ """ & Folder & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True})
+        Dim ready As New ManualResetEvent(False)
+        AddHandler hosts.OutputDataReceived, Sub(s, e)
+                                                 SyncLock hostOutput
+                                                     hostOutput.AppendLine(e.Data)
+                                                 End SyncLock
+                                                 If e.Data = "Hosts ready" Then ready.Set()
+                                             End Sub
+        hosts.BeginOutputReadLine()
+        ready.WaitOne(30000)
         Dim ui As New Thread(AddressOf mySYS.Main)
         ui.IsBackground = True
         ui.SetApartmentState(ApartmentState.STA)
@@ -33,6 +40,17 @@ Public Class ProgramFixture
         While Not loadingCompleted AndAlso Now < until
             Thread.Sleep(200)
         End While
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        hosts.Kill()
+    End Sub
+
+    ''' <summary>
+    ''' A tester's command to the host stand-ins ("prosim set doors.fwd_entry True").
+    ''' </summary>
+    Public Shared Sub host(line As String)
+        instance.hosts.StandardInput.WriteLine(line)
     End Sub
 
     Public Shared Function [get](path As String) As String
@@ -44,6 +62,8 @@ Public Class ProgramFixture
     Public Shared Function onUI(Of T)(f As Func(Of T)) As T
         Return myFrmMain.Invoke(f)
     End Function
+
+    Private Shared instance As ProgramFixture
 End Class
 
 <CollectionDefinition("program")>

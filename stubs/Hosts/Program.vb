@@ -1,0 +1,57 @@
+' Stand-ins for the host programs and servers that ProSimUtils talks to and that cannot be had here
+' (ProSim737, the flight simulator, network servers): one file each, all started by this console program.
+' Usage: Hosts.exe [program folder]. With the program's folder it points the program's config\config.xml at
+' the stand-ins on 127.0.0.1. A tester changes the simulated state with "host command ..." lines on standard
+' input or through each host's HTTP control route (see the host's file).
+Module Program
+    Public ReadOnly Here As String = AppDomain.CurrentDomain.BaseDirectory
+
+    Sub Main(args As String())
+        If args.Length > 0 Then
+            setConfig(args(0), "ProSim737", "Folder", Path.Combine(Here, "prosim"))
+        End If
+        ProSimHost.Start()
+        SimHost.Start()
+        Console.WriteLine("Hosts ready")
+        Dim line As String = Console.ReadLine()
+        While line IsNot Nothing
+            Try
+                Console.WriteLine(command(line.Split({" "c}, 3, StringSplitOptions.RemoveEmptyEntries)))
+            Catch ex As Exception
+                Console.WriteLine("ERROR " & ex.Message)
+            End Try
+            line = Console.ReadLine()
+        End While
+        Threading.Thread.Sleep(Threading.Timeout.Infinite)
+    End Sub
+
+    ''' <summary>
+    ''' A tester's command: the host's name, then its command and argument.
+    ''' </summary>
+    Function command(words As String()) As String
+        Select Case words(0).ToLower
+            Case "prosim"
+                Return ProSimHost.command(words(1), If(words.Length > 2, words(2), ""))
+            Case "sim"
+                Return SimHost.command(words(1), If(words.Length > 2, words(2), ""))
+        End Select
+        Return "UNKNOWN HOST " & words(0)
+    End Function
+
+    ''' <summary>
+    ''' Sets one setting in the program's config\config.xml (created when missing; the program keeps its
+    ''' defaults for the rest).
+    ''' </summary>
+    Sub setConfig(programFolder As String, section As String, key As String, value As String)
+        Dim file As String = Path.Combine(programFolder, "config", "config.xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Dim doc As XDocument = If(IO.File.Exists(file), XDocument.Load(file), New XDocument(New XElement("Config")))
+        Dim s As XElement = doc.Root.Element(section)
+        If s Is Nothing Then
+            s = New XElement(section)
+            doc.Root.Add(s)
+        End If
+        s.SetElementValue(key, value)
+        doc.Save(file)
+    End Sub
+End Module
