@@ -350,19 +350,21 @@ Partial Public Class clsACARS
                             Dim _WBA As New clsAircraft.clsWing(58.71, 672, 21, 27.2, 7.01)
                             Dim _WB1 As New clsWeightAndBalance(85560, -9, _WBA)
 
-                            _WB1.addStation("FIRST", 33.4, 7728)
-                            _WB1.addStation("5-11", 16.1, 8064)
-                            _WB1.addStation("12-21", -9.7, 8064)
-                            _WB1.addStation("22-30", -28, 7896)
+                            ' Passengers at 168 lb: first class, business (rows 5-11), economy halved over the rear zones.
+                            Dim f As Double = Val(resultList("fpax")), b As Double = Val(resultList("bpax")), y As Double = Val(resultList("ypax")), fuel As Double = Val(resultList("fuel"))
+                            _WB1.addStation("FIRST", 33.4, 168 * f)
+                            _WB1.addStation("5-11", 16.1, 168 * b)
+                            _WB1.addStation("12-21", -9.7, 84 * y)
+                            _WB1.addStation("22-30", -28, 84 * y)
                             _WB1.addStation("FWD CARGO", 24.7, 6414)
                             _WB1.addStation("AFT CARGO", -34.4, 8743)
-                            _WB1.addStation("FUEL", -9.7, 10000)
+                            _WB1.addStation("FUEL", -9.7, fuel)
 
                             _CG = _WB1.calculateCG
                             ' "##.##" drops leading zeros: 0.5 formats as ".5" and 0 as "". The CG
                             ' string handed to macToTrim and the reply can be shorter than
                             ' expected.
-                            _TRIM = _WB1.macToTrim(10, _CG.ToString("##.##"), New mdlUtils.Weight With {.lbs = 109860})
+                            _TRIM = _WB1.macToTrim(10, _CG.ToString("##.##"), New mdlUtils.Weight With {.lbs = 85560 + 6414 + 8743 + fuel + 168 * (f + b + y)})
 
                         Else
                             Return resultList("errorMessage")

@@ -189,6 +189,10 @@ Public Class clsAircraft
 
                 Case "FS"
                     mySYS.log.addlog("Copying aircraft definition from aircraft.cfg ...", clsLog2.Level.DEBUG, c_myID)
+                    ' The 737 of the ACARS W&B (clsACARS "wb"): half span and area, root chord, sweep and apex
+                    ' (ft), and the empty weight's arm. The empty weight follows the simulator (clsFS).
+                    wing = New clsWing(58.71, 672, 21, 27.2, 7.01)
+                    ewArm = -9
 
                 Case Else
                     mySYS.log.addlog("Loading aircraft definition ...", clsLog2.Level.DEBUG, c_myID)

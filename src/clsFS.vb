@@ -71,13 +71,15 @@ Public Class clsFS
     Public Environment As _ENVIRONMENT
     Public aircraft As _AIRCRAFT
     Public ivao As New _IVAO
+    ''' <summary>Simulator doors open: bit n set means door n+1 is open (FSUIPC 3367).</summary>
+    Public doors As Integer
 
     Private link As New Connection
     Private oLat As New Offset(&H560, 8), oLon As New Offset(&H568, 8), oAlt As New Offset(&H570, 8), oHdg As New Offset(&H580, 4)
     Private oGS As New Offset(&H2B4, 4), oIAS As New Offset(&H2BC, 4), oGround As New Offset(&H366, 2), oPause As New Offset(&H264, 2)
     Private oWindSpeed As New Offset(&HE90, 2), oWindDir As New Offset(&HE92, 2), oOAT As New Offset(&HE8C, 2)
     Private oFuel As New Offset(&H126C, 4), oZFW As New Offset(&H3BFC, 4), oGW As New Offset(&H30C0, 8)
-    Private oStations As New Offset(&H13FC, 4), oTail As New Offset(&H313C, 12)
+    Private oStations As New Offset(&H13FC, 4), oTail As New Offset(&H313C, 12), oDoors As New Offset(&H3367, 1)
     Private stations() As Offset = {}
 
     Sub New()
@@ -98,7 +100,7 @@ Public Class clsFS
                 mySYS.log.addlog(String.Format("Connected to {0} (FSUIPC {1})", Info.FS, Info.FSUIPC), clsLog2.Level.INFO, moduleName)
             End If
 
-            link.Process(oLat, oLon, oAlt, oHdg, oGS, oIAS, oGround, oPause, oWindSpeed, oWindDir, oOAT, oFuel, oZFW, oGW, oStations, oTail)
+            link.Process(oLat, oLon, oAlt, oHdg, oGS, oIAS, oGround, oPause, oWindSpeed, oWindDir, oOAT, oFuel, oZFW, oGW, oStations, oTail, oDoors)
 
             Airdata.lat = Math.Round(Val(oLat.Value) * 90 / (10001750.0 * TWO32), 6).ToString
             Airdata.lon = Math.Round(Val(oLon.Value) * 360 / (TWO32 * TWO32), 6).ToString
@@ -111,6 +113,13 @@ Public Class clsFS
             Environment.windDir = CInt(Val(oWindDir.Value) * 360 / 65536 + 360) Mod 360
             Environment.oat = Val(oOAT.Value) / 256
             aircraft.tailNumber = Trim(oTail.Value)
+            doors = Val(oDoors.Value)
+            ' Door sync: each simulator door that changed commands the ProSim doors mapped to it (door n is bit n).
+            Static synced As Integer
+            For n = 0 To 7
+                If ((doors Xor synced) And (1 << n)) <> 0 Then mySYS.prosim.doors.commandDoor(n, (doors And (1 << n)) <> 0)
+            Next
+            synced = doors
 
             ' Payload is the sum of the payload stations, each a weight in lbs 48 bytes apart.
             If stations.Length <> Val(oStations.Value) Then
@@ -124,6 +133,7 @@ Public Class clsFS
                 .GW.kg = Val(oGW.Value) * LB
                 .PAYLOAD.kg = stations.Sum(Function(s) Val(s.Value)) * LB
                 .EW.kg = .ZFW.kg - .PAYLOAD.kg
+                If mySYS.Aircraft IsNot Nothing Then mySYS.Aircraft.weights.EW = .EW
             End With
 
             Info.status = If(Val(oPause.Value) = 0, FSUIPC.simStatusType.CONNECTED, FSUIPC.simStatusType.NOT_READY)

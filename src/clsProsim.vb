@@ -62,8 +62,7 @@ Public Class clsProsim
         End Sub
 
         ''' <summary>
-        ''' "1.46b16" gives Major 1, Minor "46", Build "16". "1.47" gives Major 1, Minor 47, Build
-        ''' 0. Minor and Build stay String in the b form and are Integer otherwise.
+        ''' "1.46b16" gives Major 1, Minor 46, Build 16. "1.47" gives Major 1, Minor 47, Build 0.
         ''' </summary>
         Private Sub parse(version As String)
             Dim minorBuild As String
@@ -74,8 +73,8 @@ Public Class clsProsim
             minorBuild = version.Split("."c)(1)
 
             If minorBuild.Contains("b") Then
-                Me.Build = minorBuild.Split("b"c)(1)
-                Me.Minor = minorBuild.Split("b"c)(0)
+                Me.Build = CInt(minorBuild.Split("b"c)(1))
+                Me.Minor = CInt(minorBuild.Split("b"c)(0))
             Else
                 Minor = CInt(minorBuild)
                 Build = 0
@@ -494,6 +493,7 @@ Public Class clsProsim
             End If
 
             _isRunning = True
+            doors.setDoorsDictionary()
 
             mySYS.FMS.connectFMS()
 

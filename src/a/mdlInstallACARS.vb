@@ -172,8 +172,7 @@ Module mdlInstallACARS
 
             mySYS.log.addlog("Copying new files to: " & DestFolder, clsLog2.Level.INFO, installModule)
             For Each file As String In IO.Directory.GetFiles(SrcFolder)
-                ' The last segment after "\" is the bare file name.
-                IO.File.Copy(file, (DestFolder & "\" & file.Split("\").Last), True)
+                IO.File.Copy(file, (DestFolder & "\" & IO.Path.GetFileName(file)), True)
                 ' Logged after the copy, so an entry appears only for a file that was copied.
                 mySYS.log.addlog("Copying file: " & file, clsLog2.Level.DEBUG, installModule)
             Next

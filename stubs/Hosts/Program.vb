@@ -12,6 +12,9 @@ Module Program
         End If
         ProSimHost.Start()
         SimHost.Start()
+        Dim folder As String = If(args.Length > 0, args(0), Nothing)
+        HoppieHost.Start(folder)
+        NetworkHost.Start(folder)
         Console.WriteLine("Hosts ready")
         Dim line As String = Console.ReadLine()
         While line IsNot Nothing
@@ -34,15 +37,20 @@ Module Program
                 Return ProSimHost.command(words(1), If(words.Length > 2, words(2), ""))
             Case "sim"
                 Return SimHost.command(words(1), If(words.Length > 2, words(2), ""))
+            Case "hoppie"
+                Return HoppieHost.command(words(1), If(words.Length > 2, words(2), ""))
+            Case "network"
+                Return NetworkHost.command(words(1), If(words.Length > 2, words(2), ""))
         End Select
         Return "UNKNOWN HOST " & words(0)
     End Function
 
     ''' <summary>
     ''' Sets one setting in the program's config\config.xml (created when missing; the program keeps its
-    ''' defaults for the rest).
+    ''' defaults for the rest). Without a program folder nothing is set.
     ''' </summary>
     Sub setConfig(programFolder As String, section As String, key As String, value As String)
+        If programFolder Is Nothing Then Exit Sub
         Dim file As String = Path.Combine(programFolder, "config", "config.xml")
         Directory.CreateDirectory(Path.GetDirectoryName(file))
         Dim doc As XDocument = If(IO.File.Exists(file), XDocument.Load(file), New XDocument(New XElement("Config")))

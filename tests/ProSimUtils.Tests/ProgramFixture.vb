@@ -14,11 +14,16 @@ Public Class ProgramFixture
 
     Public Sub New()
         instance = Me
-        ' The build copies the database seed files beside the tests; the fixture puts them in the program folder.
-        Dim seeds As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "database", "default")
-        Directory.CreateDirectory(Path.Combine(Folder, "database", "default"))
-        For Each f In Directory.GetFiles(seeds)
-            File.Copy(f, Path.Combine(Folder, "database", "default", Path.GetFileName(f)), True)
+        ' The build copies the files that ship with the program beside the tests; the fixture puts them in the
+        ' program folder.
+        For Each shipped In {"database", "config", "ACARS", "templates"}
+            Dim from As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, shipped)
+            If Not Directory.Exists(from) Then Continue For
+            For Each f In Directory.GetFiles(from, "*", SearchOption.AllDirectories)
+                Dim target As String = Path.Combine(Folder, f.Substring(AppDomain.CurrentDomain.BaseDirectory.Length))
+                Directory.CreateDirectory(Path.GetDirectoryName(target))
+                File.Copy(f, target, True)
+            Next
         Next
         File.Delete(Path.Combine(Folder, "config", "config.xml"))
         Dim exe As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/Hosts/bin/Debug/net48/Hosts.exe"))
