@@ -257,7 +257,7 @@ Partial Public Class clsACARS
 
                                     quickRoute = mySYS.PFPX.getRoute(flightNo, True)
                                 Case "VA"
-                                    Dim result_var As Boolean = False
+                                    Dim result_var As Boolean = sameFlight
                                     If Not sameFlight Then
                                         result_var = mySYS.VA.getFlight(currentFlight, New ArrayList From {flightNo, dep, arr})
                                     End If
@@ -302,7 +302,7 @@ Partial Public Class clsACARS
                                     _outgoingMessage = mySYS.PFPX.getTemplate(currentFlight.FlightNumber, "pfpx.loadsheet.txt")
                                     mySYS.PFPX.uplinkLoadSheet(_outgoingMessage)
                                 Case "hoppie"
-                                    _outgoingMessage = getHTML(String.Format("http://127.0.0.1:{0}/hoppie?type=datareq&packet=IDENT.lsh", mySYS.config.hp("WWWPort")), True)
+                                    _outgoingMessage = getHTML(String.Format("http://127.0.0.1:{0}/hoppie?type=datareq&packet=IDENT.lsh", mySYS.config.hp("General.WWWPort")), True)
                                     mySYS.hoppie.uplinkLoadSheet(_outgoingMessage)
                             End Select
 
@@ -379,7 +379,7 @@ Partial Public Class clsACARS
                         query = ""
                         output = ""
 
-                        query = "http://" & config.hp("General.IP") & ":" & config.hp("WWWPort") & "/hoppie?type=datareq&packet=IDENT.lsh"
+                        query = "http://" & config.hp("General.IP") & ":" & config.hp("General.WWWPort") & "/hoppie?type=datareq&packet=IDENT.lsh"
                         output = getHTML(query, True)
 
                         Return output
@@ -798,6 +798,7 @@ Partial Public Class clsACARS
                 ' Set when either IVAO or VATSIM is enabled.
                 onlineNetwork = (IVAO Or VATSIM)
                 TOPCAT = config.hp("General.TOPCATEnabled")
+                SATCOM = config.hp("ACARS.SATCOMEnabled")
 
                 Identification = config.hp("HOPPIE.Identification")
 
@@ -902,7 +903,6 @@ Partial Public Class clsACARS
             INIT &= If(CBool(config.hp("HOPPIE.MCDUApplication")), "1", "0")
 
             INIT &= If(CPDLC, "1", "0")
-            ' UpdateInit never assigns SATCOM, so on a new instance this is "0".
             INIT &= If(SATCOM, "1", "0")
             INIT &= If(onlineNetwork, "1", "0")
             INIT &= If(IVAO, "1", "0")
@@ -1394,21 +1394,16 @@ Partial Public Class clsACARS
         Dim printPageFooting As String
         Public virtualPrinter As _virtualPrinter
         Public Sub New()
-            ' When printing is disabled, headings, virtualPrinter and _lineSize stay unset. A
-            ' _lineSize of 0 makes wrap2 put every word on its own line.
-            If CBool(mySYS.config.hp("ACARS.PrinterEnabled")) Then
-                log.addlog("Initializing printer " & mySYS.config.hp("ACARS.PrinterName"), clsLog2.Level.INFO, _module)
-                printPageHeading = "ACARS BEGIN  " & vbLf
-                printPageFooting = vbLf & "ACARS END" & vbLf
-                ' virtualPrinter is created only if this setting is on at construction.
-                ' printMessage re-reads the setting on every call, so the two must agree.
-                If CBool(mySYS.config.hp("Advanced.EnableVirtualPrinter")) Then
-                    virtualPrinter = New _virtualPrinter
-                End If
-                _lineSize = CInt(mySYS.config.hp("ACARS.PrinterColumns"))
-            Else
-                Me.Finalize()
+            ' The virtual printer works without the device: ACARS.PrinterEnabled gates only the device print.
+            log.addlog("Initializing printer " & mySYS.config.hp("ACARS.PrinterName"), clsLog2.Level.INFO, _module)
+            printPageHeading = "ACARS BEGIN  " & vbLf
+            printPageFooting = vbLf & "ACARS END" & vbLf
+            ' virtualPrinter is created only if this setting is on at construction.
+            ' printMessage re-reads the setting on every call, so the two must agree.
+            If CBool(mySYS.config.hp("Advanced.EnableVirtualPrinter")) Then
+                virtualPrinter = New _virtualPrinter
             End If
+            _lineSize = CInt(mySYS.config.hp("ACARS.PrinterColumns"))
         End Sub
 
         Public Function ProcessHTTPRequest(ByVal request As System.Uri) As String
@@ -1576,6 +1571,7 @@ Partial Public Class clsACARS
                 End If
 
                 'RAW PRINT THE PAGE
+                If Not CBool(mySYS.config.hp("ACARS.PrinterEnabled")) Then Exit Sub
                 Dim printerName As String = CStr(mySYS.config.hp("ACARS.PrinterName"))
                 Dim printDoc As New Drawing.Printing.PrintDocument
                 Dim printController As New Drawing.Printing.StandardPrintController

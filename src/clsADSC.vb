@@ -17,6 +17,8 @@ Public Class clsADSC
 
     Dim myID As String = "ADS-C"
     Dim _currADSCMessage As String = ""
+    ' The station whose REQUEST PERIODIC is served; Nothing (the company code) until one arrives.
+    Dim _requester As String
 
     Structure _INFO
         Dim status As Integer
@@ -238,11 +240,16 @@ Public Class clsADSC
         ' True.
         Timer1.Interval = ADSCInterval()
         Timer1.Enabled = True
+        ' Timer1 keeps the state only (a Windows Forms timer ticks only on a thread with a message
+        ' loop); the service timer sends the reports every interval.
+        start()
+        serviceTimer.Interval = Timer1.Interval
 
         Try
 
             If Timer1.Enabled Then
                 mySYS.log.addlog("ADS-C Timer enabled: " & Timer1.Interval.ToString, clsLog2.Level.DEBUG, myID)
+                Info.enabled = True
                 ' Sends the first report at once instead of waiting a full interval.
                 sendADSC()
                 Return True
@@ -261,6 +268,7 @@ Public Class clsADSC
 
             If Timer1.Enabled Then
                 Timer1.Enabled = False
+                [stop]()
             End If
 
             If Not Timer1.Enabled Then
@@ -281,7 +289,7 @@ Public Class clsADSC
     ''' <summary>
     ''' Processes an A320 ADS-C message type REQUEST
     ''' </summary>
-    ''' <param name="m">The ADSC request message</param>
+    ''' <param name="m">The ADSC request message, sender first: "LECM_CTR ads-c {REQUEST PERIODIC 300"</param>
     Public Function processADSCMessage(m As String) As Boolean
 
         Try
@@ -292,6 +300,7 @@ Public Class clsADSC
             _currADSCMessage = m
 
             If m.Contains("REQUEST PERIODIC") Then
+                _requester = m.Split(" "c)(0)
                 enableADSC()
             End If
 
@@ -351,7 +360,7 @@ Public Class clsADSC
                 mySYS.log.addlog("ADSC message created: " & adsc, clsLog2.Level.DEBUG, myID)
 
                 '--send message back
-                If Not mySYS.hoppie.hSendMessage("ads-c", adsc, Nothing) Then
+                If Not mySYS.hoppie.hSendMessage("ads-c", adsc, _requester) Then
                     mySYS.log.addlog("Error sending message back to Hoppie module", clsLog2.Level.ERROR, myID)
                     Exit Sub
                 End If
@@ -382,7 +391,7 @@ Public Class clsADSC
 
     End Sub
     Private Sub myTimerCode()
-
+        sendADSC()
     End Sub
 
 End Class

@@ -680,7 +680,6 @@ Public Class clsHoppie
                 Dim req As String = mySYS.config.hp("HOPPIE.Address")
                 Dim log As String = mySYS.config.hp("HOPPIE.Logon")
 
-                Dim fltnumber As String = mySYS.FMS.leg.FlightNumber
                 Dim arrt8 As String = mySYS.FMS.leg.origin
                 Dim dayt8 As String = mySYS.FMS.leg.Destination
 
@@ -688,9 +687,7 @@ Public Class clsHoppie
                 ' "/data1/EGLL/LFPG/51.47/-0.45/352/270/280/".
                 hMessage = "/data1/" & arrt8 & "/" & dayt8 & "/" & AWD_glat & "/" & AWD_glon & "/" & AWD_alt & "/" & AWD_thdg & "/" & AWD_ias & "/"
 
-                ' This is sent from the flight number, not from the current station
-                ' identification.
-                req = req & "?logon=" & log & "&from=" & fltnumber & "&to=" & hTo & "&type=position&packet=" & hMessage
+                req = req & "?logon=" & log & "&from=" & _from & "&to=" & hTo & "&type=position&packet=" & hMessage
                 Dim hResp As String = ""
                 hResp = mdlUtils.getHTML(req, True)
                 If hResp.StartsWith("ok") Then
@@ -722,7 +719,6 @@ Public Class clsHoppie
         Dim log As String = mySYS.config.hp("HOPPIE.Logon")
         ' Only Nothing falls back to the company code. An empty address is used as given.
         Dim to1 As String = If(IsNothing(address), mySYS.config.hp("HOPPIE.CompanyCode"), address)
-        Dim fltnumber As String = ""
         Dim strResponse As String = ""
 
         hCheckIdentification() ' Set the right identification to be used
@@ -730,7 +726,7 @@ Public Class clsHoppie
         ' This is built only for the log lines below.
         resolved &= mySYS.config.hp("HOPPIE.CompanyCode") & " " & type & " {" & message & "}"
 
-        req = mySYS.config.hp("HOPPIE.Address") & "?logon=" & log & "&from=" & fltnumber & "&to=" & to1 & "&type=" & type & "&packet=" & message
+        req = mySYS.config.hp("HOPPIE.Address") & "?logon=" & log & "&from=" & _from & "&to=" & to1 & "&type=" & type & "&packet=" & message
 
         mySYS.log.addlog("HTTP request: " & hideLogon(req), clsLog2.Level.DEBUG, logName)
         strResponse = mdlUtils.getHTML(req, True)
@@ -852,7 +848,7 @@ Public Class clsHoppie
 
             ' Capture all the messages surround by {} including its type
 
-            Dim filterPattern = "{(\w+)\s+(\w+)\s+{([^\{\}]*)}}"
+            Dim filterPattern = "{(\w+)\s+([\w-]+)\s+{([^\{\}]*)}}"
 
             Dim peek_url As String = "{0}?logon={1}&from={2}&to={3}&type=poll"
 
@@ -866,8 +862,7 @@ Public Class clsHoppie
                 If newMessages.Length > 3 Then
                     ' Each match yields address, type and payload, for example "ok {EGLL telex
                     ' {HELLO}}" gives EGLL, telex and HELLO. The payload may not contain braces,
-                    ' and address and type must be word characters, so a type with a hyphen such
-                    ' as ads-c is never queued.
+                    ' the address must be word characters and the type word characters or "-" (ads-c).
                     Dim hoppieMessages As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(newMessages, filterPattern)
                     mySYS.log.addlog(String.Format("{0} new message(s) found.", hoppieMessages.Count), clsLog2.Level.DEBUG, logName)
                     For Each message As System.Text.RegularExpressions.Match In hoppieMessages
@@ -908,8 +903,8 @@ Public Class clsHoppie
             If _hoppieQueue.Count > 0 Then
                 SyncLock _hoppieQueue
                     mySYS.log.addlog("Loading message from the queue: " & _hoppieQueue.Peek.ToString, clsLog2.Level.DEBUG, logName)
-                    ' One message is taken per ServiceTask call. Types other than cpdlc and telex
-                    ' are dequeued and dropped.
+                    ' One message is taken per ServiceTask call. ads-c and posreq go through
+                    ' ParseNewMessages as a one-message batch; other types are dequeued and dropped.
                     currentMSG = _hoppieQueue.Dequeue
                     ' Parse the message to the corresponding
                     Select Case currentMSG.type
@@ -917,6 +912,8 @@ Public Class clsHoppie
                             ProcessCPDLCMessage(currentMSG)
                         Case "telex"
                             ProcessTelex(currentMSG)
+                        Case "ads-c", "posreq"
+                            ParseNewMessages("ok " & currentMSG.ToString & "}")
                     End Select
                     mySYS.log.addlog("Messages still in the queue: " & _hoppieQueue.Count, clsLog2.Level.DEBUG, logName)
                 End SyncLock
@@ -1035,9 +1032,9 @@ Public Class clsHoppie
         Dim hMessage As String = String.Format(hContent, msg.MIN, If(msg.MRN = 0, "", msg.MRN), msg.expectedResponse, If(msg.isResponse, msg.Content, If(msg.Content = "", msg.ToString, msg.Content)))
         Dim _url As String = "{0}?logon={1}&from={2}&to={3}&type={4}&packet={5}"
         ' Only the packet is URL-encoded, because it carries slashes and spaces. The message is
-        ' sent from msg.CALLSIGN back to its Originator.
+        ' sent from the station callsign, which the poll collects replies for, back to its Originator.
         Dim _request As String = String.Format(_url, mySYS.config.hp("HOPPIE.Address"),
-                                               mySYS.config.hp("HOPPIE.Logon"), msg.CALLSIGN,
+                                               mySYS.config.hp("HOPPIE.Logon"), _from,
                                                msg.Originator, "cpdlc", System.Web.HttpUtility.UrlEncode(
                                                hMessage))
         hResponse = getHTML(_request, True)

@@ -74,17 +74,18 @@ Public Class clsPFPX
 
             If (Not mySYS.config.hp("General.PFPXEnabled") = True) Then
                 response.ResponseString = "PFPX MODULE DISABLED"
+                Return response
             End If
 
             Dim command As String = ""
             If validKey("command", request) Then
                 command = HttpUtility.ParseQueryString(request.Query).Get("command")
                 ' Keeps only letters, digits and underscore, so "load-flight" becomes
-                ' "loadflight". An absent command leaves command empty, and it then falls through
-                ' to Case Else.
+                ' "loadflight".
                 command = Regex.Replace(command, "[\W\s]", "")
             Else
                 response.ResponseString = "Missing command"
+                Return response
             End If
             Dim FlightID = ""
             Dim var = ""
@@ -318,7 +319,7 @@ Public Class clsPFPX
             End If
             For Each service As KeyValuePair(Of Integer, ai) In _schedules
                 'revisamos si el vuelo existe
-                If service.Value.flightNumber.Contains(flightNumber) Then
+                If flightNumber.Contains(service.Value.flightNumber) Then
                     mySYS.log.addlog(String.Format("Flight {0} found!", flightNumber), clsLog2.Level.VERB, serviceName)
                     Return loadFlightByIDX(service.Key) 'como existe el vuelo lo cargo
                 End If
@@ -801,12 +802,10 @@ Public Class clsPFPX
         Try
             mySYS.log.addlog(String.Format("Getting route for flight {0}", FlightID), clsLog2.Level.VERB, serviceName)
             Dim varValue = ""
-            If flightLoaded(FlightID) Then
-                If pfpxVars.ContainsKey("PFPX.FLIGHT.ROUTE.PFPXROUTE.GENERAL.ATC") Then
-                    varValue = pfpxVars("PFPX.FLIGHT.ROUTE.PFPXROUTE.GENERAL.ATC")
-                Else
-                    Return String.Format("Route for Flight {0} not found", FlightID)
-                End If
+            If flightLoaded(FlightID) AndAlso pfpxVars.ContainsKey("PFPX.FLIGHT.ROUTE.PFPXROUTE.GENERAL.ATC") Then
+                varValue = pfpxVars("PFPX.FLIGHT.ROUTE.PFPXROUTE.GENERAL.ATC")
+            Else
+                Return String.Format("Route for Flight {0} not found", FlightID)
             End If
             'Eliminar SID y STAR
             ' partiendo del origen hasta llegar a un punto con coordenadas
@@ -821,7 +820,7 @@ Public Class clsPFPX
                 varValue = Regex.Replace(varValue, pfpxVars("PFPX.FLIGHT.ROUTE.PFPXROUTE.DESTINATION.STAR"), "")
             End If
             'POR ULTIMO HAY QUE LIMPIAR EL STRING DE FORMA QUE SOLO QUEDE UN ESPACIO ENTRE CADA PUNTO
-            varValue = Regex.Replace(varValue, "\s+", " ")
+            varValue = Regex.Replace(varValue, "\s+", " ").Trim
             If extendedResult Then
                 ' If PFPX.FLIGHT.FROM or PFPX.FLIGHT.TO is missing, this throws and getRoute
                 ' returns "".
@@ -847,7 +846,7 @@ Public Class clsPFPX
                     Return "OPERATIONS SERVER ERROR"
                 End If
             Else
-                Return varValue.Trim
+                Return varValue
             End If
         Catch ex As Exception
             handleException(ex, serviceName, String.Format("Unable to get route for flight {0}", FlightID) & vbNewLine & ex.ToString)

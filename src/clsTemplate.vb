@@ -338,10 +338,10 @@ err_:
                         _retval = doArithmetics(myMatch.Groups(2).Value, mathOp.Success)
                         ' Math.Round to 0 digits rounds midpoints to even: 2.5 gives 2 and 3.5
                         ' gives 4.
-                        _retval = Math.Round(Convert.ToDouble(_retval.Replace(".", ",")), 0)
+                        _retval = Math.Round(convert2local(_retval), 0)
                     Case "lb"
                         _retval = doArithmetics(myMatch.Groups(2).Value, mathOp.Success)
-                        _retval = PASSTheMath.ArrondiLb(Convert.ToDouble(_retval.Replace(".", ",")))
+                        _retval = PASSTheMath.ArrondiLb(convert2local(_retval))
                     Case "concat"
                         ' Only the "+" operator joins. For example, "concat(a+b)" appends the
                         ' value of a to the value of b with nothing in between.
@@ -393,18 +393,17 @@ err_:
                     Dim result As Double
                     Select Case mathOp.Value
                         Case "+"
-                            ' Dots become commas before parsing, so the value is read with the
-                            ' current culture and a comma decimal separator is expected.
-                            result = Convert.ToDouble(vals(0).Replace(".", ",")) + Convert.ToDouble(vals(1).Replace(".", ","))
+                            ' Operands are read with "." or "," as decimal sign, whatever the culture.
+                            result = convert2local(vals(0)) + convert2local(vals(1))
                             _retval = CStr(result.ToString)
                         Case "-"
-                            result = Convert.ToDouble(vals(0).Replace(".", ",")) - Convert.ToDouble(vals(1).Replace(".", ","))
+                            result = convert2local(vals(0)) - convert2local(vals(1))
                             _retval = CStr(result.ToString)
                         Case "/"
-                            result = Convert.ToDouble(vals(0).Replace(".", ",")) / Convert.ToDouble(vals(1).Replace(".", ","))
+                            result = convert2local(vals(0)) / convert2local(vals(1))
                             _retval = CStr(result.ToString())
                         Case "*"
-                            result = Convert.ToDouble(vals(0).Replace(".", ",")) * Convert.ToDouble(vals(1).Replace(".", ","))
+                            result = convert2local(vals(0)) * convert2local(vals(1))
                             _retval = CStr(result.ToString())
                         Case Else
                             mySYS.log.addlog("Invalid arithmetic opperand: " & opTemplate, clsLog2.Level.ERROR, LOGSOURCE)

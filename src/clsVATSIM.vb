@@ -3,6 +3,7 @@ Option Compare Text
 Imports System.Globalization
 Imports System.IO
 Imports System.Net
+Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports System.Web
 Imports ProSimUtils.ProSimUtilsCore
@@ -195,10 +196,14 @@ Public Class clsVATSIM
 
     ''' <summary>
     ''' The VATSIM pilot client (VATSIM.ClientName: vPilot, SB or FSINN). Like IVAP it is fed by
-    ''' typing into it: the client's window is activated and the text is keyed in with Enter.
+    ''' typing into it: the client's window is brought to the front and the text is keyed in with Enter.
     ''' </summary>
     Public Class clsVATClient
         Private moduleName As String = "VATSIM.CLIENT"
+
+        <DllImport("user32.dll")>
+        Private Shared Function SetForegroundWindow(hWnd As IntPtr) As Boolean
+        End Function
 
         Public Function SendMessage2VATClient(msg As String) As Boolean
             Try
@@ -207,7 +212,8 @@ Public Class clsVATSIM
                     mySYS.log.addlog("Cannot send message '" & msg & "': VATSIM CLIENT NOT RUNNING", clsLog2.Level.WARN, moduleName)
                     Return False
                 End If
-                AppActivate(p.Id)
+                ' user32 (Windows only) brings the client's window to the front, so the keys go to it.
+                If Not SetForegroundWindow(p.MainWindowHandle) Then Throw New Exception("VATSIM CLIENT WINDOW NOT ACTIVATED")
                 ' SendKeys treats + ^ % ~ ( ) { } [ ] as keys; braces make them literal.
                 SendKeys.SendWait(Regex.Replace(msg, "[+^%~(){}\[\]]", "{$0}") & "{ENTER}")
                 mySYS.log.addlog("Message sent to VATSIM client: " & msg, clsLog2.Level.VERB, moduleName)

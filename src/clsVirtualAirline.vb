@@ -76,7 +76,8 @@ Public Class clsVirtualAirline
     End Function
 
     ''' <summary>
-    ''' On success the result is "0" followed by the route. "2ROUTE NOT FOUND" means not found.
+    ''' On success the result is "0" followed by the route. "1INVALID..." means invalid
+    ''' waypoints in the origin-destination retry too, "2ROUTE NOT FOUND" means not found.
     ''' An unprefixed message means a failed save or an unknown status, and "" means an
     ''' exception.
     ''' </summary>
@@ -105,6 +106,7 @@ Public Class clsVirtualAirline
                         mySYS.log.addlog("Route OK", clsLog2.Level.VERB, moduleName)
                         Return "0" & s
                     Case 1
+                        If small Then Return "1INVALID WAYPOINTS FOUND. ROUTE NOT LOADED."
                         mySYS.log.addlog("Invalid waypoints found. Reloading just Origin and Destination", clsLog2.Level.WARN, moduleName)
                         ' Retries the save with origin and destination only.
                         Return getRoute(FlightID, True)

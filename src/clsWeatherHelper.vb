@@ -124,9 +124,10 @@ Public Class clsWeatherHelper
 
 
                     'VISIBILITY C.D
+                    ' A directional minimum ("1500SW") after the prevailing visibility is not kept.
                     pattern = "^(\d{4})((N|S)?(E|W)?)$"
                     match = Text.RegularExpressions.Regex.Match(word, pattern)
-                    If match.Success Then
+                    If match.Success AndAlso (match.Groups(2).Value = "" OrElse If(afterTrend, metar_trend, metar).visibility.Distance = "") Then
                         If afterTrend Then
                             metar_trend.visibility.Distance = match.Groups(1).Value
                             metar_trend.visibility.Direction = match.Groups(2).Value
@@ -292,10 +293,11 @@ Public Class clsWeatherHelper
                     ' The pattern is not anchored and Matches is used, so each phenomenon inside
                     ' one word becomes its own entry. "-SHRASN" gives two entries: LIGHT with
                     ' descriptor SH and precipitation RA, then MODERATE with SN. Words starting
-                    ' with RE are left to the recent-weather block.
+                    ' with RE are left to the recent-weather block, and so are words not made of weather groups
+                    ' alone (station codes such as SBGR, remarks such as TSNO).
                     Dim matchesWeather As System.Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(word, pattern)
 
-                    If matchesWeather.Count > 0 And Not word.StartsWith("RE") Then
+                    If matchesWeather.Count > 0 And Not word.StartsWith("RE") And Text.RegularExpressions.Regex.IsMatch(word, "^(" & pattern & ")+$") Then
                         For Each m As System.Text.RegularExpressions.Match In matchesWeather
                             Dim attributes As New ProSimUtilsCore.METAR._weather
                             attributes.precipitation = New ArrayList
@@ -422,7 +424,7 @@ Public Class clsWeatherHelper
             Next
 
             'visibility SM special
-            pattern = "(\d{1,2}|\d{1}\s\d\/\d)SM"
+            pattern = "(?<![\d/])(\d\s\d/\d|M?\d/\d{1,2}|\d{1,2})SM"
             match = System.Text.RegularExpressions.Regex.Match(_metar, pattern)
             If match.Success Then
                 metar.visibility.StatuteMiles = True

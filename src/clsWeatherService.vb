@@ -73,6 +73,8 @@ Public Class clsWeatherService
             If r = "ERROR" Then Return type & " SERVICE UNAVAILABLE"
             If r.Length < 5 Or r = "NO DATA AVAILABLE" Then Return type & " UNAVAILABLE FOR " & icao
             Return r
+        Catch ex As Net.WebException When TypeOf ex.Response Is Net.HttpWebResponse AndAlso CType(ex.Response, Net.HttpWebResponse).StatusCode = Net.HttpStatusCode.NotFound
+            Return type & " UNAVAILABLE FOR " & icao ' the source has no file for the station
         Catch ex As Exception
             handleException(ex, moduleName, "fetch " & type & " " & icao)
             Return type & " SERVICE UNAVAILABLE"

@@ -15,6 +15,9 @@ Module Program
         Dim folder As String = If(args.Length > 0, args(0), Nothing)
         HoppieHost.Start(folder)
         NetworkHost.Start(folder)
+        CompanyHost.Start(folder)
+        VAHost.Start(folder)
+        WeatherHost.Start(folder)
         Console.WriteLine("Hosts ready")
         Dim line As String = Console.ReadLine()
         While line IsNot Nothing
@@ -41,6 +44,12 @@ Module Program
                 Return HoppieHost.command(words(1), If(words.Length > 2, words(2), ""))
             Case "network"
                 Return NetworkHost.command(words(1), If(words.Length > 2, words(2), ""))
+            Case "company"
+                Return CompanyHost.command(words(1), If(words.Length > 2, words(2), ""))
+            Case "va"
+                Return VAHost.command(words(1), If(words.Length > 2, words(2), ""))
+            Case "weather"
+                Return WeatherHost.command(words(1), If(words.Length > 2, words(2), ""))
         End Select
         Return "UNKNOWN HOST " & words(0)
     End Function

@@ -146,7 +146,8 @@ Public Class ProSimTests
 
     <Fact>
     Public Sub CompanyRouteIsSavedValidatedAndLoaded()
-        Dim file As String = Path.Combine(config.hp("ProSim737.Folder"), "companyroutes.xml"), kept As String = IO.File.ReadAllText(file)
+        Dim file As String = Path.Combine(config.hp("ProSim737.Folder"), "companyroutes.xml"), kept As XDocument = XDocument.Load(file)
+        kept.Root.Elements("route").Where(Function(r) r.@name = "PROSIMUTILS").Remove()
         Try
             Assert.True(prosim.saveRouteToCompanyRoutes("EGLL XAMPL LEMD"))
             Assert.Equal(1, prosim.validateRoute())
@@ -156,7 +157,7 @@ Public Class ProSimTests
             Assert.True(prosim.acceptRoute())
             waitFor(Function() FMS.leg.Route = "MID UL612 LATEK" AndAlso FMS.leg.origin = "EGLL")
         Finally
-            IO.File.WriteAllText(file, kept)
+            kept.Save(file)
         End Try
         Assert.Equal(2, prosim.validateRoute())
     End Sub

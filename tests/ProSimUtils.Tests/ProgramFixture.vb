@@ -20,7 +20,7 @@ Public Class ProgramFixture
             Dim from As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, shipped)
             If Not Directory.Exists(from) Then Continue For
             For Each f In Directory.GetFiles(from, "*", SearchOption.AllDirectories)
-                Dim target As String = Path.Combine(Folder, f.Substring(AppDomain.CurrentDomain.BaseDirectory.Length))
+                Dim target As String = Path.Combine(Folder, f.Substring(AppDomain.CurrentDomain.BaseDirectory.Length).TrimStart("/"c, "\"c))
                 Directory.CreateDirectory(Path.GetDirectoryName(target))
                 File.Copy(f, target, True)
             Next
