@@ -27,13 +27,7 @@ Module CompanyHost
             End Try
             Console.WriteLine("COMPANY: " & n & " does not resolve to 127.0.0.1: add ""127.0.0.1 acars.example www.acars.example"" to /etc/hosts")
         Next
-        web.Start()
-        Call New Thread(Sub()
-                            Do
-                                Dim c = web.GetContext()
-                                ThreadPool.QueueUserWorkItem(Sub(o) answer(c))
-                            Loop
-                        End Sub) With {.IsBackground = True}.Start()
+        serve(web, AddressOf answer)
     End Sub
 
     Private Sub answer(c As HttpListenerContext)

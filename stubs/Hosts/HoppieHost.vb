@@ -27,13 +27,7 @@ Module HoppieHost
         Next
         Dim web As New HttpListener
         web.Prefixes.Add("http://127.0.0.1:8091/")
-        web.Start()
-        Call New Thread(Sub()
-                            Do
-                                Dim c = web.GetContext()
-                                ThreadPool.QueueUserWorkItem(Sub(o) answer(c))
-                            Loop
-                        End Sub) With {.IsBackground = True}.Start()
+        serve(web, AddressOf answer)
     End Sub
 
     Private Sub answer(c As HttpListenerContext)

@@ -37,14 +37,7 @@ Module NetworkHost
         setConfig(programFolder, "VATSIM", "CID", "900001")
         Dim web As New HttpListener
         web.Prefixes.Add(Url)
-        web.Start()
-        Dim t As New Thread(Sub()
-                                Do
-                                    Dim c = web.GetContext()
-                                    ThreadPool.QueueUserWorkItem(Sub(o) answer(c))
-                                Loop
-                            End Sub) With {.IsBackground = True}
-        t.Start()
+        serve(web, AddressOf answer)
     End Sub
 
     Private Sub answer(c As HttpListenerContext)

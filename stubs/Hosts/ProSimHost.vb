@@ -48,13 +48,7 @@ Module ProSimHost
         listen()
         Dim web As New HttpListener
         web.Prefixes.Add("http://127.0.0.1:8080/")
-        web.Start()
-        run(Sub()
-                Do
-                    Dim c = web.GetContext()
-                    ThreadPool.QueueUserWorkItem(Sub(o) answer(c))
-                Loop
-            End Sub)
+        Program.serve(web, AddressOf answer)
     End Sub
 
     Private Sub run(a As ThreadStart)

@@ -55,6 +55,20 @@ Module Program
     End Function
 
     ''' <summary>
+    ''' Starts an HTTP stand-in: each request is answered on a pool thread.
+    ''' </summary>
+    Sub serve(web As HttpListener, answer As Action(Of HttpListenerContext))
+        web.Start()
+        Dim t As New Threading.Thread(Sub()
+                                          Do
+                                              Dim c = web.GetContext()
+                                              Threading.ThreadPool.QueueUserWorkItem(Sub(o) answer(c))
+                                          Loop
+                                      End Sub) With {.IsBackground = True}
+        t.Start()
+    End Sub
+
+    ''' <summary>
     ''' Sets one setting in the program's config\config.xml (created when missing; the program keeps its
     ''' defaults for the rest). Without a program folder nothing is set.
     ''' </summary>

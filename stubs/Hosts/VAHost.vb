@@ -25,13 +25,7 @@ Module VAHost
         Next
         Dim web As New HttpListener
         web.Prefixes.Add("http://127.0.0.1:8094/")
-        web.Start()
-        Call New Thread(Sub()
-                            Do
-                                Dim c = web.GetContext()
-                                ThreadPool.QueueUserWorkItem(Sub(o) answer(c))
-                            Loop
-                        End Sub) With {.IsBackground = True}.Start()
+        serve(web, AddressOf answer)
     End Sub
 
     Private Sub answer(c As HttpListenerContext)

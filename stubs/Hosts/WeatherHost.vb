@@ -24,14 +24,7 @@ Module WeatherHost
         setConfig(programFolder, "ACARS", "WeatherProgramFolder", Path.Combine(Here, "activesky"))
         Dim web As New HttpListener
         web.Prefixes.Add(Url)
-        web.Start()
-        Dim t As New Thread(Sub()
-                                Do
-                                    Dim c = web.GetContext()
-                                    ThreadPool.QueueUserWorkItem(Sub(o) answer(c))
-                                Loop
-                            End Sub) With {.IsBackground = True}
-        t.Start()
+        serve(web, AddressOf answer)
     End Sub
 
     Private Sub answer(c As HttpListenerContext)
