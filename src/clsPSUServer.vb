@@ -11,7 +11,7 @@ Public Class clsPSUServer
     Public Sub New()
         mySYS.log.addlog("Loading application server", clsLog2.Level.INFO, lz)
 
-        Dim serverPort As Integer = 9393
+        Dim serverPort As Integer = mySYS.config.hp("General.APPPort")
         Me.server = New TcpListener(Net.IPAddress.Any, serverPort)
         Me.server.Start()
 
@@ -23,8 +23,7 @@ Public Class clsPSUServer
     Private Sub listenerTHR_fn()
         While True
             Dim client As TcpClient = Me.server.AcceptTcpClient
-            Dim connectedClient As New clsConnectedClient(client)
-            AddHandler connectedClient.dataReceived, AddressOf client_dataReceived
+            Dim connectedClient As New clsConnectedClient(client, AddressOf client_dataReceived)
             Me.listClients.Add(connectedClient)
         End While
     End Sub
@@ -75,14 +74,16 @@ Public Class clsConnectedClient
     Private Const endOfData As Char = ControlChars.Cr
     Public Event dataReceived(ByVal sender As clsConnectedClient, ByVal message As String)
 
-    Public Sub New(ByVal client As TcpClient)
+    Public Sub New(ByVal client As TcpClient, ByVal received As dataReceivedEventHandler)
         Me.client = client
+        AddHandler dataReceived, received ' before the read thread starts, so a client's first line is not lost
         Me.listenerTHR = New Threading.Thread(AddressOf doWork)
         Me.listenerTHR.IsBackground = True
         Me.listenerTHR.Start()
     End Sub
 
     Public Sub [stop]()
+        Me.client.Close()
         Me.listenerTHR = Nothing
         Me.client = Nothing
     End Sub
@@ -123,6 +124,9 @@ Public Class clsConnectedClient
                     Else
                         data.Append(strReceived)
                     End If
+                Else ' the client closed its socket
+                    RaiseEvent dataReceived(Me, "DISCONNECT")
+                    Exit While
                 End If
             End While
 

@@ -41,9 +41,9 @@ Public Class clsSATCOM
         Try
             mySYS.log.addlog("Loading SATCOM directory...", clsLog2.Level.DEBUG, lz)
             Dim directoryFile As String = Application.StartupPath & "/config/satcomDirectory.xml"
+            Me.dictDirectory.Clear()
             If fileExists(directoryFile) Then
                 Dim tmpString As String = IO.File.ReadAllText(directoryFile)
-                Me.dictDirectory.Clear()
                 Dim liCalls As List(Of System.Xml.Linq.XElement) = Xml.Linq.XDocument.Parse(tmpString).Element("directory").Elements.ToList
                 For Each Element In liCalls
                     Select Case Element.Attribute("service").Value

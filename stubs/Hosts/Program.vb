@@ -50,6 +50,12 @@ Module Program
                 Return VAHost.command(words(1), If(words.Length > 2, words(2), ""))
             Case "weather"
                 Return WeatherHost.command(words(1), If(words.Length > 2, words(2), ""))
+            Case "skype" ' a caller: "skype call <name>" rings the program's Skype stand-in (stubs/SKYPE4COMLib)
+                If words(1).ToLower <> "call" Then Return "UNKNOWN COMMAND " & words(1)
+                Using c As New Sockets.TcpClient("127.0.0.1", 8095), w As New StreamWriter(c.GetStream)
+                    w.WriteLine(words(2))
+                End Using
+                Return "SKYPE CALL " & words(2)
         End Select
         Return "UNKNOWN HOST " & words(0)
     End Function

@@ -1,5 +1,9 @@
 ' Stand-in for SKYPE4COMLib, the Skype4COM COM library (the API of the Skype desktop client) used by src/clsSATCOM.vb.
-' This is a stand-in: there is no voice client here. Calls are kept in memory, and each status change raises CallStatus.
+' It plays a plain Skype client without voice: calls are kept in memory, and each status change raises CallStatus.
+' An outgoing call goes routing, then ringing (1 s later), then in progress (the partner answers 2 s later).
+' An incoming call rings for each caller's name sent as a line to 127.0.0.1:8095 (stubs/Hosts: "skype call <name>").
+Imports System.Threading
+
 Namespace SKYPE4COMLib
     Public Enum TCallType
         cltIncomingP2P = 2
@@ -38,6 +42,22 @@ Namespace SKYPE4COMLib
 
         Public ReadOnly Property Client As New Client() Implements Skype.Client
 
+        Public Sub New()
+            Dim incoming As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 8095)
+            incoming.Start()
+            Dim t As New Thread(Sub()
+                                    Do
+                                        Try
+                                            Using c = incoming.AcceptTcpClient(), r As New IO.StreamReader(c.GetStream)
+                                                newCall(TCallType.cltIncomingP2P, r.ReadLine(), TCallStatus.clsRinging)
+                                            End Using
+                                        Catch ex As Exception ' a caller gone before naming itself, or a CallStatus handler's fault
+                                        End Try
+                                    Loop
+                                End Sub) With {.IsBackground = True}
+            t.Start()
+        End Sub
+
         Public ReadOnly Property ApiWrapperVersion As String Implements Skype.ApiWrapperVersion
             Get
                 Return GetType(SkypeClass).Assembly.GetName().Version.ToString()
@@ -59,15 +79,25 @@ Namespace SKYPE4COMLib
             End Get
         End Property
 
-        ''' <summary>Starts an outgoing call with a new id; it goes to routing, then ringing.</summary>
+        ''' <summary>Starts an outgoing call with a new id; it moves on by itself unless finished before.</summary>
         Public Function PlaceCall(target As String) As [Call] Implements Skype.PlaceCall
-            Dim c As New CallClass With {.Type = TCallType.cltOutgoingP2P, .PartnerHandle = target, .PartnerDisplayName = target, .owner = Me}
+            Dim c = newCall(TCallType.cltOutgoingP2P, target, TCallStatus.clsRouting)
+            Task.Run(Sub()
+                         Thread.Sleep(1000)
+                         c.advance(TCallStatus.clsRouting, TCallStatus.clsRinging)
+                         Thread.Sleep(2000)
+                         c.advance(TCallStatus.clsRinging, TCallStatus.clsInProgress)
+                     End Sub)
+            Return c
+        End Function
+
+        Private Function newCall(type As TCallType, partner As String, s As TCallStatus) As [Call]
+            Dim c As New CallClass With {.Type = type, .PartnerHandle = partner, .PartnerDisplayName = partner, .owner = Me}
             SyncLock calls
                 c.Id = calls.Count + 1
                 calls(c.Id) = c
             End SyncLock
-            c.setStatus(TCallStatus.clsRouting)
-            c.setStatus(TCallStatus.clsRinging)
+            c.setStatus(s)
             Return c
         End Function
 
@@ -109,7 +139,12 @@ Namespace SKYPE4COMLib
         End Sub
 
         Public Sub Answer()
-            setStatus(TCallStatus.clsInProgress)
+            advance(TCallStatus.clsRinging, TCallStatus.clsInProgress)
+        End Sub
+
+        ''' <summary>Moves the call to s only while it is in status from.</summary>
+        Friend Sub advance(from As TCallStatus, s As TCallStatus)
+            If Status = from Then setStatus(s)
         End Sub
 
         Friend Sub setStatus(s As TCallStatus)
