@@ -158,7 +158,7 @@ Public Class clsAircraft
 
     Sub New()
 
-        Dim aircraftSource As String = "FS"
+        Dim aircraftSource As String = mySYS.config.hp("WB.CGSource")
 
         Try
 

@@ -205,7 +205,7 @@ Public Class clsLandPerformance
 
         ''' <summary>
         ''' A reply starting with OK is parsed. For one starting with ERROR, its second CR-separated
-        ''' line becomes the message.
+        ''' line becomes the message, or the line itself when it is the only one.
         ''' </summary>
         Public Sub New(ByVal result As String, ByVal _LInfo As clsTOPCAT.LInfo)
             Try
@@ -216,7 +216,7 @@ Public Class clsLandPerformance
                 Else
                     OK = False
                     If result.StartsWith("ERROR") Then
-                        errorMessage = result.Split(vbCr)(1)
+                        errorMessage = If(result.Split(vbCr).ElementAtOrDefault(1), result).Trim(vbLf)
                     Else
                         errorMessage = "UNKNOWN ERROR"
                     End If

@@ -69,9 +69,8 @@ Public Class clsTakeOffPerformance
                 Else
                     OK = False
                     If result.StartsWith("ERROR") Then
-                        ' Split with vbNewLine passes only its first character, vbCr, so every
-                        ' line after the first keeps a leading vbLf.
-                        errorMessage = result.Split(vbNewLine)(1)
+                        ' TOPCAT's message is its second line; the program's own errors are one line.
+                        errorMessage = If(result.Split(vbCr).ElementAtOrDefault(1), result).Trim(vbLf)
                     Else
                         errorMessage = "UNKNOWN ERROR"
                     End If

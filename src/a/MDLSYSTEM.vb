@@ -158,7 +158,6 @@ Module mySYS
             statusMessage = "FS: Loading..."
             'FS interface
             fs = New clsFS
-            Aircraft = New clsAircraft
             setModuleStatus("fs", True)
             Threading.Thread.Sleep(sleepTime)
             statusMessage = "ACARS: Loading..."
@@ -173,6 +172,7 @@ Module mySYS
             'LOAD DATA LINK MODULES
             '===========================
             loadDataLinkModules()
+            Aircraft = New clsAircraft ' after TOPCAT, a source of its weights and stations (WB.CGSource)
             prosim.connect()
             myWebServer.startServer()
             'End

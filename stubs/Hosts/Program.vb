@@ -9,6 +9,10 @@ Module Program
     Sub Main(args As String())
         If args.Length > 0 Then
             setConfig(args(0), "ProSim737", "Folder", Path.Combine(Here, "prosim"))
+            ' TOPCAT (stubs/TOPCAT) registers itself as installed (App Paths, its aircraft records); D-ATUA is chosen.
+            setConfig(args(0), "General", "TOPCATEnabled", "True")
+            setConfig(args(0), "TOPCAT", "AircraftID", "1")
+            Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(Path.Combine(Here, "../../../../TOPCAT/bin/Debug/net48/TOPCAT.exe"), "/REGISTER") With {.UseShellExecute = False}).WaitForExit()
         End If
         ProSimHost.Start()
         SimHost.Start()
