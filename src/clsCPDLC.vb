@@ -180,7 +180,7 @@ Public Class clsCPDLC
                     Result &= values("response").PadLeft(2)
                     Result &= values("content")
                     Dim strURL As String = String.Format("http://{0}:{1}/xml?query=acars&type=uplink&message=cpdlc.uplink.message&content={2}",
-                                                         mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port"), Result)
+                                                         mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port"), System.Web.HttpUtility.UrlEncode(Result))
                     mdlUtils.getHTML(strURL, True)
                     Return ""
                 Case "logoff"

@@ -28,14 +28,25 @@ Public Class clsGateMonitor
     End Class
 
     ''' <summary>
-    ''' /gatemonitor: flight, destination, STD and status, refreshed every 10 seconds.
+    ''' /gatemonitor: flight, destination, STD and status, refreshed every 10 seconds. With "status"
+    ''' (sent by /gatemonitor/control.html) it sets the status instead when GateMonitor.Mode is MANUAL.
     ''' </summary>
     Public Shared Function ProcessHTTPRequest(request As Uri) As clsWebServer.httpResponse
         Dim response As New clsWebServer.httpResponse With {.ContentType = ""}
         Try
+            Dim status As String = HttpUtility.ParseQueryString(request.Query).Get("status")
+            If status IsNot Nothing Then
+                If mySYS.config.hp("GateMonitor.Mode") <> "MANUAL" Then
+                    response.ResponseString = "GATE MONITOR NOT IN MANUAL MODE"
+                Else
+                    clsStatus.Instance.text = status.ToUpper
+                    response.ResponseString = "STATUS " & HttpUtility.HtmlEncode(clsStatus.Instance.text)
+                End If
+                Return response
+            End If
             With mySYS.ACARS.currentFlight
                 response.ResponseString = String.Format("<html><head><meta http-equiv=""refresh"" content=""10""><title>Gate monitor</title></head><body style=""font-family: sans-serif;""><h1>{0}</h1><h2>{1}</h2><p>STD {2}</p><h2>{3}</h2></body></html>",
-                    HttpUtility.HtmlEncode(.FlightNumber), HttpUtility.HtmlEncode(.Destination), HttpUtility.HtmlEncode(.STD), clsStatus.Instance.text)
+                    HttpUtility.HtmlEncode(.FlightNumber), HttpUtility.HtmlEncode(.Destination), HttpUtility.HtmlEncode(.STD), HttpUtility.HtmlEncode(clsStatus.Instance.text))
             End With
         Catch ex As Exception
             handleException(ex, moduleName, "ProcessHTTPRequest")

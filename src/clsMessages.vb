@@ -459,7 +459,7 @@ Public Class clsMessages
                         _return += "Message sent to printer" & vbNewLine
                     End If
 
-                    If _return = "" Then Return "nothing to do"
+                    If _return = "<pre>" Then Return "nothing to do"
 
                     Return _return
                 Case Else
