@@ -931,8 +931,8 @@ Public Class clsConfig2
             .AppendLine(clsHTMLHelper.linkCSS("/css/jquery-ui.css"))
 
             'JS references
-            .AppendLine(clsHTMLHelper.linkJS("/js/jquery-ui.js"))
             .AppendLine(clsHTMLHelper.linkJS("/js/jquery-1.10.2.js"))
+            .AppendLine(clsHTMLHelper.linkJS("/js/jquery-ui.js"))
             .AppendLine(clsHTMLHelper.linkJS("/js/config.js"))
 
             .AppendLine("</head>")

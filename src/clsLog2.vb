@@ -274,7 +274,10 @@ Public Class clsLog2
     ''' <remarks></remarks>
     Public Function getErrors()
         Try
-            Dim errors As String = ""
+            Dim errors As String
+            SyncLock log
+                errors = String.Join(vbNewLine, log.Select("Level IN ('ERROR', 'FATAL')", "ID").Select(Function(r) String.Join(" | ", r.ItemArray)))
+            End SyncLock
 
             Return errors
 
@@ -489,7 +492,7 @@ Public Class clsLog2
 
                 .AppendLine("<tr>")
                 For Each levelName As String In levels
-                    .AppendLine(String.Format("<td><a href=""log?command=view&format=html&level={0}"">{0}</a><td>", levelName))
+                    .AppendLine(String.Format("<td><a href=""log?command=view&format=html&level={0}"">{0}</a></td>", levelName))
                 Next
                 .AppendLine("</tr>")
                 .AppendLine("</table>")

@@ -13,6 +13,7 @@ Public Class frmMain
     Private WithEvents btnInstall As New Button With {.Text = "Install ACARS", .AutoSize = True}
     Private WithEvents btnExit As New Button With {.Text = "Exit", .AutoSize = True}
     Private settingsApplied As Boolean = False
+    Private sentStatus As String
 
     Public Sub New()
         Text = mySYS.name
@@ -33,6 +34,12 @@ Public Class frmMain
             settingsApplied = True
             If config.hp("General.SaveWindowPosition") Then Location = New Point(config.hp("General.WindowX"), config.hp("General.WindowY"))
             If config.hp("General.StartMinimized") Then WindowState = FormWindowState.Minimized
+        End If
+        ' The module digits go to ProSim whenever they or ProSim's own state change (it hears them only while connected).
+        Dim moduleStatus As String = myWebServer.getModuleStatus() & prosim.Info.status
+        If moduleStatus <> sentStatus Then
+            sentStatus = moduleStatus
+            Task.Run(AddressOf myWebServer.sendModuleStatus)
         End If
         Dim lines As New List(Of String) From {mySYS.Info.lblStatus()}
         For Each m As Object In New Object() {prosim, fs, ACARS, hoppie, IVAO, VATSIM, TOPCAT, PFPX, CPDLC, ADSC, ATIS, SATCOM}

@@ -16,7 +16,7 @@ Public Class ProgramFixture
         instance = Me
         ' The build copies the files that ship with the program beside the tests; the fixture puts them in the
         ' program folder.
-        For Each shipped In {"database", "config", "ACARS", "templates"}
+        For Each shipped In {"database", "config", "ACARS", "templates", "www"}
             Dim from As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, shipped)
             If Not Directory.Exists(from) Then Continue For
             For Each f In Directory.GetFiles(from, "*", SearchOption.AllDirectories)
