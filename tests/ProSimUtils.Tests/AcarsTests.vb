@@ -10,27 +10,6 @@ Imports System.Threading
 Public Class AcarsTests
     Implements IDisposable
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean), Optional seconds As Integer = 20)
-        Dim until As Date = Now.AddSeconds(seconds)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
-    Private Shared Function mark() As Integer
-        SyncLock ProgramFixture.hostOutput
-            Return ProgramFixture.hostOutput.Length
-        End SyncLock
-    End Function
-
-    ''' <summary>True once the stand-ins printed, after mark m, a line starting with start and holding each part.</summary>
-    Private Shared Function printed(m As Integer, start As String, ParamArray parts() As String) As Boolean
-        SyncLock ProgramFixture.hostOutput
-            Return ProgramFixture.hostOutput.ToString.Substring(m).Split({vbCrLf, vbLf}, 0).Any(Function(l) l.StartsWith(start) AndAlso parts.All(Function(p) l.Contains(p)))
-        End SyncLock
-    End Function
-
     Private Shared Sub host(ParamArray lines() As String)
         For Each l In lines
             ProgramFixture.host(l)
@@ -52,7 +31,7 @@ Public Class AcarsTests
     ''' <summary>Starts the simulator; its tail number is the Hoppie station callsign once a poll has seen it.</summary>
     Private Shared Sub startSim(ParamArray sets() As String)
         host(sets.Select(Function(v) "sim set " & v).Concat({"sim start"}).ToArray)
-        waitFor(Function() fs.Info.status = 0 AndAlso hoppie.getFrom = "EC-PSU", 40)
+        waitFor(Function() fs.Info.status = 0 AndAlso hoppie.getFrom = "EC-PSU")
     End Sub
 
     ''' <summary>Changes ProSim's datarefs and waits for the CDU's OOOI report of the event.</summary>

@@ -11,14 +11,6 @@ Public Class HoppieTests
     Implements IDisposable
     Private ReadOnly station As String
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean))
-        Dim until As Date = Now.AddSeconds(40)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
     ''' <summary>How many lines the stand-ins printed that start with start and hold part.</summary>
     Private Shared Function printed(start As String, Optional part As String = "") As Integer
         SyncLock ProgramFixture.hostOutput

@@ -11,14 +11,6 @@ Public Class NetworkTests
     Private Shared ReadOnly temp As String = Path.Combine(ProgramFixture.Folder, "temp")
     Private Shared added As Boolean
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean), Optional seconds As Integer = 10)
-        Dim until As Date = Now.AddSeconds(seconds)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
     ''' <summary>How many lines the stand-ins printed that are line.</summary>
     Private Shared Function printed(line As String) As Integer
         SyncLock ProgramFixture.hostOutput

@@ -9,26 +9,6 @@ Imports System.Threading
 <Collection("program")>
 Public Class PageTests
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean))
-        Dim until As Date = Now.AddSeconds(20)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
-    Private Shared Function printed(m As Integer, start As String, part As String) As Boolean
-        SyncLock ProgramFixture.hostOutput
-            Return ProgramFixture.hostOutput.ToString.Substring(m).Split({vbCrLf, vbLf}, 0).Any(Function(l) l.StartsWith(start) AndAlso l.Contains(part))
-        End SyncLock
-    End Function
-
-    Private Shared Function mark() As Integer
-        SyncLock ProgramFixture.hostOutput
-            Return ProgramFixture.hostOutput.Length
-        End SyncLock
-    End Function
-
     ''' <summary>
     ''' The request a tool page's form sends: its action and command, then the page's fields (checked to be the
     ''' given names, in order) with the given values, spaces as %20 like the page's script.

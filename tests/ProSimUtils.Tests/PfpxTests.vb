@@ -8,14 +8,6 @@ Imports System.Threading
 <Collection("program")>
 Public Class PfpxTests
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean))
-        Dim until As Date = Now.AddSeconds(20)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
     Private Shared Function px(query As String) As String
         Return ProgramFixture.get("/pfpx?" & query)
     End Function

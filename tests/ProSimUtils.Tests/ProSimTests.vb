@@ -9,14 +9,6 @@ Imports System.Windows.Forms
 <Collection("program")>
 Public Class ProSimTests
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean), Optional seconds As Integer = 10)
-        Dim until As Date = Now.AddSeconds(seconds)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(100)
-        End While
-        Assert.True(cond())
-    End Sub
-
     ''' <summary>True once the stand-ins printed a line starting with start and holding part.</summary>
     Private Shared Function printed(start As String, Optional part As String = "") As Boolean
         SyncLock ProgramFixture.hostOutput

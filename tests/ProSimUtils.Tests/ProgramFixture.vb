@@ -71,6 +71,31 @@ Public Class ProgramFixture
     Private Shared instance As ProgramFixture
 End Class
 
+''' <summary>Waiting for what the program and the stand-ins do, shared by the test classes.</summary>
+Public Module ProgramWaits
+    Public Sub waitFor(cond As Func(Of Boolean), Optional seconds As Integer = 40)
+        Dim until As Date = Now.AddSeconds(seconds)
+        While Not cond() AndAlso Now < until
+            Thread.Sleep(200)
+        End While
+        Assert.True(cond())
+    End Sub
+
+    ''' <summary>Where the stand-ins' output ends now.</summary>
+    Public Function mark() As Integer
+        SyncLock ProgramFixture.hostOutput
+            Return ProgramFixture.hostOutput.Length
+        End SyncLock
+    End Function
+
+    ''' <summary>True once the stand-ins printed, after mark m, a line starting with start and holding each part.</summary>
+    Public Function printed(m As Integer, start As String, ParamArray parts() As String) As Boolean
+        SyncLock ProgramFixture.hostOutput
+            Return ProgramFixture.hostOutput.ToString.Substring(m).Split({vbCrLf, vbLf}, 0).Any(Function(l) l.StartsWith(start) AndAlso parts.All(Function(p) l.Contains(p)))
+        End SyncLock
+    End Function
+End Module
+
 <CollectionDefinition("program")>
 Public Class ProgramCollection
     Implements ICollectionFixture(Of ProgramFixture)

@@ -46,12 +46,6 @@ Public Class SatcomTests
         Return found.Substring(("CDU " & id & " " & state).Length)
     End Function
 
-    Private Shared Function mark() As Integer
-        SyncLock ProgramFixture.hostOutput
-            Return ProgramFixture.hostOutput.Length
-        End SyncLock
-    End Function
-
     <Fact>
     Public Sub CommandsNeedTheSettingAndTheDirectoryListsAliases()
         enable(False)

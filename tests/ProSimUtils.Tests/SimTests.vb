@@ -9,15 +9,6 @@ Imports System.Threading
 Public Class SimTests
     Implements IDisposable
 
-    ''' <summary>Waits up to 10 s (clsFS polls every 2 s) for cond.</summary>
-    Private Shared Sub waitFor(cond As Func(Of Boolean))
-        Dim until As Date = Now.AddSeconds(10)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
     Private Shared Sub sim(ParamArray lines() As String)
         For Each l In lines
             ProgramFixture.host("sim " & l)

@@ -5,14 +5,6 @@ Imports System.Threading
 <Collection("program")>
 Public Class WeatherTests
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean))
-        Dim until As Date = Now.AddSeconds(20)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
     Private Shared Function output() As String
         SyncLock ProgramFixture.hostOutput
             Return ProgramFixture.hostOutput.ToString

@@ -17,14 +17,6 @@ Public Class WebTests
         End Using
     End Function
 
-    Private Shared Sub waitFor(cond As Func(Of Boolean))
-        Dim until As Date = Now.AddSeconds(20)
-        While Not cond() AndAlso Now < until
-            Thread.Sleep(200)
-        End While
-        Assert.True(cond())
-    End Sub
-
     <Fact>
     Public Sub ServerPagesAndWwwFilesAnswer()
         Assert.Contains("<img src=""/images/ProSimUtils1.png""", [get]("/"))
