@@ -398,7 +398,7 @@ Public Class clsConfig2
             addConfigElement("ACARS.SendFuel", VariantType.Boolean, False)
             addConfigElement("ACARS.SourceMETAR", VariantType.String, "http://weather.noaa.gov/pub/data/observations/metar/stations/{STATION}.TXT")
             addConfigElement("ACARS.SourceTAF", VariantType.String, "http://weather.noaa.gov/pub/data/forecasts/taf/stations/{STATION}.TXT")
-            addConfigElement("ACARS.SourceWeather", VariantType.String, "ONLINE")
+            addConfigElement("ACARS.SourceWeather", VariantType.String, "Online")
             addConfigElement("ACARS.WeatherProgramFolder", VariantType.String, "C:/")
             addConfigElement("ACARS.SourceAOCINIT", VariantType.String, "")
             addConfigElement("ACARS.SourceTODCLDC", VariantType.String, "")

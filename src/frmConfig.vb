@@ -34,7 +34,7 @@ Public Class frmConfig
             ElseIf Not IsNothing(item.valueList) Then
                 Dim cb As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
                 cb.Items.AddRange(item.valueList)
-                cb.SelectedItem = item.get
+                cb.SelectedIndex = Array.FindIndex(item.valueList, Function(v) String.Equals(v, CStr(item.get), StringComparison.OrdinalIgnoreCase))
                 ctrl = cb
             ElseIf item.vType = VariantType.Double Then
                 ctrl = New NumericUpDown With {.Maximum = 100000, .Minimum = -100000, .DecimalPlaces = If(item.d = Math.Floor(item.d), 0, 2), .Value = item.d}

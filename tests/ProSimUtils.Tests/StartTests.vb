@@ -21,15 +21,20 @@ Public Class StartTests
 
     <Fact>
     Public Sub ConfigWindowSaveIsReadOnNextStart()
-        ProgramFixture.onUI(Function()
-                                Dim frm As New frmConfig
-                                frm.Show()
-                                Dim page As TabPage = frm.TabControl1.TabPages("General")
-                                Dim level As ComboBox = page.Controls.OfType(Of ComboBox).First(Function(c) c.Tag = "LogLevel")
-                                level.SelectedItem = "DEBUG"
-                                frm.Controls.OfType(Of Button).First.PerformClick()
-                                Return True
-                            End Function)
+        Dim logged As Integer = log.getLog().Length, lists As String() = {"HOPPIE.Poll", "PFPX.TimeFrameBefore", "ACARS.SourceWeather"}
+        Dim shown As String() = ProgramFixture.onUI(Function()
+                                                        Dim frm As New frmConfig
+                                                        frm.Show()
+                                                        Dim box = Function(key As String) frm.TabControl1.TabPages(key.Split("."c)(0)).Controls.OfType(Of ComboBox).First(Function(c) c.Tag = key.Split("."c)(1))
+                                                        box("General.LogLevel").SelectedItem = "DEBUG"
+                                                        Dim texts As String() = lists.Select(Function(k) box(k).Text).ToArray
+                                                        frm.Controls.OfType(Of Button).First.PerformClick()
+                                                        Return texts
+                                                    End Function)
+        ' Lists of numbers and the weather source show the current setting, and Save writes it back.
+        Assert.Equal(lists.Select(Function(k) CStr(config.hp(k))), shown)
+        Dim logTail As String = CStr(log.getLog()).Substring(logged)
+        Assert.DoesNotContain(lists, Function(k) logTail.Contains("Invalid value () for element (" & k & ")"))
         Dim saved As String = File.ReadAllText(Path.Combine(ProgramFixture.Folder, "config", "config.xml"))
         Assert.Contains("<WWWPort>8085</WWWPort>", saved)
         clsLog2.minLevel = clsLog2.Level.INFO
