@@ -2139,13 +2139,14 @@ Partial Public Class clsACARS
                 _ResponderStreamReader.Close()
                 If _Response.StartsWith("OK") Then
                     log.addlog("Sent: " & _Response, clsLog2.Level.DEBUG, _module)
-                    ' On an OK reply, the message's "content" query value becomes an OOOI entry in
-                    ' the AOC buffer, addressed to OPS.
+                    ' On an OK reply, the message's "content" query value becomes an OOOI downlink in
+                    ' the AOC queue, addressed to OPS.
                     Dim _uri As Uri = New Uri(message)
                     Dim _msg As String = HttpUtility.ParseQueryString(_uri.Query).Get("content")
                     'ADD TO ACARS QUEUE
-                    mySYS.messages.send2Buffer(clsMessages.DataLinkQueues.AOC, New clsMessages.DataLinkMessage With {
+                    mySYS.messages.send2Buffer(clsMessages.bufferQueues.DOWNLINK, New clsMessages.DataLinkMessage With {
                                                .queue = clsMessages.DataLinkQueues.AOC,
+                               .direction = clsMessages.DataLinkMessage.messageDirection.DOWNLINK,
                                .source = clsMessages.DataLinkMessage.messageNetwork.DATALINK,
                                .address = "OPS",
                                .type = clsMessages.DataLinkMessage.messageType.OOOI,

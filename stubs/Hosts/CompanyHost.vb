@@ -1,7 +1,7 @@
 ' Stand-in for the company's ACARS servers that ProSimUtils reports to over HTTP:
 ' - the company-message server, clsConfig2's serverAdress (http://acars.example/acars/send_message.php?label=&tail=
 '   &flightid=&content=&mode=&block=), and the custom server, ACARS.CustomServerAddress, which Start points at
-'   http://127.0.0.1/custom/send_message.php with the same query;
+'   http://127.0.0.1/custom/send_message.php with the same query (Start also names the company PSU, ACARS.CompanyICAO);
 ' - the position server (http://www.acars.example/acars/save_pos.php?fltnr=&reg=&lat=&lon=&alt=&hdg=&gs=&ori=&dest=).
 ' It listens on 127.0.0.1:80; the two names reach it through the /etc/hosts line "127.0.0.1 acars.example www.acars.example".
 ' Each request is kept and printed as "COMPANY <host><path> key=value ..." and answered "OK <number kept>"; a request
@@ -16,6 +16,7 @@ Module CompanyHost
         {"/acars/send_message.php", {"label", "content"}}, {"/custom/send_message.php", {"label", "content"}}, {"/acars/save_pos.php", {"lat", "lon"}}}
 
     Sub Start(programFolder As String)
+        setConfig(programFolder, "ACARS", "CompanyICAO", "PSU")
         setConfig(programFolder, "ACARS", "CustomServerAddress", "http://127.0.0.1/custom/send_message.php?label={LABEL}&tail={TAILNUMBER}&flightid={FLIGHTID}&content={CONTENT}&mode={MODE}&block={BLOCK}")
         Dim web As New HttpListener
         web.Prefixes.Add("http://127.0.0.1:80/")

@@ -141,6 +141,9 @@ Public Class AcarsTests
             oooiStep("IN", "aircraft.parkingBrake True", "doors.fwd_entry True")
             waitFor(Function() printed(m, "CDU aoc.advisory.post") AndAlso printed(m, company & "QF", "content=OFFRP LEMD/LEBL EC-PSU OFF/") AndAlso
                         printed(m, company & "QC", "content=ONRP LEMD/LEBL") AndAlso printed(m, company & "QD", "content=INRP LEMD/LEBL"))
+            ' Each company message the server took is kept as a downlink to OPS in the AOC queue, and no empty uplink goes to the CDU.
+            waitFor(Function() Text.RegularExpressions.Regex.IsMatch(ProgramFixture.get("/message?command=list").Split({" - ATS:"}, 2, 0)(0), "<td>OOOI</td><td>DOWNLINK</td><td>OPS</td><td>[^<]+</td><td>INRP LEMD/LEBL"))
+            Assert.False(printed(m, "CDU  "))
             Assert.Matches("OUT: \d{4}\r\nOFF: \d{4}\r\nON: \d{4}\r\nIN: \d{4}\r\nFLIGHT TIME: 0000\r\nBLOCK TIME: 002\d", req("command=oooi"))
         Finally
             host("prosim set doors.fwd_entry False", "prosim set aircraft.parkingBrake True", "prosim set aircraft.ground True")
@@ -178,7 +181,7 @@ Public Class AcarsTests
         startSim()
         setting("ACARS.SendToCustomServer", "True")
         host("prosim set aircraft.fms.flightNumber PSU124", "prosim set aircraft.fms.origin LEBL", "prosim set aircraft.fms.destination LEMD", "prosim set aircraft.fms.route DCT")
-        Dim log As String = Path.Combine(ProgramFixture.Folder, "flights", "-PSU124LEBLLEMD.txt"), m = mark()
+        Dim log As String = Path.Combine(ProgramFixture.Folder, "flights", "PSU-PSU124LEBLLEMD.txt"), m = mark()
         File.Delete(log)
         Try
             waitFor(Function() FMS.leg.Route = "DCT")
