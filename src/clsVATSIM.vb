@@ -184,7 +184,9 @@ Public Class clsVATSIM
             Dim res = validateHTTPRequest(request, {"command", "station"}, False, True)
             If Not CBool(res("result")) Then Return res("errorMessage")
             Select Case res("command")
-                Case "atis" : Return getATIS(res("station").ToUpper).message
+                Case "atis"
+                    Dim atis As DATIS = getATIS(res("station").ToUpper)
+                    Return If(atis.result = DATIS.ATISResult.STATION_NOT_FOUND, "STATION NOT FOUND", atis.message)
                 Case "weather" : Return getMETAR(res("station").ToUpper)
                 Case Else : Return "INVALID COMMAND"
             End Select
