@@ -65,7 +65,7 @@ Public Class clsCPDLC
                 Return _callsign
             End Get
         End Property
-        Public Sub add(atcstation As String, messageID As Integer)
+        Public Sub add(atcstation As String, messageID As Integer, Optional request As Boolean = False)
             Select Case mySYS.config.hp("CPDLC.Source")
                 Case "VATSIM"
                     mySYS.log.addlog("Initializing logon process", clsLog2.Level.DEBUG, "CPDLC.ATC")
@@ -91,12 +91,13 @@ Public Class clsCPDLC
                         mySYS.log.addlog("Invalid! NOT LOGGED", clsLog2.Level.DEBUG, "CPDLC.ATC")
                         mySYS.CPDLC.Info.status = mdlUtils.STATUS.WARN
                     End If
-                ' Sources other than VATSIM and IVAO log on in two calls. The first call stores
-                ' the station and message number, and only a later call with the same station and
+                ' Sources other than VATSIM and IVAO log on in two calls. The first call, or the
+                ' pilot's request while not logged on, stores the station and message number
+                ' (replacing a pending one), and only a later call with the same station and
                 ' number sets logged. VATSIM and IVAO log on in one call, but only for a station
                 ' present in the closest-stations list.
                 Case Else
-                    If _expectedResponse = "" Then
+                    If _expectedResponse = "" Or (request And Not _logged) Then
                         mySYS.log.addlog("Initializing logon process", clsLog2.Level.DEBUG, "CPDLC.ATC")
                         _station = atcstation
                         _expectedResponse = messageID
@@ -225,7 +226,7 @@ Public Class clsCPDLC
                         End Select
                         ' The logon result is checked, and the display told, only inside
                         ' CPDLCLogon; the reply here is "0" whatever the outcome.
-                        CPDLCLogon(msg.Originator, msg.MIN)
+                        CPDLCLogon(msg.Originator, msg.MIN, True)
                     End If
                     Return "0"
                 Case "logonresponse"
@@ -449,9 +450,9 @@ Public Class clsCPDLC
             mySYS.log.addlog("Error processing CPDLC logoff. " & ex.ToString, clsLog2.Level.FATAL, _classn)
         End Try
     End Sub
-    Public Sub CPDLCLogon(ByVal station As String, ByVal messageID As Integer)
+    Public Sub CPDLCLogon(ByVal station As String, ByVal messageID As Integer, Optional ByVal request As Boolean = False)
         Try
-            _atc.add(station, messageID)
+            _atc.add(station, messageID, request)
             If _atc.isLogged Then
                 mdlUtils.getHTML(String.Format("http://{0}:{1}/xml?query=acars&type=downlink&message=cpdlc.logon.response",
                                                           mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port")), True)

@@ -73,6 +73,13 @@ Public Class HoppieTests
         Assert.Equal("", ProgramFixture.get("/cpdlc?command=logonresponse"))
         waitFor(Function() sent("/data2/2//N/REQUEST CLIMB TO @FL350@, DUE TO WEATHER") AndAlso sent("/data2/3/7/N/WILCO") AndAlso sent("/data2/4//N/LOGOFF") AndAlso
                     printed("CDU DOWNLINK cpdlc.logon.response") > 0 AndAlso printed("CDU cpdlc.uplink.message", "LECM_CTRWUDESCEND") > 0)
+        ' A logon request repeated to another station before the first answered: the station answering the last one logs on.
+        ProgramFixture.get("/cpdlc?command=logon&callsign=IBE123&atcunit=LECB_CTR")
+        ProgramFixture.get("/cpdlc?command=logon&callsign=IBE123&atcunit=LECM_CTR")
+        waitFor(Function() sent("/data2/6//Y/REQUEST LOGON"))
+        host("hoppie send LECM_CTR " & station & " cpdlc /data2/8/6/NE/LOGON ACCEPTED")
+        waitFor(Function() ProgramFixture.get("/cpdlc?command=logonresponse") = "1LECM_CTR")
+        ProgramFixture.get("/cpdlc?command=logoff")
     End Sub
 
     <Fact>
