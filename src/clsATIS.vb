@@ -214,14 +214,14 @@ Public Class clsATIS
 
     ''' <summary>
     ''' Before clearing the station, this sends one final one-shot ATIS for it. The same happens
-    ''' when autoATIS stops the monitor on an error.
+    ''' when autoATIS stops the monitor on an error, but not when a one-shot request stops it.
     ''' </summary>
-    Public Sub stopMonitor()
+    Public Sub stopMonitor(Optional ByVal finalReport As Boolean = True)
         If isRunning Then
             [stop]()
         End If
 
-        singleATIS(currentStation)
+        If finalReport Then singleATIS(currentStation)
 
         currentStation = ""
         ' Clearing the last text means the next monitor session always sends its first report.
@@ -297,9 +297,9 @@ Public Class clsATIS
         mySYS.messages.send2Buffer(clsMessages.bufferQueues.UPLINK, msg)
 
 
-        ' A one-shot request ends any running monitor.
+        ' A one-shot request ends any running monitor, without a further uplink.
         If isRunning Then
-            stopMonitor()
+            stopMonitor(False)
         End If
     End Sub
 

@@ -84,6 +84,17 @@ Public Class WeatherTests
         mySYS.ATIS.ServiceTask()
         waitFor(Function() output.Substring(n).Contains("STATION NOT FOUND"))
         Assert.False(mySYS.ATIS.isRunning)
+        ' A single report while the monitor runs ends it with that one uplink alone.
+        weather("metar LFMN LFMN 121300Z 18005KT CAVOK 20/10 Q1017")
+        ProgramFixture.get("/acars?message=5D&mode=autoupdatestart&airport=LFMN&type=arrival")
+        waitFor(Function() output.Substring(n).Contains("LFMN INFORMATION 1300Z"))
+        n = output.Length
+        ProgramFixture.get("/acars?message=5D&mode=singlereport&airport=LEMD&type=departure")
+        waitFor(Function() output.Substring(n).Contains("LEMD INFORMATION"))
+        Thread.Sleep(3000)
+        Assert.DoesNotContain("LFMN", output.Substring(n))
+        Assert.False(mySYS.ATIS.isRunning)
+        weather("metar LFMN")
     End Sub
 
     <Fact>
