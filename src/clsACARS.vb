@@ -1597,17 +1597,19 @@ Partial Public Class clsACARS
 
                 ' ACARS.FontStyle is a System.Drawing.FontStyle flag value: 0 regular, 1 bold, 2
                 ' italic, 3 bold italic, 4 underline, 8 strikeout.
-                Dim _printFont As New Drawing.Font(mySYS.config.hp("ACARS.FontName").ToString(), CSng(mySYS.config.hp("ACARS.FontSize")))
+                Using _printFont As New Drawing.Font(mySYS.config.hp("ACARS.FontName").ToString(), CSng(mySYS.config.hp("ACARS.FontSize"))),
+                      _styledFont As New Drawing.Font(_printFont, CInt(mySYS.config.hp("ACARS.FontStyle")))
 
-                'MARGINS ARE RELATIVE
-                e.PageSettings.Margins.Left = CInt(mySYS.config.hp("ACARS.printerMarginLeft"))
-                'MUST SET THE WIDTH TO CONTINUOUS
-                e.PageSettings.Margins.Right = e.PageBounds.Width
-                e.PageSettings.Margins.Top = CInt(mySYS.config.hp("ACARS.printerMarginTop"))
-                log.addlog(String.Format("MARGINS INFO L: {0} | R: {1} | T: {2} | B: {3} | W: {4}", e.PageSettings.Margins.Left, e.PageSettings.Margins.Right, e.PageSettings.Margins.Top, e.PageSettings.Margins.Bottom, e.PageBounds.Width), clsLog2.Level.DEBUG, _module)
-                'DRAW STRING
-                e.Graphics.DrawString(Me.printMessageContent, New Drawing.Font(_printFont, CInt(mySYS.config.hp("ACARS.FontStyle"))),
-                                      Drawing.Brushes.Black, e.PageSettings.Margins.Left, e.PageSettings.Margins.Top)
+                    'MARGINS ARE RELATIVE
+                    e.PageSettings.Margins.Left = CInt(mySYS.config.hp("ACARS.printerMarginLeft"))
+                    'MUST SET THE WIDTH TO CONTINUOUS
+                    e.PageSettings.Margins.Right = e.PageBounds.Width
+                    e.PageSettings.Margins.Top = CInt(mySYS.config.hp("ACARS.printerMarginTop"))
+                    log.addlog(String.Format("MARGINS INFO L: {0} | R: {1} | T: {2} | B: {3} | W: {4}", e.PageSettings.Margins.Left, e.PageSettings.Margins.Right, e.PageSettings.Margins.Top, e.PageSettings.Margins.Bottom, e.PageBounds.Width), clsLog2.Level.DEBUG, _module)
+                    'DRAW STRING
+                    e.Graphics.DrawString(Me.printMessageContent, _styledFont,
+                                          Drawing.Brushes.Black, e.PageSettings.Margins.Left, e.PageSettings.Margins.Top)
+                End Using
 
             Catch ex As Exception
                 log.addlog("printPageHandler: " & ex.ToString, clsLog2.Level.FATAL, _module)
@@ -2133,10 +2135,9 @@ Partial Public Class clsACARS
                 log.addlog(String.Format("Sending: {0}", message), clsLog2.Level.DEBUG, _module)
                 Dim _Response As String = ""
                 Dim _Request As System.Net.WebRequest = System.Net.WebRequest.Create(message)
-                Dim _Responder As System.Net.WebResponse = _Request.GetResponse()
-                Dim _ResponderStreamReader As IO.StreamReader = New IO.StreamReader(_Responder.GetResponseStream())
-                _Response = _ResponderStreamReader.ReadToEnd()
-                _ResponderStreamReader.Close()
+                Using _Responder As System.Net.WebResponse = _Request.GetResponse(), _ResponderStreamReader As IO.StreamReader = New IO.StreamReader(_Responder.GetResponseStream())
+                    _Response = _ResponderStreamReader.ReadToEnd()
+                End Using
                 If _Response.StartsWith("OK") Then
                     log.addlog("Sent: " & _Response, clsLog2.Level.DEBUG, _module)
                     ' On an OK reply, the message's "content" query value becomes an OOOI downlink in
@@ -2167,7 +2168,9 @@ Partial Public Class clsACARS
         Public Sub queueMessage(ByVal message As String)
             Try
                 'ADD THE MESSAGE TO THE QUEUE'
-                Me.messageQueue.Enqueue(message)
+                SyncLock Me.messageQueue
+                    Me.messageQueue.Enqueue(message)
+                End SyncLock
                 log.addlog(String.Format("Message <{0}> added to queue.", message), clsLog2.Level.DEBUG, _module)
             Catch ex As Exception
                 log.addlog("Unable to add message ( " & message & " ) to queue: " & ex.ToString, clsLog2.Level.FATAL, _module)
