@@ -541,12 +541,13 @@ Public Class clsHoppie
                 Select Case message.Split(New Char() {" "})(1)
                     Case "telex"
                         mySYS.log.addlog("TELEX message received: " & message, clsLog2.Level.INFO, logName)
-                        Select Case True
+                        ' The uplink method is compared as text: the ProSim uplink below is the one made.
+                        Select Case CStr(True)
                             Case "PULL"
                             Case True
                                 Dim toPacket As String = "http://" & mySYS.config.hp("ProSim737.IPAddress") & ":" & mySYS.config.hp("ProSim737.Port") _
                                     & "/xml?query=acars&type=uplink&message=HOPPIE MSG" _
-                                    & "&content=" & getOnlyMessage(message)
+                                    & "&content=" & System.Web.HttpUtility.UrlEncode(getOnlyMessage(message))
                                 mdlUtils.getHTML(toPacket, True)
                             Case "PUSH ACARS"
                             Case Else
@@ -627,7 +628,7 @@ Public Class clsHoppie
             mySYS.log.addlog("Hoppie Poll: " & hideLogon(_request), clsLog2.Level.VERB, logName)
             If response.StartsWith("ok") Then
                 ' Hoppie returns at least 'ok {}'
-                If response.Length > 4 Then
+                If response.Length > 5 Then
                     mySYS.log.addlog("New messages Found!" & vbNewLine & "Messages: " & response & vbNewLine & "Processing messages...", clsLog2.Level.VERB, logName)
 
                     If ParseNewMessages(response) Then
@@ -765,7 +766,7 @@ Public Class clsHoppie
         Dim stations() As String
         ' "ok {EGSS_CTR EGLC_APP} " gives EGSS_CTR and EGLC_APP, one per line.
         response = response.TrimEnd(" ").TrimEnd("}")
-        stations = response.Split("{")(1).Split(" ")
+        stations = response.Split("{")(1).Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
 
         If stations.Count > 0 Then
             For Each callsign As String In stations
