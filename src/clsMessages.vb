@@ -373,12 +373,11 @@ Public Class clsMessages
                 If m(0) = id Then
                     msg.rawContent = m(5)
                     MsgBox("found")
-                Else
-                    Return Nothing
+                    Return msg
                 End If
             Next
 
-            Return msg
+            Return Nothing
         End Function
 
         Public Function print(id As String) As Integer
@@ -540,7 +539,7 @@ Public Class clsMessages
                 send2DataBuffer(msg)
             End If
         Catch ex As Exception
-            mySYS.log.addlog(String.Format("Unable to data packet: ", msg), clsLog2.Level.FATAL, _classname)
+            mySYS.log.addlog(String.Format("Unable to data packet {0}: {1}", msg.data, ex.ToString), clsLog2.Level.FATAL, _classname)
         End Try
     End Sub
 
