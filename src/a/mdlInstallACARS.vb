@@ -65,7 +65,7 @@ Module mdlInstallACARS
             function_backupDone = True
 
             'Rebuild ACARS ProSimUtils profile
-            buildACARSProfile()
+            If Not buildACARSProfile() Then function_installationOK = False
 
             If function_installationOK And function_backupDone = True Then
                 Dim message_backupOK As String
@@ -217,7 +217,7 @@ Module mdlInstallACARS
     ''' Rewrites ProSimUtils.xml from scratch, then edits the subsystem attribute of the menu entry
     ''' in menu.xml.
     ''' </summary>
-    Sub buildACARSProfile()
+    Function buildACARSProfile() As Boolean
         Dim filename_ACARS_profile
         Dim filename_ACARS_menu
 
@@ -302,9 +302,8 @@ Module mdlInstallACARS
 
             Dim xml_menuElements As XmlElement
             xml_menuElements = xml_masterMenu.DocumentElement
-            ' Every direct child of the root must be an element. A comment or text node there
-            ' fails the cast and falls into the catch.
-            For Each xml_menuElement As XmlElement In xml_menuElements
+            ' Only the element children of the root are looked at; comments and text are skipped.
+            For Each xml_menuElement As XmlElement In xml_menuElements.SelectNodes("*")
                 If xml_menuElement.HasAttribute("id") = True Then
                     If (xml_menuElement.GetAttribute("id") = "menu") Then
                         ' DLNK when CPDLC is enabled, otherwise ACARS.
@@ -314,12 +313,14 @@ Module mdlInstallACARS
             Next
             ' Save the menu XML document.
             xml_masterMenu.Save(filename_ACARS_menu)
+            Return True
         Catch ex As Exception
-            ' The error is reported here and not returned, so InstallACARSFiles still shows its
+            ' The error is reported here and returned, so InstallACARSFiles does not show its
             ' completion message.
             mySYS.log.addlog("buildACARSProfile: " & ex.ToString, clsLog2.Level.ERROR, installModule)
             MsgBox("Unable to build ProSimUtils ACARS profile file", MsgBoxStyle.Critical)
+            Return False
         End Try
-    End Sub
+    End Function
 End Module
 End Namespace
