@@ -15,7 +15,7 @@ Public Class clsSATCOM
             If CBool(mySYS.config.hp("ACARS.SATCOMEnabled")) Then
                 mySYS.log.addlog("Loading SATCOM module...", clsLog2.Level.INFO, lz)
                 Me.dictDirectory = New Dictionary(Of String, DirectoryEntry)
-                Me.loadDirectory()
+                Dim directoryLoaded As Boolean = Me.loadDirectory()
                 Me.skypeClient = New SkypeClass
                 If Not Me.skypeClient.Client.IsRunning Then
                     mySYS.log.addlog("Skype not running... starting skype client", clsLog2.Level.DEBUG, lz)
@@ -25,7 +25,7 @@ Public Class clsSATCOM
 
                 mySYS.log.addlog(String.Format("SKYPE API Version: {0}", Me.skypeClient.ApiWrapperVersion), clsLog2.Level.DEBUG, lz)
 
-                Me.Info.status = STATUS.OK
+                If directoryLoaded Then Me.Info.status = STATUS.OK
                 Me.Info.callStatus = "IDLE"
             Else
                 Me.Finalize()
@@ -177,7 +177,7 @@ Public Class clsSATCOM
         Try
             Dim command As String = HttpUtility.ParseQueryString(request.Query).Get("command")
 
-            Select Case command.ToLower
+            Select Case LCase(command)
                 Case "directory"
                     Return Me.getDirectory()
                 Case "call"
