@@ -338,7 +338,8 @@ Public Class clsADSC
                 Dim adsc As String = ""
                 mySYS.log.addlog("Creating ADSC message", clsLog2.Level.DEBUG, myID)
                 ' DDHHMM in UTC, with each part two digits: day 5 at 09:07 gives "050907".
-                Dim zTime As String = Now.ToUniversalTime.Day.ToString("#00") & Now.ToUniversalTime.Hour.ToString("#00") & Now.ToUniversalTime.Minute.ToString("#00")
+                Dim utcNow As Date = Now.ToUniversalTime
+                Dim zTime As String = utcNow.Day.ToString("#00") & utcNow.Hour.ToString("#00") & utcNow.Minute.ToString("#00")
 
                 adsc &= "REPORT "
                 ' Identification is compared case-insensitively, and any value other than FLIGHTID
@@ -379,6 +380,8 @@ Public Class clsADSC
     End Sub
     Public Sub dispose()
 
+        If serviceTimer IsNot Nothing Then serviceTimer.Dispose()
+        Timer1.Dispose()
         MyBase.Finalize()
 
     End Sub
