@@ -92,7 +92,7 @@ Public Class clsLog
 	Public Function ShowErrors()
 		Dim out As String = ""
 		' Splitting on CR leaves the LF at the start of every later line.
-		For Each l In strLog.Split(vbCr)
+		For Each l In If(strLog, "").Split(vbCr)
 			If l.Contains("| FATAL |") Or l.Contains("| ERROR |") Then
 				out &= l & vbNewLine
 			End If
@@ -147,8 +147,8 @@ Public Class clsLog
 		' Cancel or closing the box leaves all files in place.
 		If ans <> MsgBoxResult.Ok Then Exit Sub
 
-		If purgeLogFiles() Then DeleteLogOK = True
-		If purgeDebugFiles() Then DeleteDebugOK = True
+		If deleteLog AndAlso purgeLogFiles() Then DeleteLogOK = True
+		If deleteDebug AndAlso purgeDebugFiles() Then DeleteDebugOK = True
 
 		If DeleteLogOK And DeleteDebugOK Then
 			MsgBox("Files purged", MsgBoxStyle.Information)

@@ -64,6 +64,39 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub OldLogShowsNoErrorsWhenEmptyAndPurgesOnlyWhatIsAsked()
+        Dim old As New clsLog
+        Assert.Equal("", old.ShowErrors())
+        Dim logFile As String = Path.Combine(ProgramFixture.Folder, "log", "old.log.txt"), errorFile As String = Path.Combine(ProgramFixture.Folder, "error", "old.debug.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(errorFile))
+        File.WriteAllText(logFile, "log")
+        File.WriteAllText(errorFile, "debug")
+        Try
+            ' Log files only; OK on the confirmation and on the result.
+            ProgramFixture.onUI(Function()
+                                    Dim ok As New Timer With {.Interval = 300}
+                                    AddHandler ok.Tick, Sub()
+                                                            For Each f As Form In Application.OpenForms
+                                                                Dim b = f.Controls.OfType(Of Button).FirstOrDefault(Function(c) c.Text.Replace("&", "") = "OK")
+                                                                If f IsNot myFrmMain AndAlso b IsNot Nothing Then
+                                                                    b.PerformClick()
+                                                                    Exit For
+                                                                End If
+                                                            Next
+                                                        End Sub
+                                    ok.Start()
+                                    old.DeleteLogFiles(True, False)
+                                    ok.Stop()
+                                    Return True
+                                End Function)
+            Assert.False(File.Exists(logFile))
+            Assert.True(File.Exists(errorFile))
+        Finally
+            File.Delete(errorFile)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UiExceptionShowsDialogAndRetryKeepsRunning()
         Dim dialogTitle As String = Nothing
         ProgramFixture.onUI(Function()
