@@ -73,7 +73,7 @@ Public Class clsTemplate
 
             ' The first line by itself has to parse as a well-formed XML element. Otherwise the
             ' catch below returns "TEMPLATE ERROR".
-            templateCheckElement = strTemplate.Split(vbCr)(0).Trim()
+            templateCheckElement = strTemplate.Split(vbCrLf.ToCharArray)(0).Trim()
             Dim rootElement As XElement = XElement.Parse(templateCheckElement)
 
             If rootElement.Name.LocalName.ToLower = "template" Then
@@ -382,8 +382,10 @@ err_:
                 Dim mathOp As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(opTemplate, REGEX_ARITHMETIC_OPS)
                 Dim vars As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(opTemplate, REGEX_VAR_FUNC)
 
-                For Each tplVar As Text.RegularExpressions.Match In vars
-                    opTemplate = Text.RegularExpressions.Regex.Replace(opTemplate, tplVar.Value, replaceVariables(tplVar.Value))
+                ' Each name is replaced at its own place, from the last back, so a name inside a longer
+                ' name and numeric constants (as in "a/1000") stay whole.
+                For Each tplVar As Text.RegularExpressions.Match In vars.Cast(Of Text.RegularExpressions.Match).Reverse
+                    If Not IsNumeric(tplVar.Value) Then opTemplate = opTemplate.Remove(tplVar.Index, tplVar.Length).Insert(tplVar.Index, CStr(replaceVariables(tplVar.Value)))
                 Next
 
                 If mathOp.Success Then

@@ -89,6 +89,17 @@ Public Class PfpxTests
                                         "FUEL   8460 KG", "TOW  150927 LB", "TOW      68 T", "FUEL POLICY STD", "FL370 N450", "ALTN   1900 LEBL"}
                              Assert.Contains(l, printed(m))
                          Next
+                         ' A template saved with LF line ends, dividing by a number written in it.
+                         Dim lf As String = Path.Combine(ProgramFixture.Folder, "templates", "test.lf.txt")
+                         File.WriteAllText(lf, "<template format=""txt"" width=""24""/>" & vbLf & "TOW IN T <output value=""round(PFPX.FLIGHT.TOW/1000)""/>" & vbLf)
+                         Try
+                             m = printed.Length
+                             px("command=template&flightid=PSU123&template=test.lf.txt&name=ls")
+                             waitFor(Function() printed(m).Contains("CDU message.uplink.loadsheet"))
+                             Assert.Contains("TOW IN T 68", printed(m))
+                         Finally
+                             File.Delete(lf)
+                         End Try
                      End Sub)
     End Sub
 
