@@ -197,7 +197,7 @@ Public Class clsDatabase
             'select * from airlines where name='TAM'
 
 
-            Dim p As String = "(select) ([a-zA-Z,*]*) from ([a-zA-Z]*)( where ([a-zA-Z=%\s\']*))?"
+            Dim p As String = "(select) ([a-zA-Z,*]*) from ([a-zA-Z]*)( where (.*))?"
             Dim tData() As DataRow = Nothing
             Dim strTable, strColumn, strFilter As String
             strTable = Nothing
@@ -369,7 +369,7 @@ Public Class clsDatabase
                 Dim newRow As DataRow = _table.NewRow
                 For Each fld As String In sFields
                     'split by = sign
-                    newRow.Item(fld.Split("=")(0)) = fld.Split("=")(1)
+                    newRow.Item(fld.Split("=")(0).Trim) = fld.Split("=")(1).Trim.Trim("'"c)
                 Next
                 _table.Rows.Add(newRow)
                 result.RESULT = QUERYRESULT._RESULT.OK

@@ -119,6 +119,17 @@ Public Class WebTests
         Dim html As String = [get]("/database?command=query&table=airports&filter=AirportICAO%3D'LEMD'&format=HTML")
         Assert.Contains("<td>LEMD</td>", html)
         Assert.DoesNotContain("EGLL", html)
+        ' The program's own statements: a where clause with a digit, and a row inserted as its example writes it.
+        Assert.Equal("LEBL", mySYS.DATABASE.query("select * from airports where AirportID='2'").Single()("AirportICAO"))
+        Dim airlines = mySYS.DATABASE.tables("airlines").table
+        Try
+            Assert.Equal(clsDatabase.clsTable.QUERYRESULT._RESULT.OK, mySYS.DATABASE.tables("airlines").insert("code=TST,name='Test Airline', icao=TST, iata=TT").RESULT)
+            Assert.Equal("Test Airline", mySYS.DATABASE.query("select * from airlines where icao='TST'").Single()("name"))
+        Finally
+            For Each r In airlines.Select("code='TST'")
+                r.Delete()
+            Next
+        End Try
     End Sub
 
     <Theory>
