@@ -182,10 +182,10 @@ Public Class clsLog2
             'Log object is thread protected.
             SyncLock log
                 log.Rows.Add(lCounter, mySYS.getTimeStamp(), Thread.CurrentThread.ManagedThreadId, lvl, [module], msg)
+                lCounter += 1
             End SyncLock
 
             'pass the very first line only to the feed
-            lCounter += 1
             ' Splits on CR and LF separately, so "a" & vbCrLf & "b" gives "a" first. Only that
             ' first line goes to the feed, while the table keeps the whole message.
             Dim sp() As String = msg.Split(Environment.NewLine.ToCharArray)
@@ -364,7 +364,7 @@ Public Class clsLog2
             If Directory.Exists(lDir) Then
                 ' VERB messages only appear when minLevel is DEBUG or VERB.
                 addlog("Log directory found. Deleting files...", Level.VERB, lTag)
-                deleteFromDir(lDir)
+                If Not deleteFromDir(lDir) Then Return False
                 Return True
             Else
                 addlog("Log directory not found. Nothing to do.", Level.VERB, lTag)
@@ -421,7 +421,10 @@ Public Class clsLog2
 
             Select Case lCommand.ToLower
                 Case "feed"
-                    Dim logEntries() As String = feedQueue.ToArray()
+                    Dim logEntries() As String
+                    SyncLock (feedQueue)
+                        logEntries = feedQueue.ToArray()
+                    End SyncLock
                     ' Reversed so the newest feed line comes first.
                     Array.Reverse(logEntries)
                     response.ResponseString = clsHTMLHelper.fromArray(logEntries, "log-feed", "log-feed-entry").ToString
@@ -442,7 +445,10 @@ Public Class clsLog2
                         Select Case params("format").ToLower
                             Case "html"
                                 'check for filters
-                                Dim rows() As DataRow = mySYS.log.log.Select(String.Format("Module LIKE '%{0}%' AND Level LIKE '%{1}%'", params("MODULE").Replace("'", "''"), params("LEVEL").Replace("'", "''")))
+                                Dim rows() As DataRow
+                                SyncLock mySYS.log.log
+                                    rows = mySYS.log.log.Select(String.Format("Module LIKE '%{0}%' AND Level LIKE '%{1}%'", params("MODULE").Replace("'", "''"), params("LEVEL").Replace("'", "''")))
+                                End SyncLock
                                 If rows.Any Then
                                     response.ResponseString = getTableHTML(New DataView(rows.CopyToDataTable, "", "ID", DataViewRowState.Unchanged))
                                 Else
