@@ -191,7 +191,7 @@ Public Class clsConfig2
                     'Create template file:
                     If checkTemplateFile(t) Then
                         'Update message:
-                        loadTemplateFile(t)
+                        If Not loadTemplateFile(t) Then Return False
                     End If
                     Return True
                 Catch ex As Exception
