@@ -1097,7 +1097,7 @@ Public Class clsTOPCAT
 
 
         Try
-            retValue = "AIRCRAFTLIST"
+            retValue = "/AIRCRAFTLIST"
 
             Dim TOPCATdata As String = connect(retValue)
             Dim TOPCATLines() As String

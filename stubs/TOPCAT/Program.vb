@@ -3,7 +3,7 @@
 ' standard output as CRLF lines: "OK", two header lines, the data lines and a closing line break; or "ERROR" and the
 ' message on the second line. Weights are kg and distances ft on the command line (WU and DU are only echoed).
 ' Its data (aircraft, their option lists and factors, runways) is topcat.txt, beside it with configurations\*.txt.
-'   AIRCRAFTLIST                         the aircraft (13 fields)
+'   /AIRCRAFTLIST                        the aircraft (13 fields)
 '   /TAKEOFFDATA|/LANDINGDATA AIRCRAFT=  the option lists ("FLAPS:<tab>1<tab>5 ...")
 '   /RUNWAYLIST AIRPORT=                 idx, runway, intersection, LDA, TORA, ASDA, TODA, heading
 '   /TAKEOFF ... and /LANDING ...        the performance (see answer)
@@ -23,7 +23,8 @@ Module Program
         Next
         Dim reply As String()
         Try
-            reply = answer(If(args.Length > 0, args(0).TrimStart("/"c).ToUpper, ""))
+            If args.Length = 0 OrElse Not args(0).StartsWith("/") Then Throw New Exception("UNKNOWN COMMAND " & If(args.Length > 0, args(0), ""))
+            reply = answer(args(0).Substring(1).ToUpper)
         Catch ex As Exception
             reply = {"ERROR", ex.Message}
         End Try
