@@ -1209,6 +1209,8 @@ Optional delay As Boolean = False) As String
             psi.UseShellExecute = False
             myProcess = System.Diagnostics.Process.Start(psi)
             output = myProcess.StandardOutput
+            ' Read while TOPCAT writes, so a reply longer than the pipe holds does not stop it.
+            Dim reading As Threading.Tasks.Task(Of String) = output.ReadToEndAsync
             myProcess.WaitForExit(30000)
 
             ' The extra wait of VHFDelay seconds applies only when the caller asks for it and
@@ -1217,10 +1219,10 @@ Optional delay As Boolean = False) As String
                 System.Threading.Thread.Sleep(mdlUtils.VHFDelay * 1000)
             End If
 
-            ' Output is read only after the process has exited. A process still running at the
+            ' Output is returned only after the process has exited. A process still running at the
             ' timeout returns the timeout error.
             If myProcess.HasExited Then
-                Dim value As String = output.ReadToEnd
+                Dim value As String = reading.Result
 
                 If value.StartsWith("OK") Then
                     log.addlog("OK - OUTPUT VALID", clsLog2.Level.DEBUG, moduleName)

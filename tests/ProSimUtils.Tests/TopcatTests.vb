@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Threading
 Imports Microsoft.Win32
 
@@ -51,6 +52,14 @@ Public Class TopcatTests
         Assert.Equal("ERR", tc("RUNWAYLIST&AIRPORT=XXXX"))
         Assert.Equal("14L32R   ", tc("RUNWAYLIST&AIRPORT=le-md"))
         Assert.Equal("14L   14L/J1      ", tc("INTERSECTIONLIST&RUNWAY=14L"))
+        ' A list longer than the output pipe holds (64 KB here, 4 KB on Windows): 3000 intersections of runway 09.
+        Dim data As String = Path.Combine(Path.GetDirectoryName(Registry.LocalMachine.OpenSubKey(AppPath).GetValue("")), "topcat.txt"), kept As String = File.ReadAllText(data)
+        Try
+            File.AppendAllLines(data, Enumerable.Range(1, 3000).Select(Function(i) "RWY" & vbTab & "ZZZZ" & vbTab & "09" & vbTab & "A" & i & vbTab & "9000" & vbTab & "9000" & vbTab & "9000" & vbTab & "9000" & vbTab & "90"))
+            Assert.Equal("09    ", tc("RUNWAYLIST&AIRPORT=ZZZZ"))
+        Finally
+            File.WriteAllText(data, kept)
+        End Try
     End Sub
 
     <Fact>
