@@ -291,8 +291,8 @@ Public Class clsLandPerformance
                             mySYS.log.addlog("XW: " & XW, clsLog2.Level.DEBUG, conMod)
                             Me.HW = Math.Round(myMath.headWind(rwheading, If(LInfo.winddir = "VRB", 0, LInfo.winddir), LInfo.windspeed))
                             mySYS.log.addlog("HW: " & HW, clsLog2.Level.DEBUG, conMod)
-                            ' Only the first matching runway row is used. Without a match,
-                            ' distAvailable, XW and HW stay 0.
+                            ' Only the first matching runway row is used. Without a match, the
+                            ' closing line break has too few fields and the result is an error.
                             Exit For
                         End If
                     Next
@@ -300,6 +300,8 @@ Public Class clsLandPerformance
                 mySYS.log.addlog("Results parsed ", clsLog2.Level.DEBUG, conMod)
             Catch ex As Exception
                 HandleException(ex, conMod, "LandResult:parseResult")
+                OK = False
+                errorMessage = "UNKNOWN ERROR: " & ex.Message
             End Try
         End Sub
 

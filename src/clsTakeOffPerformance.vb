@@ -83,8 +83,8 @@ Public Class clsTakeOffPerformance
             End Try
         End Sub
         Private Sub parseResult(ByVal data As String, _toInfo As clsTOPCAT.TOInfo)
-            ' A failure part way through leaves the later fields at their defaults while OK stays
-            ' True.
+            ' A failure part way through makes the result an error, so the fields it left at their
+            ' defaults are not shown.
             Try
                 Dim result() As String
                 Dim runwayList() As String
@@ -125,8 +125,7 @@ Public Class clsTakeOffPerformance
                 mySYS.log.addlog("N1: " & n1, clsLog2.Level.DEBUG, mySource)
                 'V Speeds
                 speeds = perfResult.Split(vbTab)
-                ' Implicit string-to-Integer conversion; a non-numeric field throws, and the wind
-                ' components are then left at zero.
+                ' Implicit string-to-Integer conversion; a non-numeric field throws.
                 V1a = speeds(4)
                 V1b = speeds(5)
                 mySYS.log.addlog("V1: " & V1a & "-" & V1b, clsLog2.Level.DEBUG, mySource)
@@ -158,6 +157,8 @@ Public Class clsTakeOffPerformance
                 mySYS.log.addlog("Parse completed!", clsLog2.Level.DEBUG, mySource)
             Catch Ex As Exception
                 Call handleException(Ex, mySource, "TOresult:parseResult")
+                OK = False
+                errorMessage = "UNKNOWN ERROR: " & Ex.Message
             End Try
         End Sub
     End Structure
