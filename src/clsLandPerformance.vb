@@ -54,19 +54,16 @@ Public Class clsLandPerformance
             tplData = tplData.Replace("{PRESSURE}", myLInfo.pressure)
 
             ' A negative crosswind is printed as its magnitude marked left, and zero or positive
-            ' is marked right. The stored XW is overwritten with the magnitude.
+            ' is marked right.
             If LResult.XW < 0 Then
-                LResult.XW = LResult.XW * -1
-                tplData = tplData.Replace("{XW}", LResult.XW & "KT XW(L)")
+                tplData = tplData.Replace("{XW}", (LResult.XW * -1) & "KT XW(L)")
             Else
                 tplData = tplData.Replace("{XW}", LResult.XW & "KT XW(R)")
             End If
 
-            ' A negative headwind component is a tailwind. For example, -7 prints "7KT TW", and HW
-            ' is left as 7.
+            ' A negative headwind component is a tailwind. For example, -7 prints "7KT TW".
             If LResult.HW < 0 Then
-                LResult.HW = LResult.HW * -1
-                tplData = tplData.Replace("{HW}", LResult.HW & "KT TW")
+                tplData = tplData.Replace("{HW}", (LResult.HW * -1) & "KT TW")
             Else
                 tplData = tplData.Replace("{HW}", LResult.HW & "KT HW")
             End If
@@ -87,14 +84,14 @@ Public Class clsLandPerformance
             tplData = tplData.Replace("{VAPP}", LResult.VAPP)
             tplData = tplData.Replace("{LIMITLW}", LResult.limitLW)
 
-            ' shortbegin is converted to metres and written back before {RWYAVL} subtracts it, so
-            ' this step must stay above that line.
-            myLInfo.shortbegin = Math.Round(myMeters.toMeters(mdlUtils.convert2local(myLInfo.shortbegin)))
+            ' shortbegin is converted to metres before {RWYAVL} subtracts it, so this step must
+            ' stay above that line. The entered feet are kept for the next report or calculation.
+            Dim shortBegin As Integer = Math.Round(myMeters.toMeters(mdlUtils.convert2local(myLInfo.shortbegin)))
 
-            If CDbl(myLInfo.shortbegin) > 0 Then
+            If CDbl(shortBegin) > 0 Then
                 Dim shrtTXT As String = ""
                 shrtTXT &= "TEMPO RWY SHORTENING" & vbCrLf
-                shrtTXT &= myLInfo.shortbegin & " M" & vbCrLf
+                shrtTXT &= shortBegin & " M" & vbCrLf
                 shrtTXT &= "************************"
                 tplData = tplData.Replace("{RWYSHORT}", shrtTXT)
             Else
@@ -105,7 +102,7 @@ Public Class clsLandPerformance
 
             ' The available length is the landing distance minus the shortening. For example, 2800
             ' m minus 400 m gives 2600.
-            tplData = tplData.Replace("{RWYAVL}", LResult.distAvailable - CInt(myLInfo.shortbegin))
+            tplData = tplData.Replace("{RWYAVL}", LResult.distAvailable - CInt(shortBegin))
             tplData = tplData.Replace("{RWYREQ}", LResult.distREQ)
             tplData = tplData.Replace("{RWYACT}", LResult.distACT)
             tplData = tplData.Replace("{MARGIN}", LResult.distMargin)

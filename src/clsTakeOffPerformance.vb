@@ -220,17 +220,18 @@ Public Class clsTakeOffPerformance
 
 
             'shorten runway
-            toInfo.shortbegin = Math.Round(ft2m(convert2local(toInfo.shortbegin)))
-            toInfo.shortend = Math.Round(ft2m(convert2local(toInfo.shortend)))
-            If toInfo.shortbegin > 0 Or toInfo.shortend > 0 Then
+            ' In metres for the report only; toInfo keeps the entered feet.
+            Dim shortBegin As Integer = Math.Round(ft2m(convert2local(toInfo.shortbegin)))
+            Dim shortEnd As Integer = Math.Round(ft2m(convert2local(toInfo.shortend)))
+            If shortBegin > 0 Or shortEnd > 0 Then
                 Dim shortStr As String = ""
                 shortStr &= "************************" & vbNewLine
                 shortStr &= "TEMPO RWY SHORTENING" & vbNewLine
-                If toInfo.shortbegin > 0 Then
-                    shortStr &= (toInfo.shortbegin & " M FROM RWY HEAD" & vbNewLine)
+                If shortBegin > 0 Then
+                    shortStr &= (shortBegin & " M FROM RWY HEAD" & vbNewLine)
                 End If
-                If toInfo.shortend > 0 Then
-                    shortStr &= (toInfo.shortend & " M FROM RWY END" & vbNewLine)
+                If shortEnd > 0 Then
+                    shortStr &= (shortEnd & " M FROM RWY END" & vbNewLine)
                 End If
                 shortStr &= ("************************")
 

@@ -73,6 +73,23 @@ Public Class TopcatTests
         For Each s In {"8KT HW", "TEMPO RWY SHORTENING", "305 M", "LIMIT 66360 KG", "VREF 135 VAPP 140", "AB2 RWY 3795 M", "REQ 1706 ACT 1484", "MARGIN 2089 M"}
             Assert.Contains(s, l)
         Next
+        ' A report read more than once (shown, then printed) reads the same after its time line: a left cross wind, a tail
+        ' wind and the shortening as first shown.
+        Dim t2 As New clsTakeOffPerformance(New clsTOPCAT.TOInfo With {.airport = "LEMD", .runway = "14L/J1", .flaps = "5", .TOW = "70000", .thrust = "TO", .shortbegin = "1000", .shortend = "500", .winddir = "200", .windspeed = "8", .temperature = "15", .pressure = "1013", .antiice = "OFF", .aircond = "ON", .runwaycond = "DRY"})
+        t2.calculate()
+        t2.process()
+        Dim l2 As New clsLandPerformance(New clsTOPCAT.LInfo With {.airport = "LEMD", .runway = "32R", .flaps = "30", .LW = "60000", .landingmode = "MANUAL", .brakingmode = "AB2", .shortbegin = "1000", .winddir = "200", .windspeed = "8", .temperature = "15", .pressure = "1013", .antiice = "OFF", .aircond = "ON", .runwaycond = "DRY"})
+        l2.calculate()
+        l2.process()
+        Dim fromRunway = Function(r As String) r.Substring(r.IndexOf("LEMD RWY"))
+        Dim shown = {t2.TplResult, l2.TplResult}.Select(fromRunway).ToArray
+        For Each s In {"305 M FROM RWY HEAD", "152 M FROM RWY END"}
+            Assert.Contains(s, shown(0))
+        Next
+        For Each s In {"4KT TW", "7KT XW(L)", "305 M", "AB2 RWY 3795 M"}
+            Assert.Contains(s, shown(1))
+        Next
+        Assert.Equal(shown, {t2.TplResult, l2.TplResult}.Select(fromRunway))
     End Sub
 
     <Fact>
