@@ -42,9 +42,9 @@ Module mdlUnitsConverter
     Function X1000(ByVal value As String) As Integer
         Try
             If value.Contains(".") = True Then
-                ' The part after the dot is read as a whole number times 100: "12.5" → 12000 + 500
-                ' = 12500. Only the first two dot-separated parts are read.
-                Return (CDbl((value.Split("."c)(0))) * 1000) + (CDbl(value.Split("."c)(1)) * 100)
+                ' The dot is the decimal point whatever the culture: "12.25" → 12250, "-12.5" →
+                ' -12500. Only the first two dot-separated parts are read.
+                Return Val(value) * 1000
             Else
                 Return CDbl(value) * 1000
             End If
