@@ -584,13 +584,11 @@ Public Class clsTOPCAT
                         val = value.Split(";")
                     End If
                 Next
-
+                myKey.Close()
 
                 ' Field 7 of the record is the fuel capacity in kg, and field 13 is the aircraft
                 ' file name.
                 myAircraft.fuelCapacity.kg = val(7)
-
-                myKey.Close()
 
                 loadAircraftFile(val(13))
             End If
@@ -1220,9 +1218,10 @@ Optional delay As Boolean = False) As String
             End If
 
             ' Output is returned only after the process has exited. A process still running at the
-            ' timeout returns the timeout error.
+            ' timeout is ended and returns the timeout error.
             If myProcess.HasExited Then
                 Dim value As String = reading.Result
+                myProcess.Dispose()
 
                 If value.StartsWith("OK") Then
                     log.addlog("OK - OUTPUT VALID", clsLog2.Level.DEBUG, moduleName)
@@ -1233,6 +1232,8 @@ Optional delay As Boolean = False) As String
 
                 Return value
             Else
+                myProcess.Kill()
+                myProcess.Dispose()
                 errorValue = "ERROR: TIMEOUT EXCEEDED"
                 log.addlog(errorValue, clsLog2.Level.ERROR, moduleName)
                 Return errorValue

@@ -37,7 +37,7 @@ Public Class clsTOPCATDatabase
         Public Sub New(ByVal section As Object)
             Try
                 For Each line As String In section.split(vbLf)
-                    Select Case line.split("=")(0)
+                    Select Case If(line.Contains("="), line.Split("=")(0), "")
                         Case "Name"
                             ' Only the text between the first and a second "=" is kept, and only
                             ' tabs and line breaks are trimmed, not spaces.
