@@ -584,13 +584,11 @@ Public Class clsTOPCAT
                         val = value.Split(";")
                     End If
                 Next
-
+                myKey.Close()
 
                 ' Field 7 of the record is the fuel capacity in kg, and field 13 is the aircraft
                 ' file name.
                 myAircraft.fuelCapacity.kg = val(7)
-
-                myKey.Close()
 
                 loadAircraftFile(val(13))
             End If
@@ -1097,7 +1095,7 @@ Public Class clsTOPCAT
 
 
         Try
-            retValue = "AIRCRAFTLIST"
+            retValue = "/AIRCRAFTLIST"
 
             Dim TOPCATdata As String = connect(retValue)
             Dim TOPCATLines() As String
@@ -1209,6 +1207,8 @@ Optional delay As Boolean = False) As String
             psi.UseShellExecute = False
             myProcess = System.Diagnostics.Process.Start(psi)
             output = myProcess.StandardOutput
+            ' Read while TOPCAT writes, so a reply longer than the pipe holds does not stop it.
+            Dim reading As Threading.Tasks.Task(Of String) = output.ReadToEndAsync
             myProcess.WaitForExit(30000)
 
             ' The extra wait of VHFDelay seconds applies only when the caller asks for it and
@@ -1217,10 +1217,11 @@ Optional delay As Boolean = False) As String
                 System.Threading.Thread.Sleep(mdlUtils.VHFDelay * 1000)
             End If
 
-            ' Output is read only after the process has exited. A process still running at the
-            ' timeout returns the timeout error.
+            ' Output is returned only after the process has exited. A process still running at the
+            ' timeout is ended and returns the timeout error.
             If myProcess.HasExited Then
-                Dim value As String = output.ReadToEnd
+                Dim value As String = reading.Result
+                myProcess.Dispose()
 
                 If value.StartsWith("OK") Then
                     log.addlog("OK - OUTPUT VALID", clsLog2.Level.DEBUG, moduleName)
@@ -1231,6 +1232,8 @@ Optional delay As Boolean = False) As String
 
                 Return value
             Else
+                myProcess.Kill()
+                myProcess.Dispose()
                 errorValue = "ERROR: TIMEOUT EXCEEDED"
                 log.addlog(errorValue, clsLog2.Level.ERROR, moduleName)
                 Return errorValue

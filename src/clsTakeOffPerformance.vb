@@ -83,8 +83,8 @@ Public Class clsTakeOffPerformance
             End Try
         End Sub
         Private Sub parseResult(ByVal data As String, _toInfo As clsTOPCAT.TOInfo)
-            ' A failure part way through leaves the later fields at their defaults while OK stays
-            ' True.
+            ' A failure part way through makes the result an error, so the fields it left at their
+            ' defaults are not shown.
             Try
                 Dim result() As String
                 Dim runwayList() As String
@@ -125,8 +125,7 @@ Public Class clsTakeOffPerformance
                 mySYS.log.addlog("N1: " & n1, clsLog2.Level.DEBUG, mySource)
                 'V Speeds
                 speeds = perfResult.Split(vbTab)
-                ' Implicit string-to-Integer conversion; a non-numeric field throws, and the wind
-                ' components are then left at zero.
+                ' Implicit string-to-Integer conversion; a non-numeric field throws.
                 V1a = speeds(4)
                 V1b = speeds(5)
                 mySYS.log.addlog("V1: " & V1a & "-" & V1b, clsLog2.Level.DEBUG, mySource)
@@ -158,6 +157,8 @@ Public Class clsTakeOffPerformance
                 mySYS.log.addlog("Parse completed!", clsLog2.Level.DEBUG, mySource)
             Catch Ex As Exception
                 Call handleException(Ex, mySource, "TOresult:parseResult")
+                OK = False
+                errorMessage = "UNKNOWN ERROR: " & Ex.Message
             End Try
         End Sub
     End Structure
@@ -219,17 +220,18 @@ Public Class clsTakeOffPerformance
 
 
             'shorten runway
-            toInfo.shortbegin = Math.Round(ft2m(convert2local(toInfo.shortbegin)))
-            toInfo.shortend = Math.Round(ft2m(convert2local(toInfo.shortend)))
-            If toInfo.shortbegin > 0 Or toInfo.shortend > 0 Then
+            ' In metres for the report only; toInfo keeps the entered feet.
+            Dim shortBegin As Integer = Math.Round(ft2m(convert2local(toInfo.shortbegin)))
+            Dim shortEnd As Integer = Math.Round(ft2m(convert2local(toInfo.shortend)))
+            If shortBegin > 0 Or shortEnd > 0 Then
                 Dim shortStr As String = ""
                 shortStr &= "************************" & vbNewLine
                 shortStr &= "TEMPO RWY SHORTENING" & vbNewLine
-                If toInfo.shortbegin > 0 Then
-                    shortStr &= (toInfo.shortbegin & " M FROM RWY HEAD" & vbNewLine)
+                If shortBegin > 0 Then
+                    shortStr &= (shortBegin & " M FROM RWY HEAD" & vbNewLine)
                 End If
-                If toInfo.shortend > 0 Then
-                    shortStr &= (toInfo.shortend & " M FROM RWY END" & vbNewLine)
+                If shortEnd > 0 Then
+                    shortStr &= (shortEnd & " M FROM RWY END" & vbNewLine)
                 End If
                 shortStr &= ("************************")
 
