@@ -23,8 +23,10 @@ Public Class clsPSUServer
     Private Sub listenerTHR_fn()
         While True
             Dim client As TcpClient = Me.server.AcceptTcpClient
-            Dim connectedClient As New clsConnectedClient(client, AddressOf client_dataReceived)
-            Me.listClients.Add(connectedClient)
+            SyncLock Me.listClients ' a client's first line waits until it is in the list
+                Dim connectedClient As New clsConnectedClient(client, AddressOf client_dataReceived)
+                Me.listClients.Add(connectedClient)
+            End SyncLock
         End While
     End Sub
 
@@ -56,11 +58,13 @@ Public Class clsPSUServer
     End Sub
 
     Private Function getConnectedClient(ByVal clientname As String) As clsConnectedClient
-        For Each conClient In Me.listClients
-            If conClient.clientName = clientname Then
-                Return conClient
-            End If
-        Next
+        SyncLock Me.listClients
+            For Each conClient In Me.listClients
+                If conClient.clientName = clientname Then
+                    Return conClient
+                End If
+            Next
+        End SyncLock
         Return Nothing
     End Function
 
@@ -131,7 +135,10 @@ Public Class clsConnectedClient
             End While
 
         Catch ex As Exception
-
+            If Me.client IsNot Nothing Then ' not stopped yet: a reset or failed read drops the client too
+                mySYS.log.addlog("Client " & Me.clientName & ": " & ex.Message, clsLog2.Level.WARN, "SERVER")
+                RaiseEvent dataReceived(Me, "DISCONNECT")
+            End If
         End Try
     End Sub
 

@@ -111,18 +111,21 @@ Public Class SatcomTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub TakenNameIsFreedWhenItsClientClosesItsSocket()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub TakenNameIsFreedWhenItsClientClosesOrResetsItsSocket(reset As Boolean)
+        Dim name As String = If(reset, "MCDU3", "MCDU2")
         Using a = psu(), b = psu()
-            Assert.Equal("MCDU2", ask(a, "CONNECT|MCDU2"))
-            Assert.Equal("anything else", ask(b, "CONNECT|MCDU2", "STATUS"))
-            a.Close()
+            Assert.Equal(name, ask(a, "CONNECT|" & name))
+            Assert.Equal("anything else", ask(b, "CONNECT|" & name, "STATUS"))
+            If reset Then a.Client.LingerState = New LingerOption(True, 0) : a.Client.Close() Else a.Close() ' the socket's own Close resets
             Dim until As Date = Now.AddSeconds(10), answer As String
             Do
                 Thread.Sleep(200)
-                answer = ask(b, "CONNECT|MCDU2", "STATUS")
-            Loop Until answer.StartsWith("MCDU2") OrElse Now > until
-            Assert.StartsWith("MCDU2", answer)
+                answer = ask(b, "CONNECT|" & name, "STATUS")
+            Loop Until answer.StartsWith(name) OrElse Now > until
+            Assert.StartsWith(name, answer)
         End Using
     End Sub
 End Class
