@@ -44,6 +44,7 @@ Public Class clsPSUServer
         Dim data() As String = message.Split("|")
         Select Case data(0)
             Case "CONNECT"
+                If data.Length < 2 Then sender.SendMessage("anything else") : Return
                 Dim clnt = Me.getConnectedClient(data(1))
                 If clnt Is Nothing Then
                     sender.clientName = data(1)
@@ -104,6 +105,8 @@ Public Class clsConnectedClient
     Private Sub doWork()
         Try
             Dim buffer(255) As Byte
+            Dim utf8 As Text.Decoder = Text.Encoding.UTF8.GetDecoder ' keeps a character split across two reads
+            Dim chars(Text.Encoding.UTF8.GetMaxCharCount(buffer.Length)) As Char
             Dim data As New Text.StringBuilder
             Dim strReceived As String
             Dim byteCount As Integer
@@ -111,7 +114,7 @@ Public Class clsConnectedClient
             While True
                 byteCount = Me.client.GetStream().Read(buffer, 0, 255)
                 If byteCount > 0 Then
-                    strReceived = Text.Encoding.UTF8.GetString(buffer, 0, byteCount)
+                    strReceived = New String(chars, 0, utf8.GetChars(buffer, 0, byteCount, chars, 0))
                     If strReceived.IndexOf(endOfData) > -1 Then
                         Dim strParts() As String = strReceived.Split(endOfData)
                         data.Append(strParts(0))
@@ -150,7 +153,7 @@ Public Class clsConnectedClient
                 wr.Flush()
             End SyncLock
         Catch ex As Exception
-            MessageBox.Show(ex.ToString)
+            handleException(ex, "SERVER", "SendMessage")
         End Try
     End Sub
 End Class
