@@ -264,7 +264,6 @@ Public Class clsWebServer
 
         Catch ex As Exception
             handleException(ex, myModule, "AsynchronousListenerCallback")
-            MsgBox(ex.ToString)
         End Try
     End Sub
 

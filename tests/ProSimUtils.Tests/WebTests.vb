@@ -66,6 +66,26 @@ Public Class WebTests
     End Sub
 
     <Fact>
+    Public Sub ClientDroppingItsConnectionLeavesNoDialog()
+        Dim failures = Function() Text.RegularExpressions.Regex.Matches(CStr(log.getErrors()), "AsynchronousListenerCallback").Count
+        Dim boxes = Function() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f IsNot myFrmMain).ToArray
+        Dim before As Integer = failures(), shown = boxes()
+        Using c As New TcpClient("127.0.0.1", 8085) With {.LingerState = New LingerOption(True, 0)}
+            Dim request = Text.Encoding.ASCII.GetBytes("GET /ping HTTP/1.1" & vbCrLf & "Host: 127.0.0.1" & vbCrLf & vbCrLf)
+            c.GetStream.Write(request, 0, request.Length)
+            Thread.Sleep(300)
+        End Using ' a reset while /ping still waits: its answer cannot be written
+        waitFor(Function() failures() > before, 10)
+        Thread.Sleep(1000)
+        shown = boxes().Except(shown).ToArray
+        For Each f In shown
+            f.Invoke(Sub() f.Close())
+        Next
+        Assert.Empty(shown)
+        Assert.Equal("TEST OK", [get]("/test"))
+    End Sub
+
+    <Fact>
     Public Sub LogPlainFeedAndFilteredView()
         log.addlog("web first", clsLog2.Level.INFO, "WEBA")
         log.addlog("web second", clsLog2.Level.WARN, "WEBB")
