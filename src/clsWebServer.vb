@@ -207,6 +207,7 @@ Public Class clsWebServer
     Public Sub AsynchronousListenerCallback(result As IAsyncResult)
 
         Dim buffer As Byte()
+        Dim response As HttpListenerResponse = Nothing
 
         Try
             Dim listener = CType(result.AsyncState, HttpListener)
@@ -215,7 +216,7 @@ Public Class clsWebServer
 
             Dim request As HttpListenerRequest = context.Request
             Dim filePath As String
-            Dim response As HttpListenerResponse = context.Response
+            response = context.Response
 
             Dim httpResponse As New httpResponse
 
@@ -264,6 +265,7 @@ Public Class clsWebServer
 
         Catch ex As Exception
             handleException(ex, myModule, "AsynchronousListenerCallback")
+            If response IsNot Nothing Then response.Abort()
         End Try
     End Sub
 
