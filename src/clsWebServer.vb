@@ -108,6 +108,8 @@ Public Class clsWebServer
     ''' <remarks></remarks>
     Public Sub stopServer()
         listenerThread.Abort()
+        listener.Stop() ' frees the port, and a request still awaited ends at once
+        listener.Close()
         log.addlog("Stoping HTTP Server...", clsLog2.Level.INFO, myModule)
 
         mySYS.Info.status = 2
@@ -154,6 +156,8 @@ Public Class clsWebServer
 
             mySYS.Info.status = 0
             mySYS.Info.message = ""
+
+        Catch ex As ThreadAbortException ' stopServer: it logs the stop and sets the status
 
         Catch ex As Exception
 
@@ -264,6 +268,7 @@ Public Class clsWebServer
             output.Close()
 
         Catch ex As Exception
+            If Not listener.IsListening Then Return ' stopServer closed it with a request still awaited
             handleException(ex, myModule, "AsynchronousListenerCallback")
             If response IsNot Nothing Then response.Abort()
         End Try
