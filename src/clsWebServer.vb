@@ -490,7 +490,7 @@ Public Class clsWebServer
                         Dim wCommand As String = HttpUtility.ParseQueryString(uri.Query).Get("command")
                         Dim wMessage As String = HttpUtility.ParseQueryString(uri.Query).Get("msg")
 
-                        Select Case wCommand.ToLower
+                        Select Case LCase(wCommand)
 
                             Case "synth"
                                 presentText(wMessage, System.Speech.Synthesis.VoiceGender.Female)
