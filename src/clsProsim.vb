@@ -707,11 +707,9 @@ Public Class clsProsim
             Dim data As String = ""
 
             Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(URL)
-            Dim response As System.Net.WebResponse = request.GetResponse
-            Dim responseStream As StreamReader = New StreamReader(response.GetResponseStream)
-
-            data = responseStream.ReadToEnd()
-            responseStream.Close()
+            Using response As System.Net.WebResponse = request.GetResponse, responseStream As StreamReader = New StreamReader(response.GetResponseStream)
+                data = responseStream.ReadToEnd()
+            End Using
 
             mySYS.log.addlog(data, clsLog2.Level.DEBUG, moduleName)
 
@@ -744,11 +742,9 @@ Public Class clsProsim
             Dim data As String = ""
 
             Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(URL)
-            Dim response As System.Net.WebResponse = request.GetResponse
-            Dim responseStream As StreamReader = New StreamReader(response.GetResponseStream)
-
-            data = responseStream.ReadToEnd()
-            responseStream.Close()
+            Using response As System.Net.WebResponse = request.GetResponse, responseStream As StreamReader = New StreamReader(response.GetResponseStream)
+                data = responseStream.ReadToEnd()
+            End Using
 
             mySYS.log.addlog(data, clsLog2.Level.DEBUG, moduleName)
 
