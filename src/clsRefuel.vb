@@ -8,8 +8,9 @@ Public Class clsRefuel
     End Sub
 
     Private tmrRefuel_tickDL As New System.Threading.TimerCallback(AddressOf tmrRefuel_tickEH)
+    Private tmrRefuel As System.Threading.Timer ' held here, so the collector does not stop it
 
     Public Sub New()
-        Dim tmrRefuel As New System.Threading.Timer(tmrRefuel_tickDL, Nothing, 0, 1000)
+        tmrRefuel = New System.Threading.Timer(tmrRefuel_tickDL, Nothing, 0, 1000)
     End Sub
 End Class
