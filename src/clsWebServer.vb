@@ -108,6 +108,8 @@ Public Class clsWebServer
     ''' <remarks></remarks>
     Public Sub stopServer()
         listenerThread.Abort()
+        listener.Stop() ' frees the port, and a request still awaited ends at once
+        listener.Close()
         log.addlog("Stoping HTTP Server...", clsLog2.Level.INFO, myModule)
 
         mySYS.Info.status = 2
@@ -154,6 +156,8 @@ Public Class clsWebServer
 
             mySYS.Info.status = 0
             mySYS.Info.message = ""
+
+        Catch ex As ThreadAbortException ' stopServer: it logs the stop and sets the status
 
         Catch ex As Exception
 
@@ -207,6 +211,7 @@ Public Class clsWebServer
     Public Sub AsynchronousListenerCallback(result As IAsyncResult)
 
         Dim buffer As Byte()
+        Dim response As HttpListenerResponse = Nothing
 
         Try
             Dim listener = CType(result.AsyncState, HttpListener)
@@ -215,7 +220,7 @@ Public Class clsWebServer
 
             Dim request As HttpListenerRequest = context.Request
             Dim filePath As String
-            Dim response As HttpListenerResponse = context.Response
+            response = context.Response
 
             Dim httpResponse As New httpResponse
 
@@ -263,8 +268,9 @@ Public Class clsWebServer
             output.Close()
 
         Catch ex As Exception
+            If Not listener.IsListening Then Return ' stopServer closed it with a request still awaited
             handleException(ex, myModule, "AsynchronousListenerCallback")
-            MsgBox(ex.ToString)
+            If response IsNot Nothing Then response.Abort()
         End Try
     End Sub
 
@@ -484,7 +490,7 @@ Public Class clsWebServer
                         Dim wCommand As String = HttpUtility.ParseQueryString(uri.Query).Get("command")
                         Dim wMessage As String = HttpUtility.ParseQueryString(uri.Query).Get("msg")
 
-                        Select Case wCommand.ToLower
+                        Select Case LCase(wCommand)
 
                             Case "synth"
                                 presentText(wMessage, System.Speech.Synthesis.VoiceGender.Female)
