@@ -136,7 +136,16 @@ Public Class NetworkTests
                                                    End With
                                                    Try
                                                        Assert.Equal("0EGLL MID UL612 LATEK LEMD", ProgramFixture.get("/acars?command=aoc.request.fpl.load&flightno=BAW456&dep=EGLL&arr=LEMD&day=" & mySYS.ACARS.currentFlight.DAY))
+                                                       ' Another pilot's flight between airports ProSim does not know: the origin-destination retry fails too.
+                                                       net("add PILOT IBE789 900002 41.29 2.07 LEBL LEPA LOTOS")
+                                                       setting("IVAO.VID", "900002", Sub()
+                                                                                         IVAO.loadWhazzupFile()
+                                                                                         waitFor(Function() IO.File.ReadAllText(Path.Combine(temp, "ivao.whazzup.txt")).Contains("IBE789"))
+                                                                                         ProgramFixture.get("/acars?command=aoc.preflight.init.auto&ref=1")
+                                                                                         Assert.Equal("1INVALID WAYPOINTS FOUND. ROUTE NOT LOADED.", ProgramFixture.get("/acars?command=aoc.request.fpl.load&flightno=IBE789&dep=LEBL&arr=LEPA&day=" & mySYS.ACARS.currentFlight.DAY))
+                                                                                     End Sub)
                                                    Finally
+                                                       net("remove IBE789")
                                                        IO.File.WriteAllText(file, kept)
                                                    End Try
                                                End Sub)
