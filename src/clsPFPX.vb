@@ -501,10 +501,11 @@ Public Class clsPFPX
     Private Sub addRepeatedVar(ByVal basename As String, ByVal value As String)
         Try
             Dim varName = ""
-            ' The new name comes from the last key in the dictionary, not from basename. When that
-            ' key ends in ".n" the result is that key with n+1, for example A, then A.1, then A.2.
-            ' Otherwise it is basename & ".1". The first occurrence always keeps the bare name.
-            Dim lastVar As String = pfpxVars.Last.Key
+            ' The new name comes from the last key stored for basename (basename or basename.n).
+            ' When that key ends in ".n" the result is basename with n+1, for example A, then A.1,
+            ' then A.2. Otherwise it is basename & ".1". The first occurrence always keeps the bare
+            ' name.
+            Dim lastVar As String = pfpxVars.Keys.Last(Function(k) Regex.IsMatch(k, "^" & Regex.Escape(basename) & "(\.\d+)?$"))
             Dim pattern = "(\.\d+)$"
             Dim lastNum = Regex.Match(lastVar, pattern).ToString
             lastNum = Regex.Replace(lastNum, "[\D]+", "")
@@ -531,7 +532,8 @@ Public Class clsPFPX
             If pfpxVars.ContainsKey(RELEASE_VAR) Then
                 release = pfpxVars(RELEASE_VAR)
             Else
-                Return String.Format("Realease information for Flight {0} not found", FlightNumber)
+                mySYS.log.addlog(String.Format("Realease information for Flight {0} not found", FlightNumber), clsLog2.Level.WARN, serviceName)
+                Return False
             End If
             'Primer vamos a eliminar las lineas en blanco.
             Dim GROUP_SEPARATOR As String = Chr(7)

@@ -90,6 +90,10 @@ Public Class PfpxTests
                              Assert.Contains(l, printed(m))
                          Next
                      End Sub)
+        ' A group of several fields given twice: each field's repeat keeps that field's name.
+        rewritten(Function(s) s.Replace("<STA>2026-12-15 17:10</STA>", "<STA>2026-12-15 17:10</STA><Release>PSU125</Release><WAYPOINTS><W><ID>MID</ID><FL>100</FL></W><W><ID>LATEK</ID><FL>370</FL></W></WAYPOINTS>"),
+                  Function() px("command=schedules").Contains("PSU125"),
+                  Sub() Assert.Equal("370", px("command=getvar&flightid=PSU125&var=PFPX.FLIGHT.WAYPOINTS.W.FL.1")))
     End Sub
 
     <Fact>
