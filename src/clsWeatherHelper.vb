@@ -294,10 +294,11 @@ Public Class clsWeatherHelper
                     ' one word becomes its own entry. "-SHRASN" gives two entries: LIGHT with
                     ' descriptor SH and precipitation RA, then MODERATE with SN. Words starting
                     ' with RE are left to the recent-weather block, and so are words not made of weather groups
-                    ' alone (station codes such as SBGR, remarks such as TSNO).
+                    ' alone (station codes such as SBGR, remarks such as TSNO) and the station word itself
+                    ' (VAPO).
                     Dim matchesWeather As System.Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(word, pattern)
 
-                    If matchesWeather.Count > 0 And Not word.StartsWith("RE") And Text.RegularExpressions.Regex.IsMatch(word, "^(" & pattern & ")+$") Then
+                    If matchesWeather.Count > 0 And Not word.StartsWith("RE") And Text.RegularExpressions.Regex.IsMatch(word, "^(" & pattern & ")+$") And Not word = metar.station Then
                         For Each m As System.Text.RegularExpressions.Match In matchesWeather
                             Dim attributes As New ProSimUtilsCore.METAR._weather
                             attributes.precipitation = New ArrayList
@@ -424,8 +425,10 @@ Public Class clsWeatherHelper
             Next
 
             'visibility SM special
+            ' Only the text before TEMPO or BECMG is searched, so a trend's statute miles never reach the
+            ' main record.
             pattern = "(?<![\d/])(\d\s\d/\d|M?\d/\d{1,2}|\d{1,2})SM"
-            match = System.Text.RegularExpressions.Regex.Match(_metar, pattern)
+            match = System.Text.RegularExpressions.Regex.Match(System.Text.RegularExpressions.Regex.Split(_metar, "\b(TEMPO|BECMG)\b")(0), pattern)
             If match.Success Then
                 metar.visibility.StatuteMiles = True
                 metar.visibility.Distance = match.Groups(1).Value

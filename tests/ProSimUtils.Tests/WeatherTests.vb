@@ -61,6 +61,11 @@ Public Class WeatherTests
         Assert.Equal({"1/2", "002", "2992"}, {m.visibility.Distance, m.VV, m.pressure.value})
         Assert.Equal("FG", Assert.Single(m.presentWeather).obscuration)
         Assert.Equal("1 1/2", New clsWeatherHelper("KBOS 121154Z 1 1/2SM -SN").process()("PRESENT").visibility.Distance)
+        ' A station whose letters are weather codes (VA, PO); statute miles in the trend only.
+        m = New clsWeatherHelper("VAPO 121200Z 27005KT 3000 HZ NSC 30/20 Q1008").process()("PRESENT")
+        Assert.Equal("HZ", Assert.Single(m.presentWeather).obscuration)
+        Dim t = New clsWeatherHelper("EGLL 121150Z 24012KT 9999 FEW030 14/08 Q1018 TEMPO 3SM").process()
+        Assert.Equal({"9999", "3"}, {t("PRESENT").visibility.Distance, t("TREND").visibility.Distance})
     End Sub
 
     <Fact>
