@@ -1,10 +1,8 @@
 Option Compare Text
-Imports ProSimUtils
 Imports System.IO
 Imports System.Xml
 Imports Ionic.Zip
 
-Namespace Global.a
 ''' <summary>
 ''' Reinstalls the datalink files under ProSim737.Folder\ACARS, taking a zip backup of the current
 ''' XML files first.
@@ -323,4 +321,3 @@ Module mdlInstallACARS
         End Try
     End Function
 End Module
-End Namespace
