@@ -4,7 +4,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Converters
 
 Public Class clsACARSServer
-    Dim fc As String = "ACARSSERVER"
+    Dim _module As String = "ACARSSERVER"
 
     Structure _INFO
         Dim status As Integer

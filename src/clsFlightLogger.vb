@@ -3,33 +3,33 @@ Option Compare Text
 Imports System.IO
 
 Public Class clsFlightLogger
-    Dim jc As String = "FLIGHTLOGGER"
+    Dim _module As String = "FLIGHTLOGGER"
     Dim _flightFileName As String = ""
     Dim _path As String = Application.StartupPath & "\flights"
 
     Sub New()
-        mySYS.log.addlog("Loading Flight Logger module", clsLog2.Level.INFO, jc)
+        mySYS.log.addlog("Loading Flight Logger module", clsLog2.Level.INFO, _module)
         'check if the flight log directory exists
         checkDir()
     End Sub
 
     Private Sub checkDir()
         Try
-            mySYS.log.addlog("Checking for Flight Logger directory...", clsLog2.Level.DEBUG, jc)
+            mySYS.log.addlog("Checking for Flight Logger directory...", clsLog2.Level.DEBUG, _module)
 
             ' Does path exist?
             If Not System.IO.Directory.Exists(_path) Then
-                mySYS.log.addlog("Flight Logger directory not found. Creating it...", clsLog2.Level.WARN, jc)
+                mySYS.log.addlog("Flight Logger directory not found. Creating it...", clsLog2.Level.WARN, _module)
                 ' Create the directory
                 System.IO.Directory.CreateDirectory(_path)
                 Return
             End If
 
             'File directory exists. We are done.
-            mySYS.log.addlog("Flight Logger directory found.", clsLog2.Level.INFO, jc)
+            mySYS.log.addlog("Flight Logger directory found.", clsLog2.Level.INFO, _module)
 
         Catch ex As Exception
-            handleException(ex, jc, "checkDir (" & _path & ")")
+            handleException(ex, _module, "checkDir (" & _path & ")")
         End Try
     End Sub
 
@@ -42,7 +42,7 @@ Public Class clsFlightLogger
         _flightFileName = mySYS.airline.code & "-" & mySYS.FMS.leg.FlightNumber & mySYS.FMS.leg.origin & mySYS.FMS.leg.Destination & ".txt"
 
         Try
-            mySYS.log.addlog("Creating Flight Log file: " & _flightFileName, clsLog2.Level.INFO, jc)
+            mySYS.log.addlog("Creating Flight Log file: " & _flightFileName, clsLog2.Level.INFO, _module)
 
             'create the file and add the header
             Dim sLine As String = ""
@@ -57,7 +57,7 @@ Public Class clsFlightLogger
             writeLine(sLine)
 
         Catch ex As Exception
-            handleException(ex, jc, "createFlight: " & ex.Message)
+            handleException(ex, _module, "createFlight: " & ex.Message)
         End Try
     End Sub
 
@@ -67,11 +67,11 @@ Public Class clsFlightLogger
             ' The file is opened in append mode. Creating the same flight again adds to the
             ' existing file. Before createFlight runs the file name is empty, so the write
             ' fails and is only reported through handleException.
-            Dim __history As New StreamWriter(_path & "\" & _flightFileName, True)
-            __history.WriteLine(line)
-            __history.Close()
+            Dim history As New StreamWriter(_path & "\" & _flightFileName, True)
+            history.WriteLine(line)
+            history.Close()
         Catch ex As Exception
-            handleException(ex, jc, "appendLog: " & ex.Message)
+            handleException(ex, _module, "appendLog: " & ex.Message)
         End Try
     End Sub
 
@@ -87,7 +87,7 @@ Public Class clsFlightLogger
                     writeLine(mySYS.FMS.leg.progress & " -> ROUTE: " & msg)
             End Select
         Catch ex As Exception
-            handleException(ex, jc, "logEvent: " & ex.Message)
+            handleException(ex, _module, "logEvent: " & ex.Message)
         End Try
     End Sub
 
@@ -100,7 +100,7 @@ Public Class clsFlightLogger
             writeLine(mySYS.FMS.leg.progress & " -> END OF FLIGHT")
 
         Catch ex As Exception
-            handleException(ex, jc, "closeFlight: " & ex.Message)
+            handleException(ex, _module, "closeFlight: " & ex.Message)
         End Try
     End Sub
 End Class

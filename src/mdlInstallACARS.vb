@@ -279,10 +279,10 @@ Module mdlInstallACARS
             ' Construct include nodes for the systems
             For Each str_system As String In arrAcarsSystems
                 xml_include = xml_coreFile.CreateElement("include")
-                Dim xml_attributeless As XmlAttribute
-                xml_attributeless = xml_coreFile.CreateAttribute("id")
-                xml_attributeless.Value = str_system
-                xml_include.Attributes.Append(xml_attributeless)
+                Dim xml_includeAttribute_id As XmlAttribute
+                xml_includeAttribute_id = xml_coreFile.CreateAttribute("id")
+                xml_includeAttribute_id.Value = str_system
+                xml_include.Attributes.Append(xml_includeAttribute_id)
                 xml_rootNode.AppendChild(xml_include)
             Next
 
