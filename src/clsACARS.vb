@@ -60,7 +60,6 @@ Partial Public Class clsACARS
     Public Sub updateETA()
         Try
             Dim request As String = "http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=downlink&message=aoc.send.eta"
-            Dim answer As String = ""
             log.addlog("Asking ProSim for ETA...", clsLog2.Level.DEBUG, _module)
             getHTML(request, True)
 
@@ -146,8 +145,7 @@ Partial Public Class clsACARS
                         End If
                     Case "sensors"
                         sensors.updateSensors()
-                        Dim data As String = sensors.getSensors
-                        Return data
+                        Return sensors.getSensors
                     Case "oooi"
                         ' The times come from convertTimes, so this shows the values from the
                         ' latest getOOOI call.
@@ -319,26 +317,24 @@ Partial Public Class clsACARS
                     ' truncates, so a six-character value shifts every later field.
                     Case "weights"
 
-                        Dim OAD As String = ""
+                        Dim weightsReply As String = ""
 
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.EW.toKg).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.FUEL.toKg).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.PAYLOAD.toKg).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.ZFW.toKg).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.GW.toKg).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.EW.toKg).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.FUEL.toKg).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.PAYLOAD.toKg).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.ZFW.toKg).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.GW.toKg).PadLeft(5, " ")
 
 
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.EW.toLbs).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.FUEL.toLbs).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.PAYLOAD.toLbs).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.ZFW.toLbs).PadLeft(5, " ")
-                        OAD &= toolz.fn(mySYS.fs.aircraft.weights.GW.toLbs).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.EW.toLbs).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.FUEL.toLbs).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.PAYLOAD.toLbs).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.ZFW.toLbs).PadLeft(5, " ")
+                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.GW.toLbs).PadLeft(5, " ")
 
-                        Return OAD
+                        Return weightsReply
 
                     Case "wb" 'R7A&fuel=100000&ypax=244&fpax=12&bpax=16
-                        Dim output As String = ""
-
                         Dim resultList As Dictionary(Of String, String)
                         Dim _CG As Double
                         Dim _TRIM As Double
@@ -347,24 +343,24 @@ Partial Public Class clsACARS
 
                         If CBool(resultList("result")) Then
 
-                            Dim _WBA As New clsAircraft.clsWing(58.71, 672, 21, 27.2, 7.01)
-                            Dim _WB1 As New clsWeightAndBalance(85560, -9, _WBA)
+                            Dim wing As New clsAircraft.clsWing(58.71, 672, 21, 27.2, 7.01)
+                            Dim wb As New clsWeightAndBalance(85560, -9, wing)
 
                             ' Passengers at 168 lb: first class, business (rows 5-11), economy halved over the rear zones.
                             Dim f As Double = Val(resultList("fpax")), b As Double = Val(resultList("bpax")), y As Double = Val(resultList("ypax")), fuel As Double = Val(resultList("fuel"))
-                            _WB1.addStation("FIRST", 33.4, 168 * f)
-                            _WB1.addStation("5-11", 16.1, 168 * b)
-                            _WB1.addStation("12-21", -9.7, 84 * y)
-                            _WB1.addStation("22-30", -28, 84 * y)
-                            _WB1.addStation("FWD CARGO", 24.7, 6414)
-                            _WB1.addStation("AFT CARGO", -34.4, 8743)
-                            _WB1.addStation("FUEL", -9.7, fuel)
+                            wb.addStation("FIRST", 33.4, 168 * f)
+                            wb.addStation("5-11", 16.1, 168 * b)
+                            wb.addStation("12-21", -9.7, 84 * y)
+                            wb.addStation("22-30", -28, 84 * y)
+                            wb.addStation("FWD CARGO", 24.7, 6414)
+                            wb.addStation("AFT CARGO", -34.4, 8743)
+                            wb.addStation("FUEL", -9.7, fuel)
 
-                            _CG = _WB1.calculateCG
+                            _CG = wb.calculateCG
                             ' "##.##" drops leading zeros: 0.5 formats as ".5" and 0 as "". The CG
                             ' string handed to macToTrim and the reply can be shorter than
                             ' expected.
-                            _TRIM = _WB1.macToTrim(10, _CG.ToString("##.##"), New mdlUtils.Weight With {.lbs = 85560 + 6414 + 8743 + fuel + 168 * (f + b + y)})
+                            _TRIM = wb.macToTrim(10, _CG.ToString("##.##"), New mdlUtils.Weight With {.lbs = 85560 + 6414 + 8743 + fuel + 168 * (f + b + y)})
 
                         Else
                             Return resultList("errorMessage")
@@ -376,8 +372,6 @@ Partial Public Class clsACARS
                         log.addlog("Sending request to HOPPIE...", clsLog2.Level.VERB, _module)
 
                         Dim query, output As String
-                        query = ""
-                        output = ""
 
                         query = "http://" & config.hp("General.IP") & ":" & config.hp("General.WWWPort") & "/hoppie?type=datareq&packet=IDENT.lsh"
                         output = getHTML(query, True)
@@ -405,8 +399,6 @@ Partial Public Class clsACARS
                         Dim flightNumber As String = HttpUtility.ParseQueryString(request.Query).Get("flightno")
                         Dim route As String = HttpUtility.ParseQueryString(request.Query).Get("route")
 
-
-                        Dim output As String = ""
 
                         ' Each setter raises FlightUpdated only when its value changes. load then
                         ' tries the full route and falls back to a direct one.
@@ -959,7 +951,6 @@ Partial Public Class clsACARS
 
                 Dim query As String = "http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=aircraft"
                 'SEND REQUEST
-                Dim errorState As Boolean = Nothing
 
                 Dim xmlDoc As New Xml.XmlDocument
 
@@ -1013,13 +1004,13 @@ Partial Public Class clsACARS
                     oldValue = serviceDoors
                     ' serviceDoors covers the cargo doors and the Equip door. The Fwd and Aft
                     ' Service doors count toward entryDoors below.
-                    serviceDoors = CBool(_Aft_Cargo) Or CBool(_Fwd_Cargo) Or CBool(_Equip)
+                    serviceDoors = _Aft_Cargo Or _Fwd_Cargo Or _Equip
                     If oldValue <> serviceDoors Then
                         log.addlog("SERVICE DOORS SENSOR STATE CHANGE: " & CStr(serviceDoors), clsLog2.Level.DEBUG, moduleName)
                     End If
 
                     oldValue = entryDoors
-                    entryDoors = CBool(_Aft_Entry) Or CBool(_Fwd_entry) Or CBool(_Aft_Service) Or CBool(_Fwd_Service)
+                    entryDoors = _Aft_Entry Or _Fwd_entry Or _Aft_Service Or _Fwd_Service
 
                     If oldValue <> entryDoors Then
                         log.addlog("ENTRY DOORS SENSOR STATE CHANGE: " & CStr(entryDoors), clsLog2.Level.DEBUG, moduleName)
@@ -1153,10 +1144,10 @@ Partial Public Class clsACARS
         Dim _BLOCKTIME, _FLIGHTTIME As DateTime
         Dim _BlockTimeStr, _FlightTimeStr As String
         ''' <summary>
-        ''' 3 is OOOI._IN, so a new instance waits for an OUT. previous stays -1 until the first
+        ''' A new instance starts in IN and waits for an OUT. previous stays -1 until the first
         ''' transition.
         ''' </summary>
-        Public current As Integer = 3      'DENOTES THE CURRENT EVENT WHEN TAKING THE OOOI REPORTS
+        Public current As Integer = OOOI._IN      'DENOTES THE CURRENT EVENT WHEN TAKING THE OOOI REPORTS
         Public previous As Integer = -1
         Public delayAdvisory As Boolean = False
 
@@ -1503,45 +1494,44 @@ Partial Public Class clsACARS
         ''' and "HIJKL ", each followed by CRLF. Heading and footing are added around the result.
         ''' </summary>
         Private Function wrap2(content As String) As String
-            Dim retVal, txtOnwords As String
-            Dim chsLeng As Long = Nothing
+            Dim retVal, wrapped As String
+            Dim lineLength As Long = Nothing
 
-            Dim j, i, chLen As Integer
+            Dim j, i As Integer
 
-            Dim a0() As String
+            Dim rows() As String
 
-            Dim rowMsg As String()
+            Dim words As String()
 
             Try
-                chLen = _lineSize
-                txtOnwords = ""
-                a0 = Split(content, vbCrLf)
+                wrapped = ""
+                rows = Split(content, vbCrLf)
 
-                For i = 0 To UBound(a0)
+                For i = 0 To UBound(rows)
 
-                    If Len(a0(i)) <= chLen Then
-                        txtOnwords &= a0(i) & vbCrLf
+                    If Len(rows(i)) <= _lineSize Then
+                        wrapped &= rows(i) & vbCrLf
                     Else
-                        chsLeng = 0
-                        rowMsg = Split(a0(i), " ")
-                        For j = 0 To UBound(rowMsg)
-                            chsLeng = chsLeng + Len(rowMsg(j)) + 1
-                            If chsLeng <= chLen Then
-                                txtOnwords &= rowMsg(j) & " "
+                        lineLength = 0
+                        words = Split(rows(i), " ")
+                        For j = 0 To UBound(words)
+                            lineLength = lineLength + Len(words(j)) + 1
+                            If lineLength <= _lineSize Then
+                                wrapped &= words(j) & " "
                             Else
                                 ' When a line's first word already exceeds the limit, the break is
                                 ' still written, which leaves an empty line before that word.
-                                chsLeng = 0
-                                txtOnwords &= vbCrLf & rowMsg(j) & " "
-                                chsLeng = Len(rowMsg(j)) + 1
+                                lineLength = 0
+                                wrapped &= vbCrLf & words(j) & " "
+                                lineLength = Len(words(j)) + 1
                             End If
                         Next
                         ' Each wrapped line keeps the space after its last word.
-                        txtOnwords &= vbCrLf
+                        wrapped &= vbCrLf
                     End If
                 Next
 
-                retVal = printPageHeading & txtOnwords & printPageFooting
+                retVal = printPageHeading & wrapped & printPageFooting
 
                 Return retVal
             Catch ex As Exception
@@ -1646,7 +1636,7 @@ Partial Public Class clsACARS
             Try
                 Dim _printMessage As String = "ProSimUtils" & vbCrLf & "Printer Test Page"
                 Dim textTop As Integer = 0
-                Dim hello As String = "ABCDEF0123456789"
+                Dim sampleText As String = "ABCDEF0123456789"
                 Dim txt As String
 
                 'MARGINS ARE RELATIVE
@@ -1677,20 +1667,20 @@ Partial Public Class clsACARS
 
                 'DRAW STRING FONTs
                 textTop += 70
-                e.Graphics.DrawString(hello, New Drawing.Font("Courier New", 8), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
+                e.Graphics.DrawString(sampleText, New Drawing.Font("Courier New", 8), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
                 textTop += 10
-                e.Graphics.DrawString(hello, New Drawing.Font("Courier New", 8, Drawing.FontStyle.Bold), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
+                e.Graphics.DrawString(sampleText, New Drawing.Font("Courier New", 8, Drawing.FontStyle.Bold), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
 
                 'fnts
                 textTop += 11
-                e.Graphics.DrawString(hello, New Drawing.Font("Courier New", 9), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
+                e.Graphics.DrawString(sampleText, New Drawing.Font("Courier New", 9), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
                 textTop += 11
-                e.Graphics.DrawString(hello, New Drawing.Font("Courier New", 9, Drawing.FontStyle.Bold), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
+                e.Graphics.DrawString(sampleText, New Drawing.Font("Courier New", 9, Drawing.FontStyle.Bold), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
 
                 textTop += 12
-                e.Graphics.DrawString(hello, New Drawing.Font("Courier New", 10), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
+                e.Graphics.DrawString(sampleText, New Drawing.Font("Courier New", 10), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
                 textTop += 12
-                e.Graphics.DrawString(hello, New Drawing.Font("Courier New", 10, Drawing.FontStyle.Bold), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
+                e.Graphics.DrawString(sampleText, New Drawing.Font("Courier New", 10, Drawing.FontStyle.Bold), Drawing.Brushes.Black, e.PageSettings.Margins.Left, textTop)
 
             Catch ex As Exception
                 log.addlog("printPageHandler: " & ex.ToString, clsLog2.Level.FATAL, _module)
