@@ -12,7 +12,7 @@ Public Class clsHoppie
     Private _companycode As String
     Private _address As String
     Private _from As String
-    Private _pa As ac
+    Private _poller As clsPollService
 
     Private _hoppieQueue As Queue(Of hoppieMessage)
 
@@ -143,7 +143,7 @@ Public Class clsHoppie
             Info.status = 2
             start()
             ' Start HOPPIE comms
-            _pa = New ac()
+            _poller = New clsPollService()
         Else
             Finalize()
         End If
@@ -666,7 +666,7 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Sub hSendPositionReport(ByVal hTo As String)
         ' Nothing is sent while the simulator status is 2.
-        If Not mySYS.fs.Info.status = 2 Then
+        If Not mySYS.fs.Info.status = FSUIPC.simStatusType.NOT_RUNNING Then
             ' Altitude is divided by 100 and truncated, so 35,240 gives 352.
             Dim AWD_alt As String = Int(mySYS.fs.Airdata.altitude / 100).ToString
             ' Decimal commas become dots, so the packet reads the same under cultures that use a
@@ -676,19 +676,18 @@ Public Class clsHoppie
             Dim AWD_ias As String = mySYS.fs.Airdata.ias.ToString
             Dim AWD_thdg As String = mySYS.fs.Airdata.tHdg.ToString
             Try
-                Dim hResponse As String = ""
                 Dim hMessage As String = ""
                 Dim req As String = mySYS.config.hp("HOPPIE.Address")
-                Dim log As String = mySYS.config.hp("HOPPIE.Logon")
+                Dim logon As String = mySYS.config.hp("HOPPIE.Logon")
 
-                Dim arrt8 As String = mySYS.FMS.leg.origin
-                Dim dayt8 As String = mySYS.FMS.leg.Destination
+                Dim origin As String = mySYS.FMS.leg.origin
+                Dim destination As String = mySYS.FMS.leg.Destination
 
                 ' With origin EGLL and destination LFPG this gives, for example,
                 ' "/data1/EGLL/LFPG/51.47/-0.45/352/270/280/".
-                hMessage = "/data1/" & arrt8 & "/" & dayt8 & "/" & AWD_glat & "/" & AWD_glon & "/" & AWD_alt & "/" & AWD_thdg & "/" & AWD_ias & "/"
+                hMessage = "/data1/" & origin & "/" & destination & "/" & AWD_glat & "/" & AWD_glon & "/" & AWD_alt & "/" & AWD_thdg & "/" & AWD_ias & "/"
 
-                req = req & "?logon=" & log & "&from=" & _from & "&to=" & hTo & "&type=position&packet=" & hMessage
+                req = req & "?logon=" & logon & "&from=" & _from & "&to=" & hTo & "&type=position&packet=" & hMessage
                 Dim hResp As String = ""
                 hResp = mdlUtils.getHTML(req, True)
                 If hResp.StartsWith("ok") Then
@@ -717,9 +716,9 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Function hSendMessage(ByVal type As String, ByVal message As String, Optional ByVal address As String = Nothing) As Boolean
         Dim req As String = mySYS.config.hp("HOPPIE.Address")
-        Dim log As String = mySYS.config.hp("HOPPIE.Logon")
+        Dim logon As String = mySYS.config.hp("HOPPIE.Logon")
         ' Only Nothing falls back to the company code. An empty address is used as given.
-        Dim to1 As String = If(IsNothing(address), mySYS.config.hp("HOPPIE.CompanyCode"), address)
+        Dim toAddress As String = If(IsNothing(address), mySYS.config.hp("HOPPIE.CompanyCode"), address)
         Dim strResponse As String = ""
 
         hCheckIdentification() ' Set the right identification to be used
@@ -727,7 +726,7 @@ Public Class clsHoppie
         ' This is built only for the log lines below.
         resolved &= mySYS.config.hp("HOPPIE.CompanyCode") & " " & type & " {" & message & "}"
 
-        req = mySYS.config.hp("HOPPIE.Address") & "?logon=" & log & "&from=" & _from & "&to=" & to1 & "&type=" & type & "&packet=" & message
+        req = mySYS.config.hp("HOPPIE.Address") & "?logon=" & logon & "&from=" & _from & "&to=" & toAddress & "&type=" & type & "&packet=" & message
 
         mySYS.log.addlog("HTTP request: " & hideLogon(req), clsLog2.Level.DEBUG, logName)
         strResponse = mdlUtils.getHTML(req, True)
@@ -869,7 +868,7 @@ Public Class clsHoppie
                     For Each message As System.Text.RegularExpressions.Match In hoppieMessages
                         mySYS.log.addlog(String.Format("Adding message {0} to queue.", message.Value), clsLog2.Level.DEBUG, logName)
                         ' This lock pairs with the one in ProcessHoppieMessages. The poll service
-                        ' (ac) fills the queue and the outer ServiceTask drains it.
+                        ' (clsPollService) fills the queue and the outer ServiceTask drains it.
                         SyncLock _hoppieQueue
                             _hoppieQueue.Enqueue(New hoppieMessage(clsMessages.DataLinkMessage.messageDirection.UPLINK, message.Groups(1).Value, message.Groups(2).Value, message.Groups(3).Value))
                         End SyncLock
@@ -1024,8 +1023,6 @@ Public Class clsHoppie
     Public Sub processDownlink(ByRef msg As clsCPDLC.CPDLCMessage)
         ' Send it to the server
 
-        Dim DownPacket As String = ""
-        Dim hResponse As String = ""
         Dim hContent As String = "/data2/{0}/{1}/{2}/{3}"
         ' MIN 4, MRN 0, expected response Y and content "REQUEST CLIMB" give "/data2/4//Y/REQUEST
         ' CLIMB". A zero MRN is written as an empty field, matching how uplinks read an empty
@@ -1038,14 +1035,14 @@ Public Class clsHoppie
                                                mySYS.config.hp("HOPPIE.Logon"), _from,
                                                msg.Originator, "cpdlc", System.Web.HttpUtility.UrlEncode(
                                                hMessage))
-        hResponse = getHTML(_request, True)
+        getHTML(_request, True)
 
     End Sub
 
     ''' <summary>
     ''' This nested service polls the server and fills the queue that the outer ServiceTask drains.
     ''' </summary>
-    Private Class ac
+    Private Class clsPollService
         Inherits ProSimUtilsCore.ProSimUtilsService
 
         Public Sub New()
@@ -1063,7 +1060,7 @@ Public Class clsHoppie
         Public Overrides Sub ServiceTask()
 
             ' Polling runs when at least one of the two statuses is not 2.
-            If Not mySYS.prosim.Info.status = 2 Or Not mySYS.fs.Info.status = 2 Then
+            If Not mySYS.prosim.Info.status = 2 Or Not mySYS.fs.Info.status = FSUIPC.simStatusType.NOT_RUNNING Then
                 ' With no logon configured, polling is skipped.
                 If mySYS.config.hp("HOPPIE.Logon") <> "" Then
                     mySYS.hoppie.PollMessages()
