@@ -35,7 +35,7 @@ Public Class clsADSC
     End Structure
     Public Info As _INFO
 
-    <ThreadStatic()> Public WithEvents Timer1 As New System.Windows.Forms.Timer
+    <ThreadStatic()> Public WithEvents reportTimer As New System.Windows.Forms.Timer
     Private WithEvents serviceTimer As Timers.Timer ' service timer
 
     Sub New()
@@ -121,31 +121,31 @@ Public Class clsADSC
 
             Select Case mySYS.fs.Info.status
 
-                Case 0
+                Case FSUIPC.simStatusType.CONNECTED
 
-                    Dim par As New List(Of KeyValuePair(Of String, String))
+                    Dim pairs As New List(Of KeyValuePair(Of String, String))
                     For Each s In _query.Split("&"c)
-                        par.Add(New KeyValuePair(Of String, String)(s.Split("="c)(0), s.Split("="c)(1)))
+                        pairs.Add(New KeyValuePair(Of String, String)(s.Split("="c)(0), s.Split("="c)(1)))
                     Next
 
-                    Dim cmdNo As String = ""
-                    Dim valueNo As String = ""
-                    For Each p In par
+                    Dim command As String = ""
+                    Dim value As String = ""
+                    For Each p In pairs
                         Select Case p.Key
                             Case "command"
-                                cmdNo = p.Value
+                                command = p.Value
                             Case "value"
-                                valueNo = p.Value
+                                value = p.Value
                         End Select
                     Next
 
-                    Select Case cmdNo
+                    Select Case command
                         Case "enable"
                             mySYS.log.addlog("Enabling ADSC...", clsLog2.Level.INFO, myID)
                             If enableADSC() Then
                                 ' The interval is in ms and "/" divides as Double, so 600000 gives
                                 ' "ENABLED 600 SEC" and 90500 would give "90.5".
-                                Return "ENABLED " & CStr(CInt(Timer1.Interval.ToString) / 1000) & " SEC"
+                                Return "ENABLED " & reportTimer.Interval / 1000 & " SEC"
                             Else
                                 Return "ERROR"
                             End If
@@ -162,25 +162,25 @@ Public Class clsADSC
                             Dim r As String = ""
                             ' The trailing space in "ENABLED " separates the seconds appended
                             ' below; "DISABLED" stands alone.
-                            r &= If(Timer1.Enabled, "ENABLED ", "DISABLED")
-                            If Timer1.Enabled Then
-                                r &= CInt(Timer1.Interval.ToString) / 1000 & " SEC"
+                            r &= If(reportTimer.Enabled, "ENABLED ", "DISABLED")
+                            If reportTimer.Enabled Then
+                                r &= reportTimer.Interval / 1000 & " SEC"
                             End If
                             Return r
 
                         Case Else
-                            Dim des As String = "Invalid ADSC commmand: " & cmdNo
+                            Dim des As String = "Invalid ADSC commmand: " & command
                             mySYS.log.addlog(des, clsLog2.Level.WARN, myID)
                             Return des
                     End Select
 
-                Case 1
+                Case FSUIPC.simStatusType.NOT_READY
                     mySYS.log.addlog("Could not process request, FS in pause or slew ... : " & _query, clsLog2.Level.ERROR, myID)
                     ' The spaces inside these replies are part of the returned text, so keep them
                     ' unchanged.
                     Return "FS      IN PAUSE"
 
-                Case 2
+                Case FSUIPC.simStatusType.NOT_RUNNING
                     mySYS.log.addlog("Could not process request, FS not found... : " & _query, clsLog2.Level.ERROR, myID)
                     Return "FS NOT  RUNNING"
 
@@ -238,17 +238,17 @@ Public Class clsADSC
 
         ' The interval must be set before enabling, because the timer starts counting on Enabled =
         ' True.
-        Timer1.Interval = ADSCInterval()
-        Timer1.Enabled = True
-        ' Timer1 keeps the state only (a Windows Forms timer ticks only on a thread with a message
+        reportTimer.Interval = ADSCInterval()
+        reportTimer.Enabled = True
+        ' reportTimer keeps the state only (a Windows Forms timer ticks only on a thread with a message
         ' loop); the service timer sends the reports every interval.
         start()
-        serviceTimer.Interval = Timer1.Interval
+        serviceTimer.Interval = reportTimer.Interval
 
         Try
 
-            If Timer1.Enabled Then
-                mySYS.log.addlog("ADS-C Timer enabled: " & Timer1.Interval.ToString, clsLog2.Level.DEBUG, myID)
+            If reportTimer.Enabled Then
+                mySYS.log.addlog("ADS-C Timer enabled: " & reportTimer.Interval.ToString, clsLog2.Level.DEBUG, myID)
                 Info.enabled = True
                 ' Sends the first report at once instead of waiting a full interval.
                 sendADSC()
@@ -266,12 +266,12 @@ Public Class clsADSC
     Public Function disableADSC() As Boolean
         Try
 
-            If Timer1.Enabled Then
-                Timer1.Enabled = False
+            If reportTimer.Enabled Then
+                reportTimer.Enabled = False
                 [stop]()
             End If
 
-            If Not Timer1.Enabled Then
+            If Not reportTimer.Enabled Then
                 mySYS.log.addlog("ADS-C Timer disabled", clsLog2.Level.DEBUG, myID)
                 Me.Info.enabled = False
                 Return True
@@ -326,7 +326,7 @@ Public Class clsADSC
         Try
 
             '--check status
-            If mySYS.fs.Info.status = 0 Then
+            If mySYS.fs.Info.status = FSUIPC.simStatusType.CONNECTED Then
 
                 ' No report is sent on the ground; only Info.message changes.
                 If mySYS.fs.Airdata.onGround Then
@@ -381,19 +381,19 @@ Public Class clsADSC
     Public Sub dispose()
 
         If serviceTimer IsNot Nothing Then serviceTimer.Dispose()
-        Timer1.Dispose()
+        reportTimer.Dispose()
         MyBase.Finalize()
 
     End Sub
-    Private Sub startTimer() Handles serviceTimer.Elapsed
+    Private Sub serviceTimer_Elapsed() Handles serviceTimer.Elapsed
 
         ' Each Elapsed tick starts a new background thread, which does not keep the process alive.
-        Dim LoadThread As New Thread(AddressOf myTimerCode)
-        LoadThread.IsBackground = True
-        LoadThread.Start()
+        Dim worker As New Thread(AddressOf serviceThread)
+        worker.IsBackground = True
+        worker.Start()
 
     End Sub
-    Private Sub myTimerCode()
+    Private Sub serviceThread()
         sendADSC()
     End Sub
 
