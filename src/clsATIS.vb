@@ -88,19 +88,17 @@ Public Class clsATIS
     ''' </summary>
     Public Function ProcessHTTPRequest(request As Uri) As String
 
-        Dim resultXML As String
+        Dim result As String
         Dim res As Dictionary(Of String, String)
         Dim res2 As Dictionary(Of String, String)
 
         Try
             If mySYS.ATIS.Info.status = mdlUtils.STATUS.FAIL Then
-                resultXML = "SERVICE ERROR"
+                result = "SERVICE ERROR"
                 Exit Try
             End If
 
             Dim command As String = System.Web.HttpUtility.ParseQueryString(request.Query).Get("command")
-
-            Dim mms_param As String = ""
 
             Select Case command.ToLower
                 Case "generate"
@@ -151,10 +149,10 @@ Public Class clsATIS
 
         Catch ex As Exception
             mySYS.log.addlog("Error Processing ATIS request: " & ex.ToString, clsLog2.Level.FATAL, _module)
-            resultXML = "SERVICE ERROR"
+            result = "SERVICE ERROR"
         End Try
 
-        Return resultXML
+        Return result
 
     End Function
     Private Function decompose(ByVal s As String) As String
@@ -181,11 +179,7 @@ Public Class clsATIS
     Public Function compose(ByVal ICAO As String, Optional ByVal customMetar As String = Nothing) As String
         Try
 
-            Dim res As String = ""
-
-            res = mySYS.WeatherService.getATIS(ICAO, customMetar).message
-
-            Return res
+            Return mySYS.WeatherService.getATIS(ICAO, customMetar).message
 
         Catch ex As Exception
             mySYS.log.addlog("compose: Unable to create ATIS for (" & ICAO & ") -> " & ex.ToString, clsLog2.Level.FATAL, _module)
@@ -245,7 +239,6 @@ Public Class clsATIS
     Public Sub singleATIS(airport As String)
 
         Dim rAtis As ProSimUtilsCore.DATIS
-        Dim res As String = ""
 
         Dim sAtisSource As Object
         Dim msg As New clsMessages.DataLinkMessage
@@ -310,7 +303,6 @@ Public Class clsATIS
     ''' stops the monitor.
     ''' </summary>
     Public Sub autoATIS()
-        Dim res As String = ""
         Dim rAtis As ProSimUtilsCore.DATIS
         Dim sAtisSource As Object
 
@@ -388,18 +380,18 @@ Public Class clsATIS
     Public Structure _TEMPLATE
         Public name As String
         Public type As String
-        Public TERMINAL As o
-        Public ARRIVAL As o
-        Public DEPARTURE As o
-        Public ENROUTE As o
+        Public TERMINAL As _section
+        Public ARRIVAL As _section
+        Public DEPARTURE As _section
+        Public ENROUTE As _section
 
         Public Sub New(ICAO As String)
             name = ICAO
-            ARRIVAL = New o
-            DEPARTURE = New o
+            ARRIVAL = New _section
+            DEPARTURE = New _section
         End Sub
 
-        Public Structure o
+        Public Structure _section
             Public format As String
             Public remarks As String
             Public rate As Integer
