@@ -5,7 +5,7 @@ Imports System.Web
 Imports Newtonsoft
 
 Public Class clsSATCOM
-    Private Shared lz As String = "SATCOM"
+    Private Shared _module As String = "SATCOM"
     Private dictDirectory As Dictionary(Of String, DirectoryEntry) ' directory containing all contacts
     Private WithEvents skypeClient As Skype
     Public Info As _INFO
@@ -13,17 +13,17 @@ Public Class clsSATCOM
     Public Sub New()
         Try
             If CBool(mySYS.config.hp("ACARS.SATCOMEnabled")) Then
-                mySYS.log.addlog("Loading SATCOM module...", clsLog2.Level.INFO, lz)
+                mySYS.log.addlog("Loading SATCOM module...", clsLog2.Level.INFO, _module)
                 Me.dictDirectory = New Dictionary(Of String, DirectoryEntry)
                 Dim directoryLoaded As Boolean = Me.loadDirectory()
                 Me.skypeClient = New SkypeClass
                 If Not Me.skypeClient.Client.IsRunning Then
-                    mySYS.log.addlog("Skype not running... starting skype client", clsLog2.Level.DEBUG, lz)
+                    mySYS.log.addlog("Skype not running... starting skype client", clsLog2.Level.DEBUG, _module)
                     Me.skypeClient.Client.Start(False, False)
                 End If
                 Me.skypeClient.Client.Minimize()
 
-                mySYS.log.addlog(String.Format("SKYPE API Version: {0}", Me.skypeClient.ApiWrapperVersion), clsLog2.Level.DEBUG, lz)
+                mySYS.log.addlog(String.Format("SKYPE API Version: {0}", Me.skypeClient.ApiWrapperVersion), clsLog2.Level.DEBUG, _module)
 
                 If directoryLoaded Then Me.Info.status = STATUS.OK
                 Me.Info.callStatus = "IDLE"
@@ -33,13 +33,13 @@ Public Class clsSATCOM
         Catch ex As Exception
             Me.Info.status = STATUS.FAIL
             Me.Info.message = "SYSTEM ERROR"
-            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, lz)
+            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
         End Try
     End Sub
 
     Private Function loadDirectory() As Boolean
         Try
-            mySYS.log.addlog("Loading SATCOM directory...", clsLog2.Level.DEBUG, lz)
+            mySYS.log.addlog("Loading SATCOM directory...", clsLog2.Level.DEBUG, _module)
             Dim directoryFile As String = Application.StartupPath & "/config/satcomDirectory.xml"
             Me.dictDirectory.Clear()
             If fileExists(directoryFile) Then
@@ -53,15 +53,15 @@ Public Class clsSATCOM
                             Me.dictDirectory(CStr(Element.Attribute("alias"))) = New DirectoryEntry(CStr(Element.Attribute("alias")), ServiceKind.TeamSpeakChannel, channelName:=CStr(Element.Attribute("channel")))
                     End Select
                 Next
-                mySYS.log.addlog(String.Format("SATCOM entries: {0}", Me.dictDirectory.Count), clsLog2.Level.DEBUG, lz)
+                mySYS.log.addlog(String.Format("SATCOM entries: {0}", Me.dictDirectory.Count), clsLog2.Level.DEBUG, _module)
                 Return True
             Else 'Directory file does not exist
-                mySYS.log.addlog("SATCOM directory not found. Creating empty file.", clsLog2.Level.ERROR, lz)
+                mySYS.log.addlog("SATCOM directory not found. Creating empty file.", clsLog2.Level.ERROR, _module)
                 IO.File.WriteAllText(directoryFile, My.Resources.satcomDirectory)
                 Return True
             End If
         Catch ex As Exception
-            mySYS.log.addlog("Unable to load SATCOM Directory!" & vbNewLine & ex.ToString, clsLog2.Level.FATAL, lz)
+            mySYS.log.addlog("Unable to load SATCOM Directory!" & vbNewLine & ex.ToString, clsLog2.Level.FATAL, _module)
             Me.Info.status = STATUS.FAIL
             Me.Info.message = "DIRECTORY ERROR"
             Return False
@@ -84,27 +84,26 @@ Public Class clsSATCOM
             Next
             Return tmpString
         Catch ex As Exception
-            mySYS.log.addlog("Unable to get SATCOM Directory!" & vbNewLine & ex.ToString, clsLog2.Level.FATAL, lz)
+            mySYS.log.addlog("Unable to get SATCOM Directory!" & vbNewLine & ex.ToString, clsLog2.Level.FATAL, _module)
             Return ""
         End Try
     End Function
 
     Private Sub makeCall(ByVal str As String)
         Try
-            mySYS.log.addlog(String.Format("Making skype call to {0}", str), clsLog2.Level.DEBUG, lz)
+            mySYS.log.addlog(String.Format("Making skype call to {0}", str), clsLog2.Level.DEBUG, _module)
             Dim skypeCall As [Call]
             Select Case Me.dictDirectory(str).kind
                 Case ServiceKind.SkypeContact
-                    skypeCall = New CallClass
                     skypeCall = Me.skypeClient.PlaceCall(Me.dictDirectory(str).skypeUser)
-                    mySYS.log.addlog(String.Format("Skype call ID: {0}", skypeCall.Id), clsLog2.Level.DEBUG, lz)
+                    mySYS.log.addlog(String.Format("Skype call ID: {0}", skypeCall.Id), clsLog2.Level.DEBUG, _module)
             End Select
             Me.skypeClient.Attach(Me.skypeClient.Protocol, True)
 
             Me.Info.status = STATUS.OK
             Me.Info.message = ""
         Catch ex As Exception
-            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, lz)
+            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
             Me.Info.status = STATUS.WARN
             Me.Info.message = "CALL ERROR"
         End Try
@@ -122,7 +121,7 @@ Public Class clsSATCOM
                             mypacket.ProSimMessageID = "satcom.call.status"
                             add2queue = True
                             Me.Info.callStatus = "IDLE"
-                            mySYS.log.addlog(String.Format("Closing Skype call {0}({1})", .Id, .Status), clsLog2.Level.DEBUG, lz)
+                            mySYS.log.addlog(String.Format("Closing Skype call {0}({1})", .Id, .Status), clsLog2.Level.DEBUG, _module)
                         End With
                     Case TCallStatus.clsRouting, TCallStatus.clsRinging
                         With pCall
@@ -149,7 +148,7 @@ Public Class clsSATCOM
                             mypacket.ProSimMessageID = "satcom.call.incoming"
                             add2queue = True
                             Me.Info.callStatus = "RINGING"
-                            mySYS.log.addlog(String.Format("Inbound Skype call {0}: {1}({2})", .Id, .PartnerDisplayName, .PartnerHandle), clsLog2.Level.DEBUG, lz)
+                            mySYS.log.addlog(String.Format("Inbound Skype call {0}: {1}({2})", .Id, .PartnerDisplayName, .PartnerHandle), clsLog2.Level.DEBUG, _module)
                         End With
                     Case TCallStatus.clsFailed, TCallStatus.clsFinished, TCallStatus.clsRefused, TCallStatus.clsCancelled
                         With pCall
@@ -157,7 +156,7 @@ Public Class clsSATCOM
                             mypacket.ProSimMessageID = "satcom.call.status"
                             add2queue = True
                             Me.Info.callStatus = "IDLE"
-                            mySYS.log.addlog(String.Format("Cancelling Skype call {0}", .Id), clsLog2.Level.DEBUG, lz)
+                            mySYS.log.addlog(String.Format("Cancelling Skype call {0}", .Id), clsLog2.Level.DEBUG, _module)
                         End With
                     Case TCallStatus.clsInProgress
                         With pCall
@@ -202,7 +201,7 @@ Public Class clsSATCOM
             End Select
 
         Catch ex As Exception
-            mySYS.log.addlog("ProcessHTTPRequest: cannot process request (" & request.ToString & "): " & ex.ToString, clsLog2.Level.FATAL, lz)
+            mySYS.log.addlog("ProcessHTTPRequest: cannot process request (" & request.ToString & "): " & ex.ToString, clsLog2.Level.FATAL, _module)
             Return ""
         End Try
     End Function
@@ -219,7 +218,7 @@ Public Class clsSATCOM
                 tmpString &= Me.message
                 Return tmpString
             Catch ex As Exception
-                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, lz)
+                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
                 Return "ERROR"
             End Try
         End Function
