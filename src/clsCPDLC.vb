@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 ''' state, builds pilot requests from templates and passes controller uplinks to the display.
 ''' </summary>
 Public Class clsCPDLC
-    Private Shared _classn As String = "CPDLC"
+    Private Shared _classname As String = "CPDLC"
     Private _message As String = ""
     Private _validElements As String() = {"DM0", "DM1", "DM2", "DM3", "DM4", "DM5"}
     ''' <summary>
@@ -127,7 +127,7 @@ Public Class clsCPDLC
     Public Sub New()
         Try
             If CBool(mySYS.config.hp("General.CPDLCEnabled")) Then
-                mySYS.log.addlog("Starting CPDLC service...", clsLog2.Level.VERB, _classn)
+                mySYS.log.addlog("Starting CPDLC service...", clsLog2.Level.VERB, _classname)
                 Dim started As Boolean = startService()
                 ' The timer runs only when the message elements loaded, because every rendered
                 ' message depends on them.
@@ -137,7 +137,7 @@ Public Class clsCPDLC
                     serviceTimer.Start()
                     Info.status = mdlUtils.STATUS.OK
                 Else
-                    mySYS.log.addlog("Unable to start CPDLC service", clsLog2.Level.FATAL, _classn)
+                    mySYS.log.addlog("Unable to start CPDLC service", clsLog2.Level.FATAL, _classname)
                     Info.message = "UNABLE TO START"
                     Info.status = mdlUtils.STATUS.FAIL
                 End If
@@ -145,7 +145,7 @@ Public Class clsCPDLC
                 MyBase.Finalize()
             End If
         Catch ex As Exception
-            mySYS.log.addlog("Unable to start CPDLC service: " & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog("Unable to start CPDLC service: " & ex.ToString, clsLog2.Level.FATAL, _classname)
             If serviceTimer IsNot Nothing Then serviceTimer.Dispose()
             Info.status = mdlUtils.STATUS.FAIL
             Info.message = "UNABLE TO START"
@@ -238,17 +238,17 @@ Public Class clsCPDLC
                         Return ""
                     End If
                 Case "verify"
-                    Dim result2 As String = ""
+                    Dim valuesDump As String = ""
                     Dim values As Dictionary(Of String, String) = mdlUtils.validateHTTPRequest(request, Nothing, True, True)
                     If values("result") = "True" Then
                         For Each v As KeyValuePair(Of String, String) In values
-                            result2 &= String.Format("{0} => {1}", v.Key, v.Value) & vbCrLf
+                            valuesDump &= String.Format("{0} => {1}", v.Key, v.Value) & vbCrLf
                         Next
                     End If
                     ' Each verify starts a fresh message and discards the elements of any earlier
                     ' verify.
                     _currentMessage = New CPDLCMessage
-                    mySYS.log.addlog(result2, clsLog2.Level.DEBUG, _classn)
+                    mySYS.log.addlog(valuesDump, clsLog2.Level.DEBUG, _classname)
                     '===== DM6 (LEVEL)
                     If ((values("ALTFT") <> "") Or (values("ALTFL") <> "")) And ((values("OPTION") = "NONE" Or values("OPTION") = "")) Then
                         Dim vars As New Dictionary(Of String, String)
@@ -292,7 +292,6 @@ Public Class clsCPDLC
                     End If
                     '===== DM65/DM66 (REQUEST IS DUE TO)
                     If (values("DUETO") <> "NONE") And values("DUETO") <> "" Then
-                        Dim vars As New Dictionary(Of String, String)
                         ' WEATHER or WX selects DM65 and any other reason selects DM66; neither
                         ' takes variables.
                         _currentMessage.addElement(If(values("DUETO") = "WEATHER" Or values("DUETO") = "WX", "DM65", "DM66"), Nothing)
@@ -369,7 +368,7 @@ Public Class clsCPDLC
                 Case "stations"
                     Dim values As Dictionary(Of String, String) = mdlUtils.validateHTTPRequest(request, Nothing, True, True)
                     If values("result") = "true" Then
-                        Dim resultD As String = ""
+                        Dim debugList As String = ""
                         Dim stationList As String = ""
                         Dim source As Dictionary(Of String, String())
                         Select Case mySYS.config.hp("CPDLC.Source")
@@ -380,17 +379,17 @@ Public Class clsCPDLC
                             Case Else
                                 Return ""
                         End Select
-                        For Each si As KeyValuePair(Of String, String()) In source
-                            resultD &= si.Key & " => " & si.Value(0) & vbCrLf
+                        For Each station As KeyValuePair(Of String, String()) In source
+                            debugList &= station.Key & " => " & station.Value(0) & vbCrLf
                             ' Each station takes 19 columns: its name padded to 12 and its first
                             ' value padded to 7. Longer values are not cut, and every entry must
                             ' carry at least one value.
-                            stationList &= si.Key.PadRight(12, " "c) & si.Value(0).PadRight(7, " "c)
+                            stationList &= station.Key.PadRight(12, " "c) & station.Value(0).PadRight(7, " "c)
                         Next
                         ' A DEBUG parameter returns one readable "name => value" line per station
                         ' instead.
                         If values.ContainsKey("DEBUG") Then
-                            Return resultD
+                            Return debugList
                         Else
                             Return stationList
                         End If
@@ -400,7 +399,7 @@ Public Class clsCPDLC
             End Select
             Return "INVALID COMMAND"
         Catch ex As Exception
-            mySYS.log.addlog("Error processing CPDLC request: " & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog("Error processing CPDLC request: " & ex.ToString, clsLog2.Level.FATAL, _classname)
             ' Any exception, including a query value missing from the dictionary, is logged and
             ' answered with an empty string.
             Return ""
@@ -413,16 +412,16 @@ Public Class clsCPDLC
             ' Without variables the template is returned unchanged, placeholders included.
             If vars Is Nothing OrElse vars.Count = 0 Then Return _elements(key)
             Dim _str As String = _elements(key).ToUpper
-            Dim PatternPattern_Lookbehind = "{(\w*)}"
+            Dim placeholderPattern = "{(\w*)}"
             ' Matches placeholders such as "{LEVEL}"; group 1 holds the bare name, which is looked
             ' up upper-cased in vars.
-            Dim matches As MatchCollection = Regex.Matches(_str, PatternPattern_Lookbehind, RegexOptions.Singleline)
+            Dim matches As MatchCollection = Regex.Matches(_str, placeholderPattern, RegexOptions.Singleline)
 
             For Each matched As Match In matches
-                Dim tag1 As String = matched.Groups(0).Value   '{TAG}
-                Dim tag2 As String
+                Dim tag As String = matched.Groups(0).Value   '{TAG}
+                Dim value As String
                 If vars.ContainsKey(matched.Groups(1).Value.ToUpper) Then
-                    tag2 = vars(matched.Groups(1).Value.ToUpper)
+                    value = vars(matched.Groups(1).Value.ToUpper)
                 Else
                     ' One unfilled placeholder blanks the whole element, which then shows as empty
                     ' in the joined message.
@@ -432,14 +431,14 @@ Public Class clsCPDLC
                     Case "HOPPIE"
                         ' HOPPIE wraps each value in @ signs, so {LEVEL} with "FL350" becomes
                         ' "@FL350@". Every occurrence of the same tag is replaced in one pass.
-                        _str = Regex.Replace(_str, tag1, "@" & tag2 & "@")
+                        _str = Regex.Replace(_str, tag, "@" & value & "@")
                     Case Else
-                        _str = Regex.Replace(_str, tag1, tag2)
+                        _str = Regex.Replace(_str, tag, value)
                 End Select
             Next
             Return _str
         Catch ex As Exception
-            mySYS.log.addlog("replaceVars: " & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog("replaceVars: " & ex.ToString, clsLog2.Level.FATAL, _classname)
             Return ""
         End Try
     End Function
@@ -447,7 +446,7 @@ Public Class clsCPDLC
         Try
             _atc.remove()
         Catch ex As Exception
-            mySYS.log.addlog("Error processing CPDLC logoff. " & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog("Error processing CPDLC logoff. " & ex.ToString, clsLog2.Level.FATAL, _classname)
         End Try
     End Sub
     Public Sub CPDLCLogon(ByVal station As String, ByVal messageID As Integer, Optional ByVal request As Boolean = False)
@@ -459,7 +458,7 @@ Public Class clsCPDLC
 
             End If
         Catch ex As Exception
-            mySYS.log.addlog("Error processing CPDLC logon. " & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog("Error processing CPDLC logon. " & ex.ToString, clsLog2.Level.FATAL, _classname)
         End Try
 
     End Sub
@@ -470,13 +469,13 @@ Public Class clsCPDLC
         ' Drops the last two characters. _message must hold at least two, or Substring throws with
         ' no handler here.
         _message = _message.Substring(0, _message.Length - 2)
-        mySYS.log.addlog("CPDLC message created: " & _message, clsLog2.Level.INFO, _classn)
+        mySYS.log.addlog("CPDLC message created: " & _message, clsLog2.Level.INFO, _classname)
         Return _message
     End Function
 
     Private Function loadElements() As Boolean
         Try
-            mySYS.log.addlog("Loading message elements...", clsLog2.Level.DEBUG, _classn)
+            mySYS.log.addlog("Loading message elements...", clsLog2.Level.DEBUG, _classname)
             Dim CPDLCmessagesFile As String = Application.StartupPath & "/config/CPDLCMessages.xml"
             ' A missing file leaves the element table as it was and stops the service from
             ' starting.
@@ -489,20 +488,20 @@ Public Class clsCPDLC
                 ' attributes.
                 Dim xElements As List(Of Xml.Linq.XElement) = xDoc.Element("CPDLC").Elements.ToList
                 For Each element As Xml.Linq.XElement In xElements
-                    mySYS.log.addlog(String.Format("Loading CPDLC element: {0}", element.ToString), clsLog2.Level.DEBUG, _classn)
+                    mySYS.log.addlog(String.Format("Loading CPDLC element: {0}", element.ToString), clsLog2.Level.DEBUG, _classname)
 
                     ' A repeated id overwrites the earlier entry, so the last one in the file
                     ' wins.
                     _elements(CStr(element.Attribute("id"))) = CStr(element.Attribute("content"))
                 Next
-                mySYS.log.addlog("Elements loaded!", clsLog2.Level.DEBUG, _classn)
+                mySYS.log.addlog("Elements loaded!", clsLog2.Level.DEBUG, _classname)
                 Return True
             Else
-                mySYS.log.addlog("Elements File not found!", clsLog2.Level.DEBUG, _classn)
+                mySYS.log.addlog("Elements File not found!", clsLog2.Level.DEBUG, _classname)
                 Return False
             End If
         Catch ex As Exception
-            mySYS.log.addlog("Unable to load CPDLC message file: " & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog("Unable to load CPDLC message file: " & ex.ToString, clsLog2.Level.FATAL, _classname)
             Return False
         End Try
     End Function
@@ -545,7 +544,7 @@ Public Class clsCPDLC
             End With
             mySYS.prosim.send2CDU(acars)
         Catch ex As Exception
-            mySYS.log.addlog(String.Format("Unable to process CPDLC uplink message: ") & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog(String.Format("Unable to process CPDLC uplink message: ") & ex.ToString, clsLog2.Level.FATAL, _classname)
         End Try
 
     End Sub
@@ -553,7 +552,7 @@ Public Class clsCPDLC
         Try
 
         Catch ex As Exception
-            mySYS.log.addlog(String.Format("Unable to process CPDLC downlink message: ") & ex.ToString, clsLog2.Level.FATAL, _classn)
+            mySYS.log.addlog(String.Format("Unable to process CPDLC downlink message: ") & ex.ToString, clsLog2.Level.FATAL, _classname)
         End Try
     End Sub
 
@@ -597,14 +596,13 @@ Public Class clsCPDLC
         End Enum
         Public Overrides Function ToString() As String
             Try
-                Dim result As String = ""
-                Dim r2 As ArrayList = New ArrayList
+                Dim rendered As ArrayList = New ArrayList
                 For Each e As CPDLCMessage.Element In elements
-                    r2.Add(clsCPDLC.replaceVars(e.id, e.content))
+                    rendered.Add(clsCPDLC.replaceVars(e.id, e.content))
                 Next
                 ' Elements render in the order added and are joined with ", "; any failure yields
                 ' an empty string.
-                Return String.Join(", ", r2.ToArray)
+                Return String.Join(", ", rendered.ToArray)
             Catch ex As Exception
                 Return ""
             End Try
