@@ -416,7 +416,7 @@ Public Class clsMessages
         ' A request without a command parameter makes command Nothing, so ToLower throws and the
         ' Catch returns the error text.
         Dim command As String = System.Web.HttpUtility.ParseQueryString(request.Query).Get("command")
-        Dim msgId, msgQueue, msgText, msgOnCDU, msgPrinter, msgCDUchecked, _return As String
+        Dim msgId, msgQueue, msgText, msgPrinter, msgCDUchecked, _return As String
         Dim msg As DataLinkMessage
         Try
 
