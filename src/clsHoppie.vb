@@ -256,7 +256,6 @@ Public Class clsHoppie
         ' The company code is used when the query has no "to".
         Dim toAddress As String = mySYS.config.hp("HOPPIE.CompanyCode")
         Dim logon As String = mySYS.config.hp("HOPPIE.Logon")
-        Dim sendTo As String = ""
         For i As Integer = 0 To parameters.Length - 1
             Select Case parameters(i).Split("=")(0)
                 Case "type"
@@ -691,7 +690,6 @@ Public Class clsHoppie
                 Dim hResp As String = ""
                 hResp = mdlUtils.getHTML(req, True)
                 If hResp.StartsWith("ok") Then
-                    Dim DownPacket As String = hTo & " position {" & hMessage & "}"
                     mySYS.log.addlog("Position report sent: " & hMessage, clsLog2.Level.INFO, logName)
 
                 Else
@@ -786,14 +784,14 @@ Public Class clsHoppie
     ''' </summary>
     Private Function ParseMessage(ByVal message) As String
         Dim aMessage() As String = message.split(" ")
-        Dim sType As String = aMessage(0)
-        Dim sFixedType As String = sType.ToUpper
-        Dim sDestination As String = aMessage(1)
-        Dim sFixedDestination As String = "HOPPIE." & sDestination.ToUpper
+        Dim sSender As String = aMessage(0)
+        Dim sFixedSender As String = sSender.ToUpper
+        Dim sType As String = aMessage(1)
+        Dim sFixedType As String = "HOPPIE." & sType.ToUpper
         Dim sResult As String = ""
 
-        sResult = Replace(message, sType, sFixedType, 1, -1, vbTextCompare)
-        sResult = Replace(sResult, sDestination, sFixedDestination, 1, -1, vbTextCompare)
+        sResult = Replace(message, sSender, sFixedSender, 1, -1, vbTextCompare)
+        sResult = Replace(sResult, sType, sFixedType, 1, -1, vbTextCompare)
 
         Return sResult
     End Function
@@ -805,8 +803,6 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Sub hCheckIdentification()
         Dim old_from As String = mySYS.hoppie.getFrom
-        Dim aircraft_id As String = mySYS.FMS.TailNumber
-        Dim flight_id As String = mySYS.FMS.leg.FlightNumber
         Dim identification As String = ""
         ' Thanks to Option Compare Text, "flightid" also selects the flight number. Any other
         ' value uses the tail number.
