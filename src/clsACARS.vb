@@ -460,7 +460,6 @@ Partial Public Class clsACARS
                     Case "2S"
 
                         log.addlog("Processing WEATHER request", clsLog2.Level.INFO, _module)
-                        Dim wType As String = If(validKey("type", request), HttpUtility.ParseQueryString(request.Query).Get("type"), "")
                         Dim station1 As String = HttpUtility.ParseQueryString(request.Query).Get("station1")
                         Dim station2 As String = HttpUtility.ParseQueryString(request.Query).Get("station2")
                         Dim station3 As String = HttpUtility.ParseQueryString(request.Query).Get("station3")
