@@ -140,7 +140,7 @@ Public Class clsHoppie
             load("HOPPIE.PROCESSOR", 1)
             _hoppieQueue = New Queue(Of hoppieMessage)
             ' The status stays at error until a poll or ping succeeds.
-            Info.status = 2
+            Info.status = mdlUtils.STATUS.FAIL
             start()
             ' Start HOPPIE comms
             _poller = New clsPollService()
@@ -191,7 +191,7 @@ Public Class clsHoppie
             ' This is checked before the request is sent, so a missing company code never reaches
             ' the server.
             If mySYS.config.hp("HOPPIE.CompanyCode") = "" Then
-                Info.status = 1
+                Info.status = mdlUtils.STATUS.WARN
                 Info.message = "Company Code not set"
                 Return "ERROR: Company Code not set"
             End If
@@ -201,7 +201,7 @@ Public Class clsHoppie
             ' StartsWith is not affected by Option Compare Text, so only a lower-case "ok" counts
             ' as success.
             If _response.StartsWith("ok") Then
-                Info.status = 0
+                Info.status = mdlUtils.STATUS.OK
                 Info.message = ""
                 If silent Then
                     Return True
@@ -215,7 +215,7 @@ Public Class clsHoppie
             Else
                 mySYS.log.addlog("Ping response: " & _response, clsLog2.Level.WARN, logName)
                 ' A server refusal is a warning (1), while an exception below is an error (2).
-                Info.status = 1
+                Info.status = mdlUtils.STATUS.WARN
                 Info.message = _response
                 If Not silent Then
                     Return "ERROR: " & _response
@@ -228,7 +228,7 @@ Public Class clsHoppie
 
             mdlUtils.handleException(ex, logName, "Ping")
 
-            Info.status = 2
+            Info.status = mdlUtils.STATUS.FAIL
             Info.message = "HOPPIE SERVER" & vbNewLine & "UNAVAILABLE"
 
             Return False
@@ -247,10 +247,9 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Function ProcessHTTPRequest(ByVal qryParameters As String) As String
 
-        Dim request As String = qryParameters
         ' Parameters split on "&" and then on "=". A later duplicate overrides an earlier one, and
         ' a value is cut at its second "=". A type, packet or to parameter with no "=" throws.
-        Dim parameters() As String = (request.Split("&"))
+        Dim parameters() As String = qryParameters.Split("&")
         Dim type As String = ""
         Dim messageContent As String = ""
         ' The company code is used when the query has no "to".
@@ -872,12 +871,12 @@ Public Class clsHoppie
                 Else
                     mySYS.log.addlog("No new messages found.", clsLog2.Level.DEBUG, logName)
                 End If
-                Info.status = 0
+                Info.status = mdlUtils.STATUS.OK
                 Info.message = ""
 
             Else
                 mySYS.log.addlog("Error polling HOPPIE: " & newMessages, clsLog2.Level.ERROR, logName)
-                Info.status = 2
+                Info.status = mdlUtils.STATUS.FAIL
                 Info.message = newMessages
             End If
 
