@@ -893,7 +893,7 @@ Public Class clsHoppie
         Dim currentMSG As New hoppieMessage
 
         Try
-            ' In the shown code only this method dequeues, so a non-zero count seen here still
+            ' Only this method dequeues, so a non-zero count seen here still
             ' holds inside the lock.
             If _hoppieQueue.Count > 0 Then
                 SyncLock _hoppieQueue
