@@ -12,7 +12,7 @@ Public Class clsHoppie
     Private _companycode As String
     Private _address As String
     Private _from As String
-    Private _pa As ac
+    Private _poller As clsPollService
 
     Private _hoppieQueue As Queue(Of hoppieMessage)
 
@@ -140,10 +140,10 @@ Public Class clsHoppie
             load("HOPPIE.PROCESSOR", 1)
             _hoppieQueue = New Queue(Of hoppieMessage)
             ' The status stays at error until a poll or ping succeeds.
-            Info.status = 2
+            Info.status = mdlUtils.STATUS.FAIL
             start()
             ' Start HOPPIE comms
-            _pa = New ac()
+            _poller = New clsPollService()
         Else
             Finalize()
         End If
@@ -191,7 +191,7 @@ Public Class clsHoppie
             ' This is checked before the request is sent, so a missing company code never reaches
             ' the server.
             If mySYS.config.hp("HOPPIE.CompanyCode") = "" Then
-                Info.status = 1
+                Info.status = mdlUtils.STATUS.WARN
                 Info.message = "Company Code not set"
                 Return "ERROR: Company Code not set"
             End If
@@ -201,7 +201,7 @@ Public Class clsHoppie
             ' StartsWith is not affected by Option Compare Text, so only a lower-case "ok" counts
             ' as success.
             If _response.StartsWith("ok") Then
-                Info.status = 0
+                Info.status = mdlUtils.STATUS.OK
                 Info.message = ""
                 If silent Then
                     Return True
@@ -215,7 +215,7 @@ Public Class clsHoppie
             Else
                 mySYS.log.addlog("Ping response: " & _response, clsLog2.Level.WARN, logName)
                 ' A server refusal is a warning (1), while an exception below is an error (2).
-                Info.status = 1
+                Info.status = mdlUtils.STATUS.WARN
                 Info.message = _response
                 If Not silent Then
                     Return "ERROR: " & _response
@@ -228,7 +228,7 @@ Public Class clsHoppie
 
             mdlUtils.handleException(ex, logName, "Ping")
 
-            Info.status = 2
+            Info.status = mdlUtils.STATUS.FAIL
             Info.message = "HOPPIE SERVER" & vbNewLine & "UNAVAILABLE"
 
             Return False
@@ -247,16 +247,14 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Function ProcessHTTPRequest(ByVal qryParameters As String) As String
 
-        Dim request As String = qryParameters
         ' Parameters split on "&" and then on "=". A later duplicate overrides an earlier one, and
         ' a value is cut at its second "=". A type, packet or to parameter with no "=" throws.
-        Dim parameters() As String = (request.Split("&"))
+        Dim parameters() As String = qryParameters.Split("&")
         Dim type As String = ""
         Dim messageContent As String = ""
         ' The company code is used when the query has no "to".
         Dim toAddress As String = mySYS.config.hp("HOPPIE.CompanyCode")
         Dim logon As String = mySYS.config.hp("HOPPIE.Logon")
-        Dim sendTo As String = ""
         For i As Integer = 0 To parameters.Length - 1
             Select Case parameters(i).Split("=")(0)
                 Case "type"
@@ -666,7 +664,7 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Sub hSendPositionReport(ByVal hTo As String)
         ' Nothing is sent while the simulator status is 2.
-        If Not mySYS.fs.Info.status = 2 Then
+        If Not mySYS.fs.Info.status = FSUIPC.simStatusType.NOT_RUNNING Then
             ' Altitude is divided by 100 and truncated, so 35,240 gives 352.
             Dim AWD_alt As String = Int(mySYS.fs.Airdata.altitude / 100).ToString
             ' Decimal commas become dots, so the packet reads the same under cultures that use a
@@ -676,23 +674,21 @@ Public Class clsHoppie
             Dim AWD_ias As String = mySYS.fs.Airdata.ias.ToString
             Dim AWD_thdg As String = mySYS.fs.Airdata.tHdg.ToString
             Try
-                Dim hResponse As String = ""
                 Dim hMessage As String = ""
                 Dim req As String = mySYS.config.hp("HOPPIE.Address")
-                Dim log As String = mySYS.config.hp("HOPPIE.Logon")
+                Dim logon As String = mySYS.config.hp("HOPPIE.Logon")
 
-                Dim arrt8 As String = mySYS.FMS.leg.origin
-                Dim dayt8 As String = mySYS.FMS.leg.Destination
+                Dim origin As String = mySYS.FMS.leg.origin
+                Dim destination As String = mySYS.FMS.leg.Destination
 
                 ' With origin EGLL and destination LFPG this gives, for example,
                 ' "/data1/EGLL/LFPG/51.47/-0.45/352/270/280/".
-                hMessage = "/data1/" & arrt8 & "/" & dayt8 & "/" & AWD_glat & "/" & AWD_glon & "/" & AWD_alt & "/" & AWD_thdg & "/" & AWD_ias & "/"
+                hMessage = "/data1/" & origin & "/" & destination & "/" & AWD_glat & "/" & AWD_glon & "/" & AWD_alt & "/" & AWD_thdg & "/" & AWD_ias & "/"
 
-                req = req & "?logon=" & log & "&from=" & _from & "&to=" & hTo & "&type=position&packet=" & hMessage
+                req = req & "?logon=" & logon & "&from=" & _from & "&to=" & hTo & "&type=position&packet=" & hMessage
                 Dim hResp As String = ""
                 hResp = mdlUtils.getHTML(req, True)
                 If hResp.StartsWith("ok") Then
-                    Dim DownPacket As String = hTo & " position {" & hMessage & "}"
                     mySYS.log.addlog("Position report sent: " & hMessage, clsLog2.Level.INFO, logName)
 
                 Else
@@ -717,9 +713,9 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Function hSendMessage(ByVal type As String, ByVal message As String, Optional ByVal address As String = Nothing) As Boolean
         Dim req As String = mySYS.config.hp("HOPPIE.Address")
-        Dim log As String = mySYS.config.hp("HOPPIE.Logon")
+        Dim logon As String = mySYS.config.hp("HOPPIE.Logon")
         ' Only Nothing falls back to the company code. An empty address is used as given.
-        Dim to1 As String = If(IsNothing(address), mySYS.config.hp("HOPPIE.CompanyCode"), address)
+        Dim toAddress As String = If(IsNothing(address), mySYS.config.hp("HOPPIE.CompanyCode"), address)
         Dim strResponse As String = ""
 
         hCheckIdentification() ' Set the right identification to be used
@@ -727,7 +723,7 @@ Public Class clsHoppie
         ' This is built only for the log lines below.
         resolved &= mySYS.config.hp("HOPPIE.CompanyCode") & " " & type & " {" & message & "}"
 
-        req = mySYS.config.hp("HOPPIE.Address") & "?logon=" & log & "&from=" & _from & "&to=" & to1 & "&type=" & type & "&packet=" & message
+        req = mySYS.config.hp("HOPPIE.Address") & "?logon=" & logon & "&from=" & _from & "&to=" & toAddress & "&type=" & type & "&packet=" & message
 
         mySYS.log.addlog("HTTP request: " & hideLogon(req), clsLog2.Level.DEBUG, logName)
         strResponse = mdlUtils.getHTML(req, True)
@@ -787,14 +783,14 @@ Public Class clsHoppie
     ''' </summary>
     Private Function ParseMessage(ByVal message) As String
         Dim aMessage() As String = message.split(" ")
-        Dim sType As String = aMessage(0)
-        Dim sFixedType As String = sType.ToUpper
-        Dim sDestination As String = aMessage(1)
-        Dim sFixedDestination As String = "HOPPIE." & sDestination.ToUpper
+        Dim sSender As String = aMessage(0)
+        Dim sFixedSender As String = sSender.ToUpper
+        Dim sType As String = aMessage(1)
+        Dim sFixedType As String = "HOPPIE." & sType.ToUpper
         Dim sResult As String = ""
 
-        sResult = Replace(message, sType, sFixedType, 1, -1, vbTextCompare)
-        sResult = Replace(sResult, sDestination, sFixedDestination, 1, -1, vbTextCompare)
+        sResult = Replace(message, sSender, sFixedSender, 1, -1, vbTextCompare)
+        sResult = Replace(sResult, sType, sFixedType, 1, -1, vbTextCompare)
 
         Return sResult
     End Function
@@ -806,8 +802,6 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Public Sub hCheckIdentification()
         Dim old_from As String = mySYS.hoppie.getFrom
-        Dim aircraft_id As String = mySYS.FMS.TailNumber
-        Dim flight_id As String = mySYS.FMS.leg.FlightNumber
         Dim identification As String = ""
         ' Thanks to Option Compare Text, "flightid" also selects the flight number. Any other
         ' value uses the tail number.
@@ -869,7 +863,7 @@ Public Class clsHoppie
                     For Each message As System.Text.RegularExpressions.Match In hoppieMessages
                         mySYS.log.addlog(String.Format("Adding message {0} to queue.", message.Value), clsLog2.Level.DEBUG, logName)
                         ' This lock pairs with the one in ProcessHoppieMessages. The poll service
-                        ' (ac) fills the queue and the outer ServiceTask drains it.
+                        ' (clsPollService) fills the queue and the outer ServiceTask drains it.
                         SyncLock _hoppieQueue
                             _hoppieQueue.Enqueue(New hoppieMessage(clsMessages.DataLinkMessage.messageDirection.UPLINK, message.Groups(1).Value, message.Groups(2).Value, message.Groups(3).Value))
                         End SyncLock
@@ -877,12 +871,12 @@ Public Class clsHoppie
                 Else
                     mySYS.log.addlog("No new messages found.", clsLog2.Level.DEBUG, logName)
                 End If
-                Info.status = 0
+                Info.status = mdlUtils.STATUS.OK
                 Info.message = ""
 
             Else
                 mySYS.log.addlog("Error polling HOPPIE: " & newMessages, clsLog2.Level.ERROR, logName)
-                Info.status = 2
+                Info.status = mdlUtils.STATUS.FAIL
                 Info.message = newMessages
             End If
 
@@ -899,7 +893,7 @@ Public Class clsHoppie
         Dim currentMSG As New hoppieMessage
 
         Try
-            ' In the shown code only this method dequeues, so a non-zero count seen here still
+            ' Only this method dequeues, so a non-zero count seen here still
             ' holds inside the lock.
             If _hoppieQueue.Count > 0 Then
                 SyncLock _hoppieQueue
@@ -1024,8 +1018,6 @@ Public Class clsHoppie
     Public Sub processDownlink(ByRef msg As clsCPDLC.CPDLCMessage)
         ' Send it to the server
 
-        Dim DownPacket As String = ""
-        Dim hResponse As String = ""
         Dim hContent As String = "/data2/{0}/{1}/{2}/{3}"
         ' MIN 4, MRN 0, expected response Y and content "REQUEST CLIMB" give "/data2/4//Y/REQUEST
         ' CLIMB". A zero MRN is written as an empty field, matching how uplinks read an empty
@@ -1038,14 +1030,14 @@ Public Class clsHoppie
                                                mySYS.config.hp("HOPPIE.Logon"), _from,
                                                msg.Originator, "cpdlc", System.Web.HttpUtility.UrlEncode(
                                                hMessage))
-        hResponse = getHTML(_request, True)
+        getHTML(_request, True)
 
     End Sub
 
     ''' <summary>
     ''' This nested service polls the server and fills the queue that the outer ServiceTask drains.
     ''' </summary>
-    Private Class ac
+    Private Class clsPollService
         Inherits ProSimUtilsCore.ProSimUtilsService
 
         Public Sub New()
@@ -1063,7 +1055,7 @@ Public Class clsHoppie
         Public Overrides Sub ServiceTask()
 
             ' Polling runs when at least one of the two statuses is not 2.
-            If Not mySYS.prosim.Info.status = 2 Or Not mySYS.fs.Info.status = 2 Then
+            If Not mySYS.prosim.Info.status = 2 Or Not mySYS.fs.Info.status = FSUIPC.simStatusType.NOT_RUNNING Then
                 ' With no logon configured, polling is skipped.
                 If mySYS.config.hp("HOPPIE.Logon") <> "" Then
                     mySYS.hoppie.PollMessages()
