@@ -25,13 +25,13 @@ Public Class clsSATCOM
 
                 mySYS.log.addlog(String.Format("SKYPE API Version: {0}", Me.skypeClient.ApiWrapperVersion), clsLog2.Level.DEBUG, lz)
 
-                If directoryLoaded Then Me.Info.status = STATUS.OK
+                If directoryLoaded Then Me.Info.status = mdlUtils.STATUS.OK
                 Me.Info.callStatus = "IDLE"
             Else
                 Me.Finalize()
             End If
         Catch ex As Exception
-            Me.Info.status = STATUS.FAIL
+            Me.Info.status = mdlUtils.STATUS.FAIL
             Me.Info.message = "SYSTEM ERROR"
             mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, lz)
         End Try
@@ -62,7 +62,7 @@ Public Class clsSATCOM
             End If
         Catch ex As Exception
             mySYS.log.addlog("Unable to load SATCOM Directory!" & vbNewLine & ex.ToString, clsLog2.Level.FATAL, lz)
-            Me.Info.status = STATUS.FAIL
+            Me.Info.status = mdlUtils.STATUS.FAIL
             Me.Info.message = "DIRECTORY ERROR"
             Return False
         End Try
@@ -101,11 +101,11 @@ Public Class clsSATCOM
             End Select
             Me.skypeClient.Attach(Me.skypeClient.Protocol, True)
 
-            Me.Info.status = STATUS.OK
+            Me.Info.status = mdlUtils.STATUS.OK
             Me.Info.message = ""
         Catch ex As Exception
             mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, lz)
-            Me.Info.status = STATUS.WARN
+            Me.Info.status = mdlUtils.STATUS.WARN
             Me.Info.message = "CALL ERROR"
         End Try
     End Sub

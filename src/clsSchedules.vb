@@ -14,12 +14,12 @@ Public Class clsSchedules
     Public info As _INFO
 
     Public Sub New()
-        info.status = STATUS.FAIL
+        info.status = mdlUtils.STATUS.FAIL
 
         mySYS.log.addlog(String.Format("Initializing {0} Module", Me.label), clsLog2.Level.INFO, Me.label)
 
         Me._schedules = New DataTable
-        If Me.loadSchedules Then Me.info.status = STATUS.OK
+        If Me.loadSchedules Then Me.info.status = mdlUtils.STATUS.OK
 
     End Sub
 

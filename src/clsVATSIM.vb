@@ -34,7 +34,7 @@ Public Class clsVATSIM
     Public Sub New()
         If mySYS.config.hp("VATSIM.ClientEnabled") Then VATClient = New clsVATClient
         If mySYS.config.hp("General.VATSIMEnabled") Then
-            Info.status = STATUS.FAIL
+            Info.status = mdlUtils.STATUS.FAIL
             MyBase.load(moduleName, 60)
             start()
         End If
@@ -59,7 +59,7 @@ Public Class clsVATSIM
         Try
             Directory.CreateDirectory(dataPath)
             Using w As New WebClient
-                If Info.status <> STATUS.OK Then
+                If Info.status <> mdlUtils.STATUS.OK Then
                     mySYS.log.addlog("Downloading VATSIM status.txt...", clsLog2.Level.INFO, moduleName)
                     Info.url0 = New ArrayList
                     For Each l In w.DownloadString(CStr(mySYS.config.hp("VATSIM.StatusAddress"))).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
@@ -73,11 +73,11 @@ Public Class clsVATSIM
                 w.DownloadFile(url, dataFile & "_")
                 File.Copy(dataFile & "_", dataFile, True)
             End Using
-            Info.status = STATUS.OK
+            Info.status = mdlUtils.STATUS.OK
             Info.message = "VATSIM DATA OK"
         Catch ex As Exception
             handleException(ex, moduleName, "ServiceTask")
-            Info.status = STATUS.FAIL
+            Info.status = mdlUtils.STATUS.FAIL
             Info.message = "VATSIM DATA ERROR"
             Exit Sub
         End Try

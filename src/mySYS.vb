@@ -1,7 +1,5 @@
-Imports ProSimUtils
 Imports System.Net.Sockets
 
-Namespace Global.a
 ''' <summary>
 ''' Holds the shared subsystem instances and runs the startup and shutdown sequence.
 ''' </summary>
@@ -74,7 +72,7 @@ Module mySYS
     ''' <summary>
     ''' Major.Minor.Revision; the build number is left out.
     ''' </summary>
-    Friend appVersion As String = Global.ProSimUtils.My.Application.Info.Version.Major & "." & Global.ProSimUtils.My.Application.Info.Version.Minor & "." & Global.ProSimUtils.My.Application.Info.Version.Revision
+    Friend appVersion As String = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Revision
     Friend statusMessage As String = "SYSTEM: Starting..."
     Friend loadingCompleted As Boolean = False
 
@@ -262,4 +260,3 @@ Module mySYS
         log.save()
     End Sub
 End Module
-End Namespace
