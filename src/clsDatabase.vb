@@ -9,12 +9,12 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class clsDatabase
     Public tables As New Dictionary(Of String, clsTable)
-    Private Shared jc As String = "DATABASE"
+    Private Shared _module As String = "DATABASE"
 
 
     Sub New()
         'start logging
-        mySYS.log.addlog("Loading " & jc & " module...", clsLog2.Level.INFO, jc)
+        mySYS.log.addlog("Loading " & _module & " module...", clsLog2.Level.INFO, _module)
 
         ' Each name is both the dictionary key and the XML file name under DatabasePath.
         Dim tls() As String = {"airlines", "airports"}
@@ -128,12 +128,12 @@ Public Class clsDatabase
 
             Return RESPONSE
         Catch exData As EvaluateException
-            mySYS.log.addlog(exData.Message, clsLog2.Level.ERROR, jc)
+            mySYS.log.addlog(exData.Message, clsLog2.Level.ERROR, _module)
             RESPONSE.ResponseString = clsXML.fromError(9102, request.ToString, "", exData.Message)
             RESPONSE.ContentType = "text/xml"
             Return RESPONSE
         Catch ex As Exception
-            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jc)
+            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
             RESPONSE.ResponseString = clsXML.fromException(ex, request.ToString, True)
             RESPONSE.ContentType = "text/xml"
             Return RESPONSE
@@ -148,12 +148,12 @@ Public Class clsDatabase
     ''' <remarks></remarks>
     Public Sub unloadTable(tableName As String)
         Try
-            mySYS.log.addlog("Unloading table " & tableName & " ...", clsLog2.Level.INFO, jc)
+            mySYS.log.addlog("Unloading table " & tableName & " ...", clsLog2.Level.INFO, _module)
             If tables.ContainsKey(tableName) Then
                 tables.Remove(tableName)
             End If
         Catch ex As Exception
-            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jc)
+            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
         End Try
     End Sub
 
@@ -170,7 +170,7 @@ Public Class clsDatabase
             If tables.ContainsKey(tableName) Then
                 ' A second load of the same name is a no-op. Call unloadTable first to reload
                 ' from disk.
-                mySYS.log.addlog("Table (" & tableName & ") already loaded. Skiping...", clsLog2.Level.VERB, jc)
+                mySYS.log.addlog("Table (" & tableName & ") already loaded. Skiping...", clsLog2.Level.VERB, _module)
                 Return
             End If
 
@@ -178,7 +178,7 @@ Public Class clsDatabase
             Dim tb As New clsDatabase.clsTable(tableName)
             tables.Add(tableName, tb)
         Catch ex As Exception
-            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jc)
+            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
             mySYS.status.messages.set(9199)
         End Try
 
@@ -216,7 +216,7 @@ Public Class clsDatabase
 
                 'check if table exist
                 If Not tables.ContainsKey(strTable) Then
-                    mySYS.log.addlog(String.Format("Table {0} does not exist!", strTable), clsLog2.Level.ERROR, jc)
+                    mySYS.log.addlog(String.Format("Table {0} does not exist!", strTable), clsLog2.Level.ERROR, _module)
                     Return Nothing
                 End If
 
@@ -226,7 +226,7 @@ Public Class clsDatabase
                     tData = tables.Item(strTable).table.Select(strFilter)
                 Else
                     'any other column selection is not supported
-                    mySYS.log.addlog(String.Format("Query ({0}) not suported! ", qryString), clsLog2.Level.ERROR, jc)
+                    mySYS.log.addlog(String.Format("Query ({0}) not suported! ", qryString), clsLog2.Level.ERROR, _module)
                     Return Nothing
                 End If
             End If
@@ -235,7 +235,7 @@ Public Class clsDatabase
         Catch ex As Exception
             ' Any failure, including a bad filter, is logged and returns Nothing. Callers must
             ' handle Nothing as well as an empty array.
-            mySYS.log.addlog(ex.Message, clsLog2.Level.ERROR, jc)
+            mySYS.log.addlog(ex.Message, clsLog2.Level.ERROR, _module)
             Return Nothing
         End Try
     End Function
@@ -248,22 +248,22 @@ Public Class clsDatabase
     Public Sub unload()
         'unload databese and all tables
         Try
-            mySYS.log.addlog("Unloading " & jc & " ...", clsLog2.Level.INFO, jc)
+            mySYS.log.addlog("Unloading " & _module & " ...", clsLog2.Level.INFO, _module)
             ' After this, anything that reads tables fails until a new clsDatabase is created.
             tables = Nothing
 
             Finalize()
         Catch ex As Exception
-            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jc)
+            mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
         End Try
     End Sub
 
 
     Private Sub _verifyDatabaseDirectory()
-        mySYS.log.addlog("Verifying database folder...", clsLog2.Level.INFO, jc)
+        mySYS.log.addlog("Verifying database folder...", clsLog2.Level.INFO, _module)
 
         If Not IO.Directory.Exists(mySYS.cSettings.DatabasePath) Then
-            mySYS.log.addlog("<database> directory doesn't exist!", clsLog2.Level.WARN, jc)
+            mySYS.log.addlog("<database> directory doesn't exist!", clsLog2.Level.WARN, _module)
         End If
 
 
@@ -275,7 +275,7 @@ Public Class clsDatabase
     ''' <remarks></remarks>
     Public Class clsTable
         Implements IDisposable
-        Dim jh As String = "DATABASE.TABLE"
+        Dim _module As String = "DATABASE.TABLE"
         Private _table As DataTable
         Private _fields As New ArrayList
 
@@ -288,19 +288,19 @@ Public Class clsDatabase
                 'create new table
                 _table = New DataTable
                 _table.TableName = name
-                mySYS.log.addlog("Loading table (" & name & ")", clsLog2.Level.INFO, jh)
+                mySYS.log.addlog("Loading table (" & name & ")", clsLog2.Level.INFO, _module)
                 'verify if database file exists
                 If Not IO.File.Exists(userXMLfile) Then
-                    mySYS.log.addlog("Database table (" & name & ") not found. Creating default table...", clsLog2.Level.VERB, jh)
+                    mySYS.log.addlog("Database table (" & name & ") not found. Creating default table...", clsLog2.Level.VERB, _module)
                     ' With neither file present, the table keeps its name but has no columns
                     ' and no rows.
                     If Not IO.File.Exists(defaultXMLfile) Then
-                        mySYS.log.addlog("Default table (" & name & ") does not exist!", clsLog2.Level.ERROR, jh)
+                        mySYS.log.addlog("Default table (" & name & ") does not exist!", clsLog2.Level.ERROR, _module)
                         Me.Finalize()
                         Return
                     End If
                     IO.File.Copy(defaultXMLfile, userXMLfile)
-                    mySYS.log.addlog("Default table (" & name & ") created!", clsLog2.Level.DEBUG, jh)
+                    mySYS.log.addlog("Default table (" & name & ") created!", clsLog2.Level.DEBUG, _module)
                 End If
 
                 'load XML
@@ -332,10 +332,10 @@ Public Class clsDatabase
                 Next
 
                 'log
-                mySYS.log.addlog("Table (" & name & ") lodaded with " & _table.Columns.Count & " fields and " & _table.Rows.Count & " rows!", clsLog2.Level.INFO, jh)
+                mySYS.log.addlog("Table (" & name & ") lodaded with " & _table.Columns.Count & " fields and " & _table.Rows.Count & " rows!", clsLog2.Level.INFO, _module)
 
             Catch ex As Exception
-                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jh)
+                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
                 mySYS.status.messages.set(9199)
             End Try
         End Sub
@@ -376,7 +376,7 @@ Public Class clsDatabase
                 Return result
 
             Catch ex As Exception
-                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jh)
+                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
                 result.RESULT = QUERYRESULT._RESULT.UNKNOWN
                 Return result
             End Try
@@ -398,7 +398,7 @@ Public Class clsDatabase
 
 
             Catch ex As Exception
-                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jh)
+                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
                 result.RESULT = QUERYRESULT._RESULT.UNKNOWN
                 Return result
             End Try
@@ -418,7 +418,7 @@ Public Class clsDatabase
 
 
             Catch ex As Exception
-                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jh)
+                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
                 result.RESULT = QUERYRESULT._RESULT.UNKNOWN
             End Try
             Return result
@@ -429,7 +429,7 @@ Public Class clsDatabase
                 Dim xmlFile As String = mySYS.cSettings.DatabasePath & "\" & table.TableName & ".xml"
 
             Catch ex As Exception
-                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, jh)
+                mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, _module)
             End Try
         End Sub
 

@@ -1,7 +1,7 @@
 Option Compare Text
 Public Class clsKML
 
-	Private Powner As String = "KML"
+	Private _module As String = "KML"
 	''' <summary>
 	''' The private constructor keeps this class from being created outside itself.
 	''' </summary>

@@ -17,7 +17,7 @@ Public Class clsLog
 	End Enum
 
 	Public LogLevelList() As String = {"DEBUG", "VERB", "INFO", "WARN", "ERROR", "FATAL"}
-	Private powner As String = "LOG"
+	Private _module As String = "LOG"
 	Public lineNumber As Integer = 1
 	''' <summary>
 	''' Each thread keeps its own log text, so ShowLog, ShowErrors and saveLog see only lines added
@@ -162,15 +162,15 @@ Public Class clsLog
 		Try
 			' A missing folder counts as success; only an exception returns False.
 			If Directory.Exists(_path) Then
-				mySYS.log.addlog("Log directory found. Deleting files...", clsLog2.Level.DEBUG, powner)
+				mySYS.log.addlog("Log directory found. Deleting files...", clsLog2.Level.DEBUG, _module)
 				deleteAllFiles(_path)
 				Return True
 			Else
-				mySYS.log.addlog("Log directory not found. Nothing to do.", clsLog2.Level.DEBUG, powner)
+				mySYS.log.addlog("Log directory not found. Nothing to do.", clsLog2.Level.DEBUG, _module)
 				Return True
 			End If
 		Catch ex As Exception
-			handleException(ex, powner, "purgeLogFiles: Could not delete log files")
+			handleException(ex, _module, "purgeLogFiles: Could not delete log files")
 			Return False
 		End Try
 
@@ -180,15 +180,15 @@ Public Class clsLog
 		Dim _path As String = Application.StartupPath & "\error\"
 		Try
 			If Directory.Exists(_path) Then
-				mySYS.log.addlog("Error directory found. Deleting files...", clsLog2.Level.DEBUG, powner)
+				mySYS.log.addlog("Error directory found. Deleting files...", clsLog2.Level.DEBUG, _module)
 				deleteAllFiles(_path)
 				Return True
 			Else
-				mySYS.log.addlog("Error directory not found. Nothing to do.", clsLog2.Level.DEBUG, powner)
+				mySYS.log.addlog("Error directory not found. Nothing to do.", clsLog2.Level.DEBUG, _module)
 				Return True
 			End If
 		Catch ex As Exception
-			handleException(ex, powner, "PurgeDebugFiles: Could not delete debug files")
+			handleException(ex, _module, "PurgeDebugFiles: Could not delete debug files")
 			Return False
 		End Try
 
