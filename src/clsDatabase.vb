@@ -43,17 +43,17 @@ Public Class clsDatabase
 
         Try
             '**ANALIZAR EL REQUEST PARA CONSTRUIR EL RESPONSE
-            Dim qSrt As String = Web.HttpUtility.ParseQueryString(request.Query).Get("command")
+            Dim command As String = Web.HttpUtility.ParseQueryString(request.Query).Get("command")
 
             ' A request without a command parameter gets error 9001. Commands other than
             ' "query" get 9002.
-            If IsNothing(qSrt) Then
-                RESPONSE.ResponseString = clsXML.fromError(9001, request.ToString, "", "")
+            If IsNothing(command) Then
+                RESPONSE.ResponseString = clsXML.fromError(ErrorID.missing_command, request.ToString, "", "")
                 RESPONSE.ContentType = "text/xml"
                 Return RESPONSE
             End If
 
-            Select Case qSrt.ToLower
+            Select Case command.ToLower
                 Case "query"
                     'Return values of a db table
                     '/database?command=query
@@ -122,7 +122,7 @@ Public Class clsDatabase
                     End If
 
                 Case Else
-                    RESPONSE.ResponseString = clsXML.fromError(9002, request.ToString, "", "")
+                    RESPONSE.ResponseString = clsXML.fromError(ErrorID.invalid_command, request.ToString, "", "")
                     RESPONSE.ContentType = "text/xml"
             End Select
 
@@ -203,8 +203,6 @@ Public Class clsDatabase
             strTable = Nothing
             strColumn = Nothing
             strFilter = Nothing
-
-            Dim strStatement As Boolean = Nothing
 
             Dim m As Match = Regex.Match(qryString, p, RegexOptions.IgnoreCase)
             ' A string that does not match returns Nothing because tData is still Nothing. A
