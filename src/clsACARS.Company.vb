@@ -13,13 +13,13 @@ Partial Public Class clsACARS
                     log.addlog("INVALID ACARS LABEL: " & label, clsLog2.Level.WARN, _module)
                     Exit Sub
                 End If
-                Dim custom As Boolean = config.hp("ACARS.SendToCustomServer")
+                Dim custom As Boolean = config.getConfig("ACARS.SendToCustomServer")
                 ' The custom templates are read at start when the setting is on; turned on later, they are read now.
                 If custom AndAlso config.ACARS.customACARSMessages.defaultMessages Is Nothing Then config.ACARS.customACARSMessages.setCustom()
                 msg = New _ACARSMSG(label)
                 content = replaceContent(template(If(custom, config.ACARS.customACARSMessages, config.ACARS.ACARSMessages).defaultMessages))
                 msg.content = content
-                address = replaceAddress(If(custom, config.hp("ACARS.CustomServerAddress"), config.ACARS.serverAdress), msg)
+                address = replaceAddress(If(custom, config.getConfig("ACARS.CustomServerAddress"), config.ACARS.serverAdress), msg)
                 If custom Or config.ACARS.send2server Then sendMsg(address)
             Catch ex As Exception
                 handleException(ex, _module, "ACARSMSG:new (" & label & ")")

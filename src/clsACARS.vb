@@ -44,7 +44,7 @@ Partial Public Class clsACARS
             config.ACARS.ACARSMessages.setDefault()
 
             'CUSTOM MESSAGES
-            If config.hp("ACARS.SendToCustomServer") Then
+            If config.getConfig("ACARS.SendToCustomServer") Then
                 ' Custom messages are applied after the defaults, and only when SendToCustomServer
                 ' is on.
                 config.ACARS.customACARSMessages.setCustom()
@@ -59,7 +59,7 @@ Partial Public Class clsACARS
     ''' </summary>
     Public Sub updateETA()
         Try
-            Dim request As String = "http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=downlink&message=aoc.send.eta"
+            Dim request As String = "http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=acars&type=downlink&message=aoc.send.eta"
             Dim answer As String = ""
             log.addlog("Asking ProSim for ETA...", clsLog2.Level.DEBUG, _module)
             getHTML(request, True)
@@ -82,12 +82,12 @@ Partial Public Class clsACARS
             Select Case type
                 Case "INIT"
                     'INVOKE OCA FORWARD
-                    getHTML("http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.advisory.initialize&content=", True)
+                    getHTML("http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.advisory.initialize&content=", True)
                     'BUILD AS A UPLINK MESSAGE AND SEND TOT HE OCA
                 Case "DELAY"
-                    getHTML("http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.advisory.delay&content=", True)
+                    getHTML("http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.advisory.delay&content=", True)
                 Case "POST"
-                    getHTML("http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.advisory.post&content=", True)
+                    getHTML("http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.advisory.post&content=", True)
             End Select
             log.addlog(type & " ADVISORY SET", clsLog2.Level.INFO, _module)
         Catch ex As Exception
@@ -173,7 +173,7 @@ Partial Public Class clsACARS
                         toolz.uplinkMessage(_outgoingMessage)
 
                         'IF FLIGHT INFORMATION IS OK PRINT IT IN TO ACARS PRINTER 
-                        Select Case config.hp("ACARS.SourceAOCINIT").ToLower
+                        Select Case config.getConfig("ACARS.SourceAOCINIT").ToLower
                             Case "pfpx"
 
                                 If mySYS.PFPX.getService(currentFlight, _ref, Nothing) Then
@@ -249,7 +249,7 @@ Partial Public Class clsACARS
 
 
                             'GET ROUTE FROM SOURCE
-                            Select Case config.hp("ACARS.SourceAOCINIT").ToUpper
+                            Select Case config.getConfig("ACARS.SourceAOCINIT").ToUpper
                                 Case "PFPX"
                                     If Not sameFlight Then
                                         mySYS.PFPX.getService(currentFlight, "", New ArrayList From {flightNo, dep, arr})
@@ -297,12 +297,12 @@ Partial Public Class clsACARS
                         If currentFlight.isLoaded Then
                             'REQUEST LOADSHEET FROM SOURCE
 
-                            Select Case config.hp("ACARS.SourceLOADSHEET").ToLower
+                            Select Case config.getConfig("ACARS.SourceLOADSHEET").ToLower
                                 Case "pfpx"
                                     _outgoingMessage = mySYS.PFPX.getTemplate(currentFlight.FlightNumber, "pfpx.loadsheet.txt")
                                     mySYS.PFPX.uplinkLoadSheet(_outgoingMessage)
                                 Case "hoppie"
-                                    _outgoingMessage = getHTML(String.Format("http://127.0.0.1:{0}/hoppie?type=datareq&packet=IDENT.lsh", mySYS.config.hp("General.WWWPort")), True)
+                                    _outgoingMessage = getHTML(String.Format("http://127.0.0.1:{0}/hoppie?type=datareq&packet=IDENT.lsh", mySYS.config.getConfig("General.WWWPort")), True)
                                     mySYS.hoppie.uplinkLoadSheet(_outgoingMessage)
                             End Select
 
@@ -379,7 +379,7 @@ Partial Public Class clsACARS
                         query = ""
                         output = ""
 
-                        query = "http://" & config.hp("General.IP") & ":" & config.hp("General.WWWPort") & "/hoppie?type=datareq&packet=IDENT.lsh"
+                        query = "http://" & config.getConfig("General.IP") & ":" & config.getConfig("General.WWWPort") & "/hoppie?type=datareq&packet=IDENT.lsh"
                         output = getHTML(query, True)
 
                         Return output
@@ -791,16 +791,16 @@ Partial Public Class clsACARS
 
                 'COMMS FLOW CONTROL + CPDLC
 
-                CPDLC = config.hp("General.CPDLCEnabled")
-                Hoppie = config.hp("General.HOPPIEEnabled")
-                IVAO = config.hp("General.IVAOEnabled")
-                VATSIM = config.hp("General.VATSIMEnabled")
+                CPDLC = config.getConfig("General.CPDLCEnabled")
+                Hoppie = config.getConfig("General.HOPPIEEnabled")
+                IVAO = config.getConfig("General.IVAOEnabled")
+                VATSIM = config.getConfig("General.VATSIMEnabled")
                 ' Set when either IVAO or VATSIM is enabled.
                 onlineNetwork = (IVAO Or VATSIM)
-                TOPCAT = config.hp("General.TOPCATEnabled")
-                SATCOM = config.hp("ACARS.SATCOMEnabled")
+                TOPCAT = config.getConfig("General.TOPCATEnabled")
+                SATCOM = config.getConfig("ACARS.SATCOMEnabled")
 
-                Identification = config.hp("HOPPIE.Identification")
+                Identification = config.getConfig("HOPPIE.Identification")
 
                 appVersion = config.version.smallVersion
                 appDate = config.version.smallDate
@@ -808,19 +808,19 @@ Partial Public Class clsACARS
                 ' Padded to 17 characters. Longer text is not cut and shifts every later field.
                 progID = progID.PadRight(17, " ")
 
-                TOPCATWU = config.hp("TOPCAT.WeightUnits").ToUpper
+                TOPCATWU = config.getConfig("TOPCAT.WeightUnits").ToUpper
 
-                ServerAddress = CStr(config.hp("General.IP")).PadRight(15, " ")
-                ServerPort = CStr(config.hp("General.WWWPort")).PadRight(5, " ")
+                ServerAddress = CStr(config.getConfig("General.IP")).PadRight(15, " ")
+                ServerPort = CStr(config.getConfig("General.WWWPort")).PadRight(5, " ")
 
                 ' Left then PadRight yields exactly 3 characters for ICAO and 2 for IATA, whatever
                 ' the config holds.
-                ICAO = Left(config.hp("ACARS.CompanyICAO"), 3).PadRight(3, " ")
-                IATA = Left(config.hp("ACARS.CompanyIATA"), 2).PadRight(2, " ")
+                ICAO = Left(config.getConfig("ACARS.CompanyICAO"), 3).PadRight(3, " ")
+                IATA = Left(config.getConfig("ACARS.CompanyIATA"), 2).PadRight(2, " ")
 
                 Dim ComAdvisory_txt As String = ""
                 'DATALINK SELECTION
-                Select Case config.hp("ACARS.DATACom")
+                Select Case config.getConfig("ACARS.DATACom")
                     Case "VHF"
                         ComAdvisory_txt = config.ACARS.inactiveAdvisory.VHF
                     Case "HF"
@@ -835,7 +835,7 @@ Partial Public Class clsACARS
                 ' advisory text must not contain them. The result is padded to 24, never cut.
                 COMAdvisory = String.Format(ComAdvisory_txt).PadRight(24, " ")
                 ''SOURCE OF TOD AND CLD
-                Select Case config.hp("ACARS.SourceTODCLDC")
+                Select Case config.getConfig("ACARS.SourceTODCLDC")
                     Case "HOPPIE"
                         TODCLDCSource = "1"
                     Case "TOPCAT"
@@ -846,7 +846,7 @@ Partial Public Class clsACARS
                 End Select
 
                 '' CPDLC INFO STUFF
-                Select Case config.hp("CPDLC.HMI")
+                Select Case config.getConfig("CPDLC.HMI")
                     Case "ROCKWELL/COLLINS"
                         CPDLCHMI = "RC"
                     Case "HONEYWELL"
@@ -856,7 +856,7 @@ Partial Public Class clsACARS
 
                 'NETWORK DESTINATION
 
-                Select Case config.hp("CPDLC.Source")
+                Select Case config.getConfig("CPDLC.Source")
                     Case "HOPPIE"
                         CPDLCSource = "H"
                     Case "IVAO"
@@ -892,15 +892,15 @@ Partial Public Class clsACARS
             INIT &= progID
 
             'ADD PRINTER INFO
-            INIT &= If(CBool(config.hp("ACARS.PrinterEnabled")), "1", "0")
+            INIT &= If(CBool(config.getConfig("ACARS.PrinterEnabled")), "1", "0")
 
             INIT &= ServerAddress
             INIT &= ServerPort
 
-            INIT &= If(CBool(config.hp("General.CPDLCEnabled")), "DLNK", "ACARS").PadRight(6, " ")
+            INIT &= If(CBool(config.getConfig("General.CPDLCEnabled")), "DLNK", "ACARS").PadRight(6, " ")
             INIT &= If(Hoppie, "1", "0")
 
-            INIT &= If(CBool(config.hp("HOPPIE.MCDUApplication")), "1", "0")
+            INIT &= If(CBool(config.getConfig("HOPPIE.MCDUApplication")), "1", "0")
 
             INIT &= If(CPDLC, "1", "0")
             INIT &= If(SATCOM, "1", "0")
@@ -920,9 +920,9 @@ Partial Public Class clsACARS
             INIT &= WeatherService.weatherSource.ToUpper.PadRight(10, " ")
 
             'MESSAGES SOURCE
-            INIT &= config.hp("ACARS.SourceLOADSHEET").ToUpper.PadRight(10, " ")
-            INIT &= config.hp("ACARS.SourceAOCINIT").ToUpper.PadRight(10, " ")
-            INIT &= config.hp("ACARS.SourceATIS").ToUpper.PadRight(10, " ")
+            INIT &= config.getConfig("ACARS.SourceLOADSHEET").ToUpper.PadRight(10, " ")
+            INIT &= config.getConfig("ACARS.SourceAOCINIT").ToUpper.PadRight(10, " ")
+            INIT &= config.getConfig("ACARS.SourceATIS").ToUpper.PadRight(10, " ")
 
             'TOPCAT
             INIT &= TOPCATWU
@@ -957,7 +957,7 @@ Partial Public Class clsACARS
         Public Sub updateSensors()
             Try
 
-                Dim query As String = "http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=aircraft"
+                Dim query As String = "http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=aircraft"
                 'SEND REQUEST
                 Dim errorState As Boolean = Nothing
 
@@ -1089,7 +1089,7 @@ Partial Public Class clsACARS
                 If mySYS.prosim.Info.status <> mdlUtils.STATUS.CRITICAL Then
                     Dim sensorString As String = getSensors() 'GET SENSOR STRING
                     log.addlog("Sending SENSORS: " & sensorString, clsLog2.Level.INFO, moduleName)
-                    getHTML("http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=downlink&message=aoc.send.sensors", True)
+                    getHTML("http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=acars&type=downlink&message=aoc.send.sensors", True)
                 End If
             Catch ex As Exception
                 handleException(ex, moduleName, "sendSensors")
@@ -1204,8 +1204,8 @@ Partial Public Class clsACARS
                             ' Fuel and ETA reporting with a known ETA gives QE. Fuel without a
                             ' usable ETA gives QA. No fuel reporting gives QH, and ETA settings
                             ' are then ignored.
-                            If config.hp("ACARS.SendFuel") Then
-                                If config.hp("ACARS.SendETA") And (mySYS.ACARS.VARS._ETA <> "") Then
+                            If config.getConfig("ACARS.SendFuel") Then
+                                If config.getConfig("ACARS.SendETA") And (mySYS.ACARS.VARS._ETA <> "") Then
                                     uplinkAutoRTE = New clsACARSMSG("QE")
                                 Else
                                     uplinkAutoRTE = New clsACARSMSG("QA")
@@ -1242,7 +1242,7 @@ Partial Public Class clsACARS
 
                             ' _ETA is set by the "eta" HTTP command; while it is empty, QB is
                             ' chosen instead of QF.
-                            If config.hp("ACARS.SendETA") And (mySYS.ACARS.VARS._ETA <> "") Then
+                            If config.getConfig("ACARS.SendETA") And (mySYS.ACARS.VARS._ETA <> "") Then
                                 uplinkAutoOFF = New clsACARSMSG("QF")
                             Else
                                 uplinkAutoOFF = New clsACARSMSG("QB")
@@ -1378,7 +1378,7 @@ Partial Public Class clsACARS
                 If mySYS.prosim.Info.status <> mdlUtils.STATUS.CRITICAL Then
                     Dim oooiString As String = getOOOI()
                     log.addlog("Sending OOOI events: " & oooiString, clsLog2.Level.INFO, moduleName)
-                    Dim oooiMessage As String = "http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.send.oooi&content=" & oooiString
+                    Dim oooiMessage As String = "http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=acars&type=uplink&message=aoc.send.oooi&content=" & oooiString
                     getHTML(oooiMessage, True)
                 End If
             Catch ex As Exception
@@ -1395,15 +1395,15 @@ Partial Public Class clsACARS
         Public virtualPrinter As _virtualPrinter
         Public Sub New()
             ' The virtual printer works without the device: ACARS.PrinterEnabled gates only the device print.
-            log.addlog("Initializing printer " & mySYS.config.hp("ACARS.PrinterName"), clsLog2.Level.INFO, _module)
+            log.addlog("Initializing printer " & mySYS.config.getConfig("ACARS.PrinterName"), clsLog2.Level.INFO, _module)
             printPageHeading = "ACARS BEGIN  " & vbLf
             printPageFooting = vbLf & "ACARS END" & vbLf
             ' virtualPrinter is created only if this setting is on at construction.
             ' printMessage re-reads the setting on every call, so the two must agree.
-            If CBool(mySYS.config.hp("Advanced.EnableVirtualPrinter")) Then
+            If CBool(mySYS.config.getConfig("Advanced.EnableVirtualPrinter")) Then
                 virtualPrinter = New _virtualPrinter
             End If
-            _lineSize = CInt(mySYS.config.hp("ACARS.PrinterColumns"))
+            _lineSize = CInt(mySYS.config.getConfig("ACARS.PrinterColumns"))
         End Sub
 
         Public Function ProcessHTTPRequest(ByVal request As System.Uri) As String
@@ -1566,13 +1566,13 @@ Partial Public Class clsACARS
                 End If
 
 
-                If CBool(mySYS.config.hp("Advanced.EnableVirtualPrinter")) Then
+                If CBool(mySYS.config.getConfig("Advanced.EnableVirtualPrinter")) Then
                     virtualPrinter.print(printMessageContent)
                 End If
 
                 'RAW PRINT THE PAGE
-                If Not CBool(mySYS.config.hp("ACARS.PrinterEnabled")) Then Exit Sub
-                Dim printerName As String = CStr(mySYS.config.hp("ACARS.PrinterName"))
+                If Not CBool(mySYS.config.getConfig("ACARS.PrinterEnabled")) Then Exit Sub
+                Dim printerName As String = CStr(mySYS.config.getConfig("ACARS.PrinterName"))
                 Dim printDoc As New Drawing.Printing.PrintDocument
                 Dim printController As New Drawing.Printing.StandardPrintController
                 Using printDoc
@@ -1597,14 +1597,14 @@ Partial Public Class clsACARS
 
                 ' ACARS.FontStyle is a System.Drawing.FontStyle flag value: 0 regular, 1 bold, 2
                 ' italic, 3 bold italic, 4 underline, 8 strikeout.
-                Using _printFont As New Drawing.Font(mySYS.config.hp("ACARS.FontName").ToString(), CSng(mySYS.config.hp("ACARS.FontSize"))),
-                      _styledFont As New Drawing.Font(_printFont, CInt(mySYS.config.hp("ACARS.FontStyle")))
+                Using _printFont As New Drawing.Font(mySYS.config.getConfig("ACARS.FontName").ToString(), CSng(mySYS.config.getConfig("ACARS.FontSize"))),
+                      _styledFont As New Drawing.Font(_printFont, CInt(mySYS.config.getConfig("ACARS.FontStyle")))
 
                     'MARGINS ARE RELATIVE
-                    e.PageSettings.Margins.Left = CInt(mySYS.config.hp("ACARS.printerMarginLeft"))
+                    e.PageSettings.Margins.Left = CInt(mySYS.config.getConfig("ACARS.printerMarginLeft"))
                     'MUST SET THE WIDTH TO CONTINUOUS
                     e.PageSettings.Margins.Right = e.PageBounds.Width
-                    e.PageSettings.Margins.Top = CInt(mySYS.config.hp("ACARS.printerMarginTop"))
+                    e.PageSettings.Margins.Top = CInt(mySYS.config.getConfig("ACARS.printerMarginTop"))
                     log.addlog(String.Format("MARGINS INFO L: {0} | R: {1} | T: {2} | B: {3} | W: {4}", e.PageSettings.Margins.Left, e.PageSettings.Margins.Right, e.PageSettings.Margins.Top, e.PageSettings.Margins.Bottom, e.PageBounds.Width), clsLog2.Level.DEBUG, _module)
                     'DRAW STRING
                     e.Graphics.DrawString(Me.printMessageContent, _styledFont,
@@ -1621,7 +1621,7 @@ Partial Public Class clsACARS
             Try
 
                 log.addlog("Printing test page...", clsLog2.Level.DEBUG, _module)
-                Dim printerName As String = CStr(mySYS.config.hp("ACARS.PrinterName"))
+                Dim printerName As String = CStr(mySYS.config.getConfig("ACARS.PrinterName"))
                 Dim printDoc As New Drawing.Printing.PrintDocument
                 Dim printController As New Drawing.Printing.StandardPrintController
                 Using printDoc
@@ -1650,10 +1650,10 @@ Partial Public Class clsACARS
                 Dim txt As String
 
                 'MARGINS ARE RELATIVE
-                e.PageSettings.Margins.Left = CInt(mySYS.config.hp("ACARS.printerMarginLeft"))
+                e.PageSettings.Margins.Left = CInt(mySYS.config.getConfig("ACARS.printerMarginLeft"))
                 'MUST SET THE WIDTH TO CONTINUOUS
                 e.PageSettings.Margins.Right = e.PageBounds.Width
-                e.PageSettings.Margins.Top = CInt(mySYS.config.hp("ACARS.printerMarginTop"))
+                e.PageSettings.Margins.Top = CInt(mySYS.config.getConfig("ACARS.printerMarginTop"))
 
                 ' {5} is CRLF and {6} a tab, so each margin value sits on its own line after a
                 ' tab.
@@ -1765,7 +1765,7 @@ Partial Public Class clsACARS
                     ' BECAUSE THE REQUEST FROM HOPPIE's SERVER REQUIRES A CARRIAGE RETURN (& chr(13))
                     'AND THE CONNECTION WILL NOT BE CLOSED OR FINISH AND WILL KEEP WAITING FOR DATA
                     Dim ending As String = ", "
-                    Select Case config.hp("ACARS.SourceCLX").ToUpper
+                    Select Case config.getConfig("ACARS.SourceCLX").ToUpper
                         Case "SELF"
                             dlkM.destination = clsMessages.DataLinkMessage.messageNetwork.DATALINK
                             dlkM.queue = clsMessages.DataLinkQueues.ATS
@@ -1851,7 +1851,7 @@ Partial Public Class clsACARS
                     ' BECAUSE THE REQUEST FROM HOPPIE's SERVER REQUIRES A CARRIAGE RETURN (& chr(13))
                     'AND THE CONNECTION WILL NOT BE CLOSED OR FINISH AND WILL KEEP WAITING FOR DATA
                     Dim ending As String = ", "
-                    Select Case config.hp("ACARS.SourceCLX").ToUpper
+                    Select Case config.getConfig("ACARS.SourceCLX").ToUpper
                         Case "SELF"
                             dlkM.destination = clsMessages.DataLinkMessage.messageNetwork.DATALINK
                             dlkM.queue = clsMessages.DataLinkQueues.ATS

@@ -344,7 +344,7 @@ Public Class clsADSC
                 adsc &= "REPORT "
                 ' Identification is compared case-insensitively, and any value other than FLIGHTID
                 ' sends the tail number.
-                adsc &= If(mySYS.config.hp("HOPPIE.Identification") = "FLIGHTID", mySYS.FMS.leg.FlightNumber, mySYS.FMS.TailNumber)
+                adsc &= If(mySYS.config.getConfig("HOPPIE.Identification") = "FLIGHTID", mySYS.FMS.leg.FlightNumber, mySYS.FMS.TailNumber)
                 adsc &= " " & zTime
                 ' Commas become dots so that a comma decimal separator does not break the report.
                 ' Left truncates, so "-33.94612" becomes "-33.946" and a longitude of "151.17722"

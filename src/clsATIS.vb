@@ -67,7 +67,7 @@ Public Class clsATIS
         Public Function lblStatus() As String
             Dim res As String = ""
 
-            res &= "SOURCE: " & mySYS.config.hp("ACARS.SourceATIS") & vbCrLf
+            res &= "SOURCE: " & mySYS.config.getConfig("ACARS.SourceATIS") & vbCrLf
             res &= engine.ToString & vbCrLf
 
             If Not mySYS.ATIS.currentStation = "" Then
@@ -252,7 +252,7 @@ Public Class clsATIS
         rAtis = Nothing
 
 
-        sAtisSource = mySYS.config.hp("ACARS.SourceATIS")
+        sAtisSource = mySYS.config.getConfig("ACARS.SourceATIS")
 
         ' Under Option Compare Text, "vatsim" or "Weather" in the config still selects a source.
         Select Case sAtisSource
@@ -319,7 +319,7 @@ Public Class clsATIS
 
         rAtis = Nothing
 
-        sAtisSource = mySYS.config.hp("ACARS.SourceATIS")
+        sAtisSource = mySYS.config.getConfig("ACARS.SourceATIS")
 
         Select Case sAtisSource
             Case "VATSIM"

@@ -27,12 +27,12 @@ Public Class clsActiveSky
 
             ' The snapshot path is built once here, so a later change to the configured folder
             ' takes effect only in a new instance.
-            ASCurrentFile = mySYS.config.hp("ACARS.WeatherProgramFolder") & "\" & ASFile
+            ASCurrentFile = mySYS.config.getConfig("ACARS.WeatherProgramFolder") & "\" & ASFile
 
             'List AS Files
             mySYS.log.addlog("Checking AS Directory...", clsLog2.Level.INFO, fc)
 
-            If Directory.Exists(mySYS.config.hp("ACARS.WeatherProgramFolder")) Then
+            If Directory.Exists(mySYS.config.getConfig("ACARS.WeatherProgramFolder")) Then
                 mySYS.log.addlog("Directory exists", clsLog2.Level.INFO, fc)
 
             Else
@@ -43,7 +43,7 @@ Public Class clsActiveSky
 
             ' If the folder is missing, GetFiles throws and the catch logs it. ASCurrentFile is
             ' already set by then, so lookups work once the file appears.
-            For Each f In Directory.GetFiles(mySYS.config.hp("ACARS.WeatherProgramFolder"), "*.txt")
+            For Each f In Directory.GetFiles(mySYS.config.getConfig("ACARS.WeatherProgramFolder"), "*.txt")
                 mySYS.log.addlog(">> file: " & f, clsLog2.Level.DEBUG, fc)
             Next
 
@@ -190,7 +190,7 @@ Public Class clsActiveSky
                 mySYS.log.addlog("Active Sky file found!", clsLog2.Level.VERB, fc)
                 Return True
             Else
-                mySYS.log.addlog(String.Format("Active Sky file ({0}) NOT found in {1}", ASFile, mySYS.config.hp("ACARS.WeatherProgramFolder")), clsLog2.Level.ERROR, fc)
+                mySYS.log.addlog(String.Format("Active Sky file ({0}) NOT found in {1}", ASFile, mySYS.config.getConfig("ACARS.WeatherProgramFolder")), clsLog2.Level.ERROR, fc)
                 Return False
             End If
 

@@ -158,7 +158,7 @@ Public Class clsAircraft
 
     Sub New()
 
-        Dim aircraftSource As String = mySYS.config.hp("WB.CGSource")
+        Dim aircraftSource As String = mySYS.config.getConfig("WB.CGSource")
 
         Try
 
@@ -201,7 +201,7 @@ Public Class clsAircraft
 
             ' Runs for every source. A non-numeric cabin setting makes CInt throw; the catch logs
             ' it and leaves seatMap Nothing.
-            seatMap = New clsSeatmap(CInt(mySYS.config.hp("Aircraft.CabinLayout.Economy")), CInt(mySYS.config.hp("Aircraft.CabinLayout.FirstClass")))
+            seatMap = New clsSeatmap(CInt(mySYS.config.getConfig("Aircraft.CabinLayout.Economy")), CInt(mySYS.config.getConfig("Aircraft.CabinLayout.FirstClass")))
 
             mySYS.log.addlog("... aircraft initializitation completed!", clsLog2.Level.DEBUG, c_myID)
 

@@ -26,7 +26,7 @@ Public Class clsCPDLC
         ''' </summary>
         Public Function lblStatus() As String
             Dim ret As String = ""
-            ret &= "SOURCE: " & mySYS.config.hp("CPDLC.Source") & vbCrLf
+            ret &= "SOURCE: " & mySYS.config.getConfig("CPDLC.Source") & vbCrLf
             If mySYS.CPDLC._atc.isLogged Then
                 ret &= "LOGGED" & vbCrLf
                 ret &= "ATC: " & mySYS.CPDLC._atc.Station & vbCrLf
@@ -66,7 +66,7 @@ Public Class clsCPDLC
             End Get
         End Property
         Public Sub add(atcstation As String, messageID As Integer, Optional request As Boolean = False)
-            Select Case mySYS.config.hp("CPDLC.Source")
+            Select Case mySYS.config.getConfig("CPDLC.Source")
                 Case "VATSIM"
                     mySYS.log.addlog("Initializing logon process", clsLog2.Level.DEBUG, "CPDLC.ATC")
                     If mySYS.VATSIM.ClosestStations.ContainsKey(atcstation) Then
@@ -126,7 +126,7 @@ Public Class clsCPDLC
     Private WithEvents serviceTimer As System.Timers.Timer
     Public Sub New()
         Try
-            If CBool(mySYS.config.hp("General.CPDLCEnabled")) Then
+            If CBool(mySYS.config.getConfig("General.CPDLCEnabled")) Then
                 mySYS.log.addlog("Starting CPDLC service...", clsLog2.Level.VERB, _classn)
                 Dim started As Boolean = startService()
                 ' The timer runs only when the message elements loaded, because every rendered
@@ -153,7 +153,7 @@ Public Class clsCPDLC
     End Sub
     Public Function ProcessHTTPRequest(request As Uri) As String
         Try
-            If Not mySYS.config.hp("General.CPDLCEnabled") = True Then
+            If Not mySYS.config.getConfig("General.CPDLCEnabled") = True Then
                 Return "CPDLC NOT ENABLED"
             End If
             If mySYS.CPDLC.Info.status = mdlUtils.STATUS.FAIL Then
@@ -181,7 +181,7 @@ Public Class clsCPDLC
                     Result &= values("response").PadLeft(2)
                     Result &= values("content")
                     Dim strURL As String = String.Format("http://{0}:{1}/xml?query=acars&type=uplink&message=cpdlc.uplink.message&content={2}",
-                                                         mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port"), System.Web.HttpUtility.UrlEncode(Result))
+                                                         mySYS.config.getConfig("ProSim737.IPAddress"), mySYS.config.getConfig("ProSim737.Port"), System.Web.HttpUtility.UrlEncode(Result))
                     mdlUtils.getHTML(strURL, True)
                     Return ""
                 Case "logoff"
@@ -196,7 +196,7 @@ Public Class clsCPDLC
                         .expectedResponse = "N"
                         .Content = "LOGOFF"
                     End With
-                    Select Case mySYS.config.hp("CPDLC.Source")
+                    Select Case mySYS.config.getConfig("CPDLC.Source")
                         Case "HOPPIE"
                             mySYS.hoppie.processDownlink(msg)
                         Case "IVAO"
@@ -218,7 +218,7 @@ Public Class clsCPDLC
                             .expectedResponse = "Y"
                             .Content = "REQUEST LOGON"
                         End With
-                        Select Case mySYS.config.hp("CPDLC.Source")
+                        Select Case mySYS.config.getConfig("CPDLC.Source")
                             Case "HOPPIE"
                                 mySYS.hoppie.processDownlink(msg)
                             Case "IVAO"
@@ -325,7 +325,7 @@ Public Class clsCPDLC
                                     .expectedResponse = "N"
                                     .Content = _elements(elem)
                                 End With
-                                Select Case mySYS.config.hp("CPDLC.Source")
+                                Select Case mySYS.config.getConfig("CPDLC.Source")
                                     Case "HOPPIE"
                                         mySYS.hoppie.processDownlink(_currentMessage)
                                     Case "IVAO"
@@ -342,7 +342,7 @@ Public Class clsCPDLC
                             ' string. A repeated downlink therefore sends nothing but still
                             ' answers ACK.
                             If _currentMessage.ToString <> "" Then
-                                Select Case mySYS.config.hp("CPDLC.Source")
+                                Select Case mySYS.config.getConfig("CPDLC.Source")
                                     Case "HOPPIE"
                                         ' Only HOPPIE fills the header fields here; IVAO and
                                         ' VATSIM receive just the rendered element text.
@@ -372,7 +372,7 @@ Public Class clsCPDLC
                         Dim resultD As String = ""
                         Dim stationList As String = ""
                         Dim source As Dictionary(Of String, String())
-                        Select Case mySYS.config.hp("CPDLC.Source")
+                        Select Case mySYS.config.getConfig("CPDLC.Source")
                             Case "IVAO"
                                 source = mySYS.IVAO.ClosestStations
                             Case "VATSIM"
@@ -428,7 +428,7 @@ Public Class clsCPDLC
                     ' in the joined message.
                     Return ""
                 End If
-                Select Case mySYS.config.hp("CPDLC.Source")
+                Select Case mySYS.config.getConfig("CPDLC.Source")
                     Case "HOPPIE"
                         ' HOPPIE wraps each value in @ signs, so {LEVEL} with "FL350" becomes
                         ' "@FL350@". Every occurrence of the same tag is replaced in one pass.
@@ -455,7 +455,7 @@ Public Class clsCPDLC
             _atc.add(station, messageID, request)
             If _atc.isLogged Then
                 mdlUtils.getHTML(String.Format("http://{0}:{1}/xml?query=acars&type=downlink&message=cpdlc.logon.response",
-                                                          mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port")), True)
+                                                          mySYS.config.getConfig("ProSim737.IPAddress"), mySYS.config.getConfig("ProSim737.Port")), True)
 
             End If
         Catch ex As Exception

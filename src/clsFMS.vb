@@ -50,7 +50,7 @@ Public Class clsFMS
     Public Sub connectFMS()
         Try
             Info.status = 1
-            link.Connect(mySYS.config.hp("ProSim737.IPAddress"), True)
+            link.Connect(mySYS.config.getConfig("ProSim737.IPAddress"), True)
             mySYS.log.addlog("Connected to ProSim FMS", clsLog2.Level.INFO, moduleName)
             fms_onDataChange()
         Catch ex As Exception

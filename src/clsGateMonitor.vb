@@ -36,7 +36,7 @@ Public Class clsGateMonitor
         Try
             Dim status As String = HttpUtility.ParseQueryString(request.Query).Get("status")
             If status IsNot Nothing Then
-                If mySYS.config.hp("GateMonitor.Mode") <> "MANUAL" Then
+                If mySYS.config.getConfig("GateMonitor.Mode") <> "MANUAL" Then
                     response.ResponseString = "GATE MONITOR NOT IN MANUAL MODE"
                 Else
                     clsStatus.Instance.text = status.ToUpper

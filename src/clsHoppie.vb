@@ -127,10 +127,10 @@ Public Class clsHoppie
 #Region "HOPPIE INIT"
     Public Sub New()
 
-        Me._enabled = mySYS.config.hp("General.HOPPIEEnabled")
-        Me._logon = mySYS.config.hp("HOPPIE.Logon")
-        Me._companycode = mySYS.config.hp("HOPPIE.CompanyCode")
-        Me._address = mySYS.config.hp("HOPPIE.Address")
+        Me._enabled = mySYS.config.getConfig("General.HOPPIEEnabled")
+        Me._logon = mySYS.config.getConfig("HOPPIE.Logon")
+        Me._companycode = mySYS.config.getConfig("HOPPIE.CompanyCode")
+        Me._address = mySYS.config.getConfig("HOPPIE.Address")
         Me._from = ""
 
         ' Option Compare Text makes this, and every Select Case on strings in this file,
@@ -190,7 +190,7 @@ Public Class clsHoppie
 
             ' This is checked before the request is sent, so a missing company code never reaches
             ' the server.
-            If mySYS.config.hp("HOPPIE.CompanyCode") = "" Then
+            If mySYS.config.getConfig("HOPPIE.CompanyCode") = "" Then
                 Info.status = 1
                 Info.message = "Company Code not set"
                 Return "ERROR: Company Code not set"
@@ -254,8 +254,8 @@ Public Class clsHoppie
         Dim type As String = ""
         Dim messageContent As String = ""
         ' The company code is used when the query has no "to".
-        Dim toAddress As String = mySYS.config.hp("HOPPIE.CompanyCode")
-        Dim logon As String = mySYS.config.hp("HOPPIE.Logon")
+        Dim toAddress As String = mySYS.config.getConfig("HOPPIE.CompanyCode")
+        Dim logon As String = mySYS.config.getConfig("HOPPIE.Logon")
         Dim sendTo As String = ""
         For i As Integer = 0 To parameters.Length - 1
             Select Case parameters(i).Split("=")(0)
@@ -477,7 +477,7 @@ Public Class clsHoppie
     ''' <remarks></remarks>
     Private Function toRequest(ByVal request As String) As String
         Try
-            request = mySYS.config.hp("HOPPIE.Address") & "?" & request
+            request = mySYS.config.getConfig("HOPPIE.Address") & "?" & request
             Return mdlUtils.getHTML(request, True)
         Catch ex As Exception
             ' The logon is masked before logging.
@@ -545,7 +545,7 @@ Public Class clsHoppie
                         Select Case CStr(True)
                             Case "PULL"
                             Case True
-                                Dim toPacket As String = "http://" & mySYS.config.hp("ProSim737.IPAddress") & ":" & mySYS.config.hp("ProSim737.Port") _
+                                Dim toPacket As String = "http://" & mySYS.config.getConfig("ProSim737.IPAddress") & ":" & mySYS.config.getConfig("ProSim737.Port") _
                                     & "/xml?query=acars&type=uplink&message=HOPPIE MSG" _
                                     & "&content=" & System.Web.HttpUtility.UrlEncode(getOnlyMessage(message))
                                 mdlUtils.getHTML(toPacket, True)
@@ -555,7 +555,7 @@ Public Class clsHoppie
                         End Select
                     Case "ads-c"
                         mySYS.log.addlog("ADS-C message received: " & message, clsLog2.Level.INFO, logName)
-                        If mySYS.config.hp("HOPPIE.ADSCenabled") Then
+                        If mySYS.config.getConfig("HOPPIE.ADSCenabled") Then
                             hProcessADSCMessage(message)
                         Else
                             mySYS.log.addlog("ADS-C disabled. Skiping...", clsLog2.Level.WARN, logName)
@@ -565,8 +565,8 @@ Public Class clsHoppie
                         mySYS.log.addlog("CPDLC messages are not suported yet", clsLog2.Level.WARN, logName)
                     Case "posreq"
                         mySYS.log.addlog("POSREQ received", clsLog2.Level.INFO, logName)
-                        If mySYS.config.hp("HOPPIE.PosReqEnabled") Then
-                            If mySYS.config.hp("HOPPIE.PosReqAutoResponder") Then
+                        If mySYS.config.getConfig("HOPPIE.PosReqEnabled") Then
+                            If mySYS.config.getConfig("HOPPIE.PosReqAutoResponder") Then
                                 ' The reply goes to the sender, which is the first space-separated
                                 ' field of the message.
                                 hSendPositionReport(message.Split(New Char() {" "})(0))
@@ -621,7 +621,7 @@ Public Class clsHoppie
 
         Dim response As String = ""
 
-        Dim _request As String = mySYS.config.hp("HOPPIE.Address") & "?logon=" & mySYS.config.hp("HOPPIE.Logon") & "&from=" & _from & "&to=" & mySYS.FMS.leg.FlightNumber & "&type=poll&packet="
+        Dim _request As String = mySYS.config.getConfig("HOPPIE.Address") & "?logon=" & mySYS.config.getConfig("HOPPIE.Logon") & "&from=" & _from & "&to=" & mySYS.FMS.leg.FlightNumber & "&type=poll&packet="
 
         Try
             response = mdlUtils.getHTML(_request, True)
@@ -678,8 +678,8 @@ Public Class clsHoppie
             Try
                 Dim hResponse As String = ""
                 Dim hMessage As String = ""
-                Dim req As String = mySYS.config.hp("HOPPIE.Address")
-                Dim log As String = mySYS.config.hp("HOPPIE.Logon")
+                Dim req As String = mySYS.config.getConfig("HOPPIE.Address")
+                Dim log As String = mySYS.config.getConfig("HOPPIE.Logon")
 
                 Dim arrt8 As String = mySYS.FMS.leg.origin
                 Dim dayt8 As String = mySYS.FMS.leg.Destination
@@ -716,18 +716,18 @@ Public Class clsHoppie
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function hSendMessage(ByVal type As String, ByVal message As String, Optional ByVal address As String = Nothing) As Boolean
-        Dim req As String = mySYS.config.hp("HOPPIE.Address")
-        Dim log As String = mySYS.config.hp("HOPPIE.Logon")
+        Dim req As String = mySYS.config.getConfig("HOPPIE.Address")
+        Dim log As String = mySYS.config.getConfig("HOPPIE.Logon")
         ' Only Nothing falls back to the company code. An empty address is used as given.
-        Dim to1 As String = If(IsNothing(address), mySYS.config.hp("HOPPIE.CompanyCode"), address)
+        Dim to1 As String = If(IsNothing(address), mySYS.config.getConfig("HOPPIE.CompanyCode"), address)
         Dim strResponse As String = ""
 
         hCheckIdentification() ' Set the right identification to be used
         Dim resolved As String = ""
         ' This is built only for the log lines below.
-        resolved &= mySYS.config.hp("HOPPIE.CompanyCode") & " " & type & " {" & message & "}"
+        resolved &= mySYS.config.getConfig("HOPPIE.CompanyCode") & " " & type & " {" & message & "}"
 
-        req = mySYS.config.hp("HOPPIE.Address") & "?logon=" & log & "&from=" & _from & "&to=" & to1 & "&type=" & type & "&packet=" & message
+        req = mySYS.config.getConfig("HOPPIE.Address") & "?logon=" & log & "&from=" & _from & "&to=" & to1 & "&type=" & type & "&packet=" & message
 
         mySYS.log.addlog("HTTP request: " & hideLogon(req), clsLog2.Level.DEBUG, logName)
         strResponse = mdlUtils.getHTML(req, True)
@@ -811,7 +811,7 @@ Public Class clsHoppie
         Dim identification As String = ""
         ' Thanks to Option Compare Text, "flightid" also selects the flight number. Any other
         ' value uses the tail number.
-        If mySYS.config.hp("HOPPIE.Identification") = "FLIGHTID" Then
+        If mySYS.config.getConfig("HOPPIE.Identification") = "FLIGHTID" Then
             identification = mySYS.FMS.leg.FlightNumber
         Else
             identification = mySYS.FMS.TailNumber()
@@ -853,7 +853,7 @@ Public Class clsHoppie
 
             Dim peek_url As String = "{0}?logon={1}&from={2}&to={3}&type=poll"
 
-            Dim target_url As String = String.Format(peek_url, mySYS.config.hp("HOPPIE.Address"), mySYS.config.hp("HOPPIE.Logon"), _from, mySYS.config.hp("ACARS.CompanyICAO"))
+            Dim target_url As String = String.Format(peek_url, mySYS.config.getConfig("HOPPIE.Address"), mySYS.config.getConfig("HOPPIE.Logon"), _from, mySYS.config.getConfig("ACARS.CompanyICAO"))
 
             newMessages = getHTML(target_url, True)
 
@@ -1034,8 +1034,8 @@ Public Class clsHoppie
         Dim _url As String = "{0}?logon={1}&from={2}&to={3}&type={4}&packet={5}"
         ' Only the packet is URL-encoded, because it carries slashes and spaces. The message is
         ' sent from the station callsign, which the poll collects replies for, back to its Originator.
-        Dim _request As String = String.Format(_url, mySYS.config.hp("HOPPIE.Address"),
-                                               mySYS.config.hp("HOPPIE.Logon"), _from,
+        Dim _request As String = String.Format(_url, mySYS.config.getConfig("HOPPIE.Address"),
+                                               mySYS.config.getConfig("HOPPIE.Logon"), _from,
                                                msg.Originator, "cpdlc", System.Web.HttpUtility.UrlEncode(
                                                hMessage))
         hResponse = getHTML(_request, True)
@@ -1050,7 +1050,7 @@ Public Class clsHoppie
 
         Public Sub New()
             Try
-                load("HOPPIE.POLL", mySYS.config.hp("HOPPIE.Poll"))
+                load("HOPPIE.POLL", mySYS.config.getConfig("HOPPIE.Poll"))
                 start()
             Catch ex As Exception
                 ' The failure is only logged, so the outer module still finishes construction
@@ -1065,7 +1065,7 @@ Public Class clsHoppie
             ' Polling runs when at least one of the two statuses is not 2.
             If Not mySYS.prosim.Info.status = 2 Or Not mySYS.fs.Info.status = 2 Then
                 ' With no logon configured, polling is skipped.
-                If mySYS.config.hp("HOPPIE.Logon") <> "" Then
+                If mySYS.config.getConfig("HOPPIE.Logon") <> "" Then
                     mySYS.hoppie.PollMessages()
                 End If
             End If

@@ -30,7 +30,7 @@ Public Class clsLandPerformance
     Public Sub New(ByVal LInfo As clsTOPCAT.LInfo)
         myLInfo = LInfo
         myAircraft = mySYS.TOPCAT.myAircraft
-        isKG = mySYS.config.hp("TOPCAT.WeightUnits") = "KG"
+        isKG = mySYS.config.getConfig("TOPCAT.WeightUnits") = "KG"
     End Sub
 
     Public Function landTpl(ByVal data As String) As String
@@ -112,7 +112,7 @@ Public Class clsLandPerformance
             rMlw = CStr(If(isKG, rMlw, Math.Round(myLBS.kgToLbs(rMlw))))
             tplData = tplData.Replace("{MLW}", rMlw)
             tplData = tplData.Replace("{LW}", myLInfo.LW)
-            tplData = tplData.Replace("{WU}", mySYS.config.hp("TOPCAT.WeightUnits"))
+            tplData = tplData.Replace("{WU}", mySYS.config.getConfig("TOPCAT.WeightUnits"))
             Return tplData
         Catch ex As Exception
             HandleException(ex, conMod, "landTpl")
@@ -133,7 +133,7 @@ Public Class clsLandPerformance
         Dim modeREGISTRATION As String = ""
         Dim modeSHORTBEGIN As String = ""
         Try
-            Dim wUnit As String = mySYS.config.hp("TOPCAT.WeightUnits")
+            Dim wUnit As String = mySYS.config.getConfig("TOPCAT.WeightUnits")
             mySYS.log.addlog("Calculating Landing performance...", clsLog2.Level.VERB, conMod)
             ' The airport's runway list must be loaded before GetRunwayID can resolve the runway.
             ' A negative ID means the runway was not found.

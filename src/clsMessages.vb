@@ -68,15 +68,15 @@ Public Class clsMessages
             PSUqueue.Add(DataLinkQueues.CPDLC, New MessageQueue("CPDLC", 32))
             ' A config value that CBool cannot convert throws, the Catch below ends loading, and
             ' the queues after it are not added and start is never called.
-            If CBool(mySYS.config.hp("General.HOPPIEEnabled")) Then
+            If CBool(mySYS.config.getConfig("General.HOPPIEEnabled")) Then
                 PSUqueue.Add(DataLinkQueues.HOPPIE, New MessageQueue("HOPPIE", 64))
             End If
 
-            If CBool(mySYS.config.hp("IVAO.IVAPEnabled")) Then
+            If CBool(mySYS.config.getConfig("IVAO.IVAPEnabled")) Then
                 PSUqueue.Add(DataLinkQueues.IVAO, New MessageQueue("IVAO", 64))
             End If
 
-            If CBool(mySYS.config.hp("VATSIM.ClientEnabled")) Then
+            If CBool(mySYS.config.getConfig("VATSIM.ClientEnabled")) Then
                 PSUqueue.Add(DataLinkQueues.VATSIM, New MessageQueue("VATSIM", 64))
             End If
 

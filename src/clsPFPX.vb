@@ -12,7 +12,7 @@ Public Class clsPFPX
     ''' Built from config when the field is initialised. The watcher filter below must name the same
     ''' file.
     ''' </summary>
-    Private PFPX_VARS_FILE As String = mySYS.config.hp("PFPX.DataFolder") & "\schedules.txt"
+    Private PFPX_VARS_FILE As String = mySYS.config.getConfig("PFPX.DataFolder") & "\schedules.txt"
     ''' <summary>
     ''' Holds only flights that have a Release and AircraftType B738, keyed 1..n in file order. Key
     ''' 0 never occurs, so callers use 0 for "no service".
@@ -37,21 +37,21 @@ Public Class clsPFPX
         Try
             ' Status stays 2 until ReadSchedules succeeds and sets it to 0.
             Info.status = 2
-            If mySYS.config.hp("General.PFPXEnabled") Then
+            If mySYS.config.getConfig("General.PFPXEnabled") Then
                 mySYS.log.addlog("Loading PFPX module...", clsLog2.Level.INFO, serviceName)
                 If File.Exists(PFPX_VARS_FILE) Then
                     mySYS.log.addlog("PFPX Data Folder found! Starting PFPX Service...", clsLog2.Level.INFO, serviceName)
                     ' Schedules are read before the watcher is enabled, so the first load never
                     ' races a reload.
                     ReadSchedules()
-                    fsw.Path = mySYS.config.hp("PFPX.DataFolder")
+                    fsw.Path = mySYS.config.getConfig("PFPX.DataFolder")
                     fsw.Filter = "schedules.txt"
                     ' Only writes trigger a reload; renames and creations of schedules.txt do not.
                     fsw.NotifyFilter = System.IO.NotifyFilters.LastWrite
                     fsw.EnableRaisingEvents = True
                     mySYS.status.messages.unset(781)
                 Else
-                    mySYS.log.addlog("Schedules.txt file NOT FOUND on (" & mySYS.config.hp("PFPX.DataFolder") & ")! Disabling module...", clsLog2.Level.ERROR, serviceName)
+                    mySYS.log.addlog("Schedules.txt file NOT FOUND on (" & mySYS.config.getConfig("PFPX.DataFolder") & ")! Disabling module...", clsLog2.Level.ERROR, serviceName)
                     Info.message = "PFPX FOLDER ERR"
                     Info.status = 2
                     ' Message 781 flags a missing schedules file; ReadSchedules uses 782 for a
@@ -72,7 +72,7 @@ Public Class clsPFPX
 
         Try
 
-            If (Not mySYS.config.hp("General.PFPXEnabled") = True) Then
+            If (Not mySYS.config.getConfig("General.PFPXEnabled") = True) Then
                 response.ResponseString = "PFPX MODULE DISABLED"
                 Return response
             End If
@@ -664,7 +664,7 @@ Public Class clsPFPX
     Private Function loadFuelPolicy() As Boolean
         Try
             mySYS.log.addlog("Loading Fuel Policy variables...", clsLog2.Level.INFO, serviceName)
-            Dim policyFile As String = mySYS.config.hp("PFPX.DataFolder") & "\FuelPolicy\"
+            Dim policyFile As String = mySYS.config.getConfig("PFPX.DataFolder") & "\FuelPolicy\"
 
             ' The policy file is DataFolder\FuelPolicy\<FUELPOLICY>.policy, with the name taken
             ' from the flight vars.
@@ -1015,8 +1015,8 @@ Public Class clsPFPX
                                            TimeHelper.toUtcHHMM(Now, False), Now.ToString("HH:mm")),
                                            clsLog2.Level.DEBUG, serviceName)
             _IDXs.Clear()
-            Dim MaxDayDiff As Integer = CInt(mySYS.config.hp("PFPX.TimeFrameBefore"))
-            Dim MinDayDiff As Integer = CInt(mySYS.config.hp("PFPX.TimeFrameAfter"))
+            Dim MaxDayDiff As Integer = CInt(mySYS.config.getConfig("PFPX.TimeFrameBefore"))
+            Dim MinDayDiff As Integer = CInt(mySYS.config.getConfig("PFPX.TimeFrameAfter"))
             Dim srv As Integer = 1
             Dim daysdiff As Integer
             If _schedules.Count > 0 Then

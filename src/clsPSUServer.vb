@@ -11,7 +11,7 @@ Public Class clsPSUServer
     Public Sub New()
         mySYS.log.addlog("Loading application server", clsLog2.Level.INFO, lz)
 
-        Dim serverPort As Integer = mySYS.config.hp("General.APPPort")
+        Dim serverPort As Integer = mySYS.config.getConfig("General.APPPort")
         Me.server = New TcpListener(Net.IPAddress.Any, serverPort)
         Me.server.Start()
 

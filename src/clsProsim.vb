@@ -33,7 +33,7 @@ Public Class clsProsim
                 ' connected.
                 status = If(correctACARSProfile And correctFolder, status, 1)
 
-                address = mySYS.config.hp("ProSim737.IPAddress")
+                address = mySYS.config.getConfig("ProSim737.IPAddress")
 
                 strTemp = ""
                 strTemp &= "Version: " & version & vbCrLf
@@ -255,7 +255,7 @@ Public Class clsProsim
         mySYS.log.addlog("Loading Prosim module", clsLog2.Level.INFO, moduleName)
         ' The address is read once here. connect and the connection logs use this copy, while
         ' lblStatus and the HTTP calls read config each time.
-        strIP = mySYS.config.hp("ProSim737.IPAddress")
+        strIP = mySYS.config.getConfig("ProSim737.IPAddress")
 
         initializeAirDataVars()
 
@@ -263,7 +263,7 @@ Public Class clsProsim
 
         doors = New clsDoors
 
-        If fileExists(mySYS.config.hp("ProSim737.Folder") & "\prosim737.exe") = False Then
+        If fileExists(mySYS.config.getConfig("ProSim737.Folder") & "\prosim737.exe") = False Then
             mySYS.log.addlog("Prosim737.exe NOT found!", clsLog2.Level.WARN, moduleName)
             Info.message &= vbCrLf & "PROSIM.EXE not found!"
 
@@ -289,7 +289,7 @@ Public Class clsProsim
     ''' thread.
     ''' </summary>
     Private Sub _prosimNotFound()
-        MsgBox("Prosim.exe not found in folder " & vbCrLf & mySYS.config.hp("ProSim737.Folder") & vbCrLf & "Check config!", MsgBoxStyle.SystemModal)
+        MsgBox("Prosim.exe not found in folder " & vbCrLf & mySYS.config.getConfig("ProSim737.Folder") & vbCrLf & "Check config!", MsgBoxStyle.SystemModal)
     End Sub
 
     Private Sub initializeAirDataVars()
@@ -534,7 +534,7 @@ Public Class clsProsim
     ''' error, including a missing acars node, goes to handleException and returns False.
     ''' </summary>
     Public Function CheckACARSProfile() As Boolean
-        Dim procDir As String = mySYS.config.hp("ProSim737.Folder")
+        Dim procDir As String = mySYS.config.getConfig("ProSim737.Folder")
         Dim pathXML As String = procDir & "\config.xml"
         Dim ACARSProfile As String = ""
         Dim UtilsFound As Boolean = False
@@ -600,7 +600,7 @@ Public Class clsProsim
     ''' </summary>
     Function saveRouteToCompanyRoutes(route As String) As Boolean
         Try
-            Dim companyRoutesFile As String = mySYS.config.hp("ProSim737.Folder") & "\" & "companyroutes.xml"
+            Dim companyRoutesFile As String = mySYS.config.getConfig("ProSim737.Folder") & "\" & "companyroutes.xml"
 
             If IO.File.Exists(companyRoutesFile) Then mySYS.log.addlog("Company Routes file found!", clsLog2.Level.VERB, moduleName) Else mySYS.log.addlog(String.Format("Company Routes file NOT found ({0})!", companyRoutesFile), clsLog2.Level.ERROR, moduleName) : Return False
 
@@ -639,7 +639,7 @@ Public Class clsProsim
     Function validateRoute() As Integer
         Try
             mySYS.log.addlog("Validating company file route...", clsLog2.Level.DEBUG, moduleName)
-            Dim URL As String = String.Format("http://{0}:{1}/{2}", mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port"), "xml?query=companyRoute&route=PROSIMUTILS")
+            Dim URL As String = String.Format("http://{0}:{1}/{2}", mySYS.config.getConfig("ProSim737.IPAddress"), mySYS.config.getConfig("ProSim737.Port"), "xml?query=companyRoute&route=PROSIMUTILS")
             Dim results As String = mdlUtils.getHTML(URL, True)
 
             Dim xmlDoc As New System.Xml.XmlDocument
@@ -671,7 +671,7 @@ Public Class clsProsim
     ''' </summary>
     Function acceptRoute() As Boolean
         mySYS.log.addlog("Route valid, loading route into FMS...", clsLog2.Level.DEBUG, moduleName)
-        Dim URL As String = String.Format("http://{0}:{1}/{2}", mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port"), "xml?query=companyRoute&load=PROSIMUTILS")
+        Dim URL As String = String.Format("http://{0}:{1}/{2}", mySYS.config.getConfig("ProSim737.IPAddress"), mySYS.config.getConfig("ProSim737.Port"), "xml?query=companyRoute&load=PROSIMUTILS")
         Dim results As String = mdlUtils.getHTML(URL, True)
 
         Dim xmlDoc As New System.Xml.XmlDocument
@@ -702,7 +702,7 @@ Public Class clsProsim
 
             ' Only the content is encoded. ProSimMessageID goes into the URL as it is.
             Dim newMessage As String = System.Web.HttpUtility.UrlEncode(msg.rawContent)
-            Dim URL As String = String.Format("http://{0}:{1}/xml?query=acars&type=uplink&message={2}&content={3}", mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port"), msg.ProSimMessageID, newMessage)
+            Dim URL As String = String.Format("http://{0}:{1}/xml?query=acars&type=uplink&message={2}&content={3}", mySYS.config.getConfig("ProSim737.IPAddress"), mySYS.config.getConfig("ProSim737.Port"), msg.ProSimMessageID, newMessage)
 
             Dim data As String = ""
 
@@ -738,7 +738,7 @@ Public Class clsProsim
 
             ' Unlike send2CDU, the data is not URL-encoded, so packet data must already be
             ' URL-safe.
-            Dim URL As String = String.Format("http://{0}:{1}/xml?query=acars&type=uplink&message={2}&content={3}", mySYS.config.hp("ProSim737.IPAddress"), mySYS.config.hp("ProSim737.Port"), msg.ProSimMessageID, msg.data)
+            Dim URL As String = String.Format("http://{0}:{1}/xml?query=acars&type=uplink&message={2}&content={3}", mySYS.config.getConfig("ProSim737.IPAddress"), mySYS.config.getConfig("ProSim737.Port"), msg.ProSimMessageID, msg.data)
             Dim data As String = ""
 
             Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(URL)
@@ -843,7 +843,7 @@ Public Class clsProsim
             mySYS.log.addlog("Sending Initialization: " & initMessage_Content, clsLog2.Level.INFO, moduleName)
 
             ' The init string goes into the URL unencoded.
-            getHTML("http://" & mySYS.config.hp("ProSim737.IPAddress") & ":" & mySYS.config.hp("ProSim737.Port") & "/xml?query=acars&type=uplink&message=technical.response.initialize&content=" & initMessage_Content, True)
+            getHTML("http://" & mySYS.config.getConfig("ProSim737.IPAddress") & ":" & mySYS.config.getConfig("ProSim737.Port") & "/xml?query=acars&type=uplink&message=technical.response.initialize&content=" & initMessage_Content, True)
 
         Catch ex As Exception
             mySYS.log.addlog(ex.ToString, clsLog2.Level.FATAL, moduleName)
@@ -942,7 +942,7 @@ Public Class clsProsim
             Try
                 ' The config text is converted to Boolean. A value that cannot convert throws and
                 ' is logged.
-                If mySYS.config.hp("ProSim737.SyncDoors") Then
+                If mySYS.config.getConfig("ProSim737.SyncDoors") Then
                     ' The file id is door + 1, so door 0 uses id 1. An unmapped id, or a name
                     ' missing from doors, throws and is only logged.
                     For Each currentDoor In mappings.Item(door + 1)

@@ -12,7 +12,7 @@ Public Class clsSATCOM
 
     Public Sub New()
         Try
-            If CBool(mySYS.config.hp("ACARS.SATCOMEnabled")) Then
+            If CBool(mySYS.config.getConfig("ACARS.SATCOMEnabled")) Then
                 mySYS.log.addlog("Loading SATCOM module...", clsLog2.Level.INFO, lz)
                 Me.dictDirectory = New Dictionary(Of String, DirectoryEntry)
                 Dim directoryLoaded As Boolean = Me.loadDirectory()

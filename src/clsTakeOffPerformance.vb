@@ -42,7 +42,7 @@ Public Class clsTakeOffPerformance
         Me.myAircraft = mySYS.TOPCAT.myAircraft
         ' Option Compare Text makes this comparison case-insensitive, so "kg" also counts; any
         ' other value means pounds.
-        weightsInKG = If(mySYS.config.hp("TOPCAT.WeightUnits") = "KG", True, False)
+        weightsInKG = If(mySYS.config.getConfig("TOPCAT.WeightUnits") = "KG", True, False)
 
     End Sub
     'Structure to store result data
@@ -245,7 +245,7 @@ Public Class clsTakeOffPerformance
             myTpl = myTpl.Replace("{TOLIMIT}", parsedResult.TOLimit)
             myTpl = myTpl.Replace("{MARGIN}", parsedResult.margin)
             myTpl = myTpl.Replace("{N1}", parsedResult.n1)
-            myTpl = myTpl.Replace("{WU}", mySYS.config.hp("TOPCAT.WeightUnits"))
+            myTpl = myTpl.Replace("{WU}", mySYS.config.getConfig("TOPCAT.WeightUnits"))
             Return myTpl
         Catch ex As Exception
             Call handleException(ex, mySource, "takeOffTpl")
@@ -276,7 +276,7 @@ Public Class clsTakeOffPerformance
         Dim wu As String
         Dim rwyID As Integer = 0
         Try
-            wu = mySYS.config.hp("TOPCAT.WeightUnits")
+            wu = mySYS.config.getConfig("TOPCAT.WeightUnits")
             mySYS.log.addlog("Calculating TakeOff performance...", clsLog2.Level.INFO, mySource)
             mySYS.log.addlog("Getting runway information for " & toInfo.airport, clsLog2.Level.DEBUG, mySource)
             'Get the runway info

@@ -32,8 +32,8 @@ Public Class clsVATSIM
     Public VATClient As clsVATClient
 
     Public Sub New()
-        If mySYS.config.hp("VATSIM.ClientEnabled") Then VATClient = New clsVATClient
-        If mySYS.config.hp("General.VATSIMEnabled") Then
+        If mySYS.config.getConfig("VATSIM.ClientEnabled") Then VATClient = New clsVATClient
+        If mySYS.config.getConfig("General.VATSIMEnabled") Then
             Info.status = mdlUtils.STATUS.FAIL
             MyBase.load(moduleName, 60)
             start()
@@ -62,7 +62,7 @@ Public Class clsVATSIM
                 If Info.status <> mdlUtils.STATUS.OK Then
                     mySYS.log.addlog("Downloading VATSIM status.txt...", clsLog2.Level.INFO, moduleName)
                     Info.url0 = New ArrayList
-                    For Each l In w.DownloadString(CStr(mySYS.config.hp("VATSIM.StatusAddress"))).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    For Each l In w.DownloadString(CStr(mySYS.config.getConfig("VATSIM.StatusAddress"))).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
                         If l.StartsWith("url0=") Then Info.url0.Add(l.Substring(5).Trim)
                         If l.StartsWith("metar0=") Then Info.metarPath = l.Substring(7).Trim
                     Next
@@ -81,7 +81,7 @@ Public Class clsVATSIM
             Info.message = "VATSIM DATA ERROR"
             Exit Sub
         End Try
-        If mySYS.fs.Info.status = 0 And mySYS.config.hp("CPDLC.Source") = "VATSIM" Then getClosestStations()
+        If mySYS.fs.Info.status = 0 And mySYS.config.getConfig("CPDLC.Source") = "VATSIM" Then getClosestStations()
     End Sub
 
     ''' <summary>Records (fields split on ":") of the !CLIENTS section of the local data file.</summary>
@@ -154,7 +154,7 @@ Public Class clsVATSIM
     Public Function getService(ByRef currentFlight As clsACARS.clsACARSFlight) As Boolean
         Try
             For Each c In clients()
-                If c.Length > 30 AndAlso c(1) = mySYS.config.hp("VATSIM.CID") AndAlso c(3) = "PILOT" Then
+                If c.Length > 30 AndAlso c(1) = mySYS.config.getConfig("VATSIM.CID") AndAlso c(3) = "PILOT" Then
                     currentFlight.STD = Now.ToString("HHmm")
                     currentFlight.DAY = Now.ToString("dd")
                     currentFlight.FlightNumber = c(0)
@@ -164,7 +164,7 @@ Public Class clsVATSIM
                     Return True
                 End If
             Next
-            mySYS.log.addlog("No flight found for CID " & mySYS.config.hp("VATSIM.CID"), clsLog2.Level.WARN, moduleName)
+            mySYS.log.addlog("No flight found for CID " & mySYS.config.getConfig("VATSIM.CID"), clsLog2.Level.WARN, moduleName)
         Catch ex As Exception
             handleException(ex, moduleName, "getService")
         End Try
@@ -209,7 +209,7 @@ Public Class clsVATSIM
 
         Public Function SendMessage2VATClient(msg As String) As Boolean
             Try
-                Dim p = Process.GetProcesses().FirstOrDefault(Function(x) x.ProcessName Like mySYS.config.hp("VATSIM.ClientName") & "*")
+                Dim p = Process.GetProcesses().FirstOrDefault(Function(x) x.ProcessName Like mySYS.config.getConfig("VATSIM.ClientName") & "*")
                 If p Is Nothing Then
                     mySYS.log.addlog("Cannot send message '" & msg & "': VATSIM CLIENT NOT RUNNING", clsLog2.Level.WARN, moduleName)
                     Return False

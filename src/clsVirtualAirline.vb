@@ -17,11 +17,11 @@ Public Class clsVirtualAirline
     Dim VA_FlightPath As String = ""
 
     Public Sub New()
-        If CBool(mySYS.config.hp("General.VAEnabled")) Then
+        If CBool(mySYS.config.getConfig("General.VAEnabled")) Then
             mySYS.log.addlog("Loading Virtual Airline module...", clsLog2.Level.INFO, moduleName)
-            VA_PilotID = mySYS.config.hp("VA.PilotID")
-            VA_ServicePath = mySYS.config.hp("VA.GetMyServicePath")
-            VA_FlightPath = mySYS.config.hp("VA.GetFlightPath")
+            VA_PilotID = mySYS.config.getConfig("VA.PilotID")
+            VA_ServicePath = mySYS.config.getConfig("VA.GetMyServicePath")
+            VA_FlightPath = mySYS.config.getConfig("VA.GetFlightPath")
             ' The pilot ID is put into the service path once, here. A later change to
             ' VA.PilotID is not picked up until the next construction.
             VA_ServicePath = VA_ServicePath.Replace("{pilotid}", VA_PilotID)
@@ -152,7 +152,7 @@ Public Class clsVirtualAirline
                 currentFlight.Route = root.SelectSingleNode("Flight/Route").InnerText
                 Return True
             Else
-                mySYS.log.addlog("No flight found for pilot " & mySYS.config.hp("VA.PilotID"), clsLog2.Level.WARN, moduleName)
+                mySYS.log.addlog("No flight found for pilot " & mySYS.config.getConfig("VA.PilotID"), clsLog2.Level.WARN, moduleName)
                 Return False
             End If
         Catch ex As IO.FileNotFoundException

@@ -20,9 +20,9 @@ Public Class clsWeatherService
 
     Public Sub New()
         Try
-            If mySYS.config.hp("General.IVAOEnabled") Then validSources.Add("ivao")
-            If mySYS.config.hp("General.VATSIMEnabled") Then validSources.Add("vatsim")
-            weatherSource = CStr(mySYS.config.hp("ACARS.SourceWeather")).ToLower
+            If mySYS.config.getConfig("General.IVAOEnabled") Then validSources.Add("ivao")
+            If mySYS.config.getConfig("General.VATSIMEnabled") Then validSources.Add("vatsim")
+            weatherSource = CStr(mySYS.config.getConfig("ACARS.SourceWeather")).ToLower
             If weatherSource = "activesky" Then loadActiveSky()
         Catch ex As Exception
             handleException(ex, moduleName, "New")
@@ -66,7 +66,7 @@ Public Class clsWeatherService
                     ' The VATSIM network serves METARs only.
                     r = If(type = "METAR", mySYS.VATSIM.getMETAR(icao), "")
                 Case Else
-                    r = getHTML(CStr(mySYS.config.hp("ACARS.Source" & type)).Replace("{STATION}", icao), True)
+                    r = getHTML(CStr(mySYS.config.getConfig("ACARS.Source" & type)).Replace("{STATION}", icao), True)
             End Select
             ' Station files start with a "yyyy/MM/dd HH:mm" line.
             r = Regex.Replace(If(r, ""), "^\d{4}/\d\d/\d\d \d\d:\d\d\s*", "").Trim

@@ -132,7 +132,7 @@ Public Class clsWebServer
 
     Private Sub HTTPServerThread()
 
-        Dim WWWListeningPort As Integer = config.hp("General.WWWPort")
+        Dim WWWListeningPort As Integer = config.getConfig("General.WWWPort")
 
         Dim txt As String = ""
 
@@ -230,7 +230,7 @@ Public Class clsWebServer
 
                 buffer = File.ReadAllBytes(filePath)
 
-                If config.hp("Advanced.LogHTTPFileCalls") Then
+                If config.getConfig("Advanced.LogHTTPFileCalls") Then
                     log.addlog(String.Format("File: {0}", request.Url.LocalPath), clsLog2.Level.DEBUG, myModule)
                 End If
 
@@ -319,7 +319,7 @@ Public Class clsWebServer
 
                     Case "hoppie"
 
-                        If config.hp("General.HOPPIEEnabled") = True Then
+                        If config.getConfig("General.HOPPIEEnabled") = True Then
                             response.ResponseString = hoppie.ProcessHTTPRequest(command)
                         Else
                             log.addlog("Cannot send request to Hoppie: Module Disabled", clsLog2.Level.WARN, myModule)
@@ -328,7 +328,7 @@ Public Class clsWebServer
 
                     Case "ivao"
 
-                        If config.hp("General.IVAOEnabled") Then
+                        If config.getConfig("General.IVAOEnabled") Then
                             response.ResponseString = IVAO.ProcessHTTPRequest(uri)
                         Else
                             log.addlog("Cannot send request to IVAO: Module Disabled", clsLog2.Level.WARN, myModule)
@@ -337,7 +337,7 @@ Public Class clsWebServer
 
                     Case "vatsim"
 
-                        If config.hp("General.VATSIMEnabled") Then
+                        If config.getConfig("General.VATSIMEnabled") Then
                             response.ResponseString = VATSIM.ProcessHTTPRequest(uri)
                         Else
                             log.addlog("Cannot send request to VATSIM: Module Disabled", clsLog2.Level.WARN, myModule)
@@ -346,7 +346,7 @@ Public Class clsWebServer
 
                     Case "vatclient"
 
-                        If config.hp("VATSIM.ClientEnabled") Then
+                        If config.getConfig("VATSIM.ClientEnabled") Then
                             response.ResponseString = VATSIM.VATClient.ProcessHTTPRequest(uri)
                         Else
                             log.addlog("Cannot send request to VATSIM client: Sub-Module Disabled", clsLog2.Level.WARN, myModule)
@@ -391,7 +391,7 @@ Public Class clsWebServer
 
                     Case "cpdlc"
 
-                        If config.hp("General.CPDLCEnabled") Then
+                        If config.getConfig("General.CPDLCEnabled") Then
                             response.ResponseString = CPDLC.ProcessHTTPRequest(uri)
                         Else
                             log.addlog("Cannot send request to CPDLC: Module Disabled", clsLog2.Level.WARN, myModule)
@@ -405,7 +405,7 @@ Public Class clsWebServer
 
                     Case "satcom"
 
-                        If config.hp("ACARS.SATCOMEnabled") Then
+                        If config.getConfig("ACARS.SATCOMEnabled") Then
                             response.ResponseString = SATCOM.ProcessHTTPRequest(uri)
                         Else
                             log.addlog("Cannot send request to SATCOM: Module Disabled", clsLog2.Level.WARN, myModule)
@@ -507,7 +507,7 @@ Public Class clsWebServer
 
                     Case "virtualpaper"
 
-                        If config.hp("Advanced.EnableVirtualPrinter") Then
+                        If config.getConfig("Advanced.EnableVirtualPrinter") Then
                             response.ResponseString = clsHTMLHelper.fromArray(ACARS.printer.virtualPrinter.paper.ToArray, "paper", "line")
                         Else
                             response.ResponseString = "VIRTUAL PRINTER DISABLED"
@@ -852,31 +852,31 @@ Public Class clsWebServer
             Dim result As String = ""
 
 
-            If config.hp("General.HOPPIEEnabled") Then
+            If config.getConfig("General.HOPPIEEnabled") Then
                 result = result & hoppie.Info.status
             Else
                 result = result & "2"
             End If
 
-            If config.hp("General.IVAOEnabled") Then
+            If config.getConfig("General.IVAOEnabled") Then
                 result = result & IVAO.Info.status
             Else
                 result = result & "2"
             End If
 
-            If config.hp("General.VATSIMEnabled") Then
+            If config.getConfig("General.VATSIMEnabled") Then
                 result = result & VATSIM.Info.status
             Else
                 result = result & "2"
             End If
 
-            If config.hp("IVAO.IVAPEnabled") Then
+            If config.getConfig("IVAO.IVAPEnabled") Then
                 result = result & IVAO.IVAP.Info.status
             Else
                 result = result & "2"
             End If
 
-            If config.hp("General.TOPCATEnabled") Then
+            If config.getConfig("General.TOPCATEnabled") Then
                 result = result & TOPCAT.Info.status
             Else
                 result = result & "2"
@@ -941,7 +941,7 @@ Public Class clsWebServer
 
             log.addlog("Sending STATUS: " & message, clsLog2.Level.INFO, myModule)
 
-            getHTML("http://" & config.hp("ProSim737.IPAddress") & ":" & config.hp("ProSim737.Port") & "/xml?query=acars&type=uplink&message=technical.send.server.status&content=" & getModuleStatus(), True)
+            getHTML("http://" & config.getConfig("ProSim737.IPAddress") & ":" & config.getConfig("ProSim737.Port") & "/xml?query=acars&type=uplink&message=technical.send.server.status&content=" & getModuleStatus(), True)
 
         Catch ex As Exception
             handleException(ex, myModule, "sendModuleStatus")

@@ -32,8 +32,8 @@ Public Class frmMain
         If Not loadingCompleted Then Exit Sub
         If Not settingsApplied Then
             settingsApplied = True
-            If config.hp("General.SaveWindowPosition") Then Location = New Point(config.hp("General.WindowX"), config.hp("General.WindowY"))
-            If config.hp("General.StartMinimized") Then WindowState = FormWindowState.Minimized
+            If config.getConfig("General.SaveWindowPosition") Then Location = New Point(config.getConfig("General.WindowX"), config.getConfig("General.WindowY"))
+            If config.getConfig("General.StartMinimized") Then WindowState = FormWindowState.Minimized
         End If
         ' The module digits go to ProSim whenever they or ProSim's own state change (it hears them only while connected).
         Dim moduleStatus As String = myWebServer.getModuleStatus() & prosim.Info.status
@@ -77,11 +77,11 @@ Public Class frmMain
 
     Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If Not loadingCompleted Then Exit Sub
-        If config.hp("General.WarnWhenClose") AndAlso MsgBox("Exit " & mySYS.name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
+        If config.getConfig("General.WarnWhenClose") AndAlso MsgBox("Exit " & mySYS.name & "?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
             e.Cancel = True
             Exit Sub
         End If
-        If config.hp("General.SaveWindowPosition") Then config.saveWindowPos(Location)
+        If config.getConfig("General.SaveWindowPosition") Then config.saveWindowPos(Location)
         unloadApplication()
     End Sub
 End Class

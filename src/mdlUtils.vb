@@ -97,6 +97,6 @@ Public Module mdlUtils
     ''' Simulated radio delay in seconds (ACARS.COMDelay).
     ''' </summary>
     Public Function VHFDelay() As Double
-        Return mySYS.config.hp("ACARS.COMDelay")
+        Return mySYS.config.getConfig("ACARS.COMDelay")
     End Function
 End Module

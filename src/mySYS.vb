@@ -135,7 +135,7 @@ Module mySYS
             showSystemInfo()
             statusMessage = "CONFIG: Loading..."
             config = New clsConfig2
-            airline.code = config.hp("ACARS.CompanyICAO")
+            airline.code = config.getConfig("ACARS.CompanyICAO")
             setModuleStatus("config", True)
             Threading.Thread.Sleep(sleepTime)
             'Local HTTPD sever for helpsystem and MCDU

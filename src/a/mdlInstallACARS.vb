@@ -89,7 +89,7 @@ Module mdlInstallACARS
         'Delete old Files.
         Try
             ' The parameter now holds the full path, so the catch message shows the full path too.
-            filename = mySYS.config.hp("ProSim737.Folder") & "\ACARS\" & filename
+            filename = mySYS.config.getConfig("ProSim737.Folder") & "\ACARS\" & filename
             If (IO.File.Exists(filename)) Then
                 mySYS.log.addlog(filename.ToUpper & " found, deleting it...", clsLog2.Level.DEBUG, installModule)
                 IO.File.Delete(filename)
@@ -109,7 +109,7 @@ Module mdlInstallACARS
         Dim backupFilename As String = ""
         Try
             mySYS.log.addlog("Starting ACARS files backup...", clsLog2.Level.INFO, installModule)
-            Dim acarsFolder As String = mySYS.config.hp("ProSim737.Folder") & "\ACARS"
+            Dim acarsFolder As String = mySYS.config.getConfig("ProSim737.Folder") & "\ACARS"
             If IO.Directory.Exists(acarsFolder) <> True Then
                 Dim strLoc = String.Format("Directory <{0}> not found.", acarsFolder)
                 mySYS.log.addlog(strLoc, clsLog2.Level.FATAL, installModule)
@@ -157,7 +157,7 @@ Module mdlInstallACARS
     ''' </summary>
     Function CopyACARSFiles() As Boolean
         ''Copy Files from local ACARS folder
-        Dim DestFolder As String = mySYS.config.hp("ProSim737.Folder") & "\" & "ACARS"
+        Dim DestFolder As String = mySYS.config.getConfig("ProSim737.Folder") & "\" & "ACARS"
         Dim SrcFolder As String = Application.StartupPath & "\ACARS"
         Try
             If IO.Directory.Exists(SrcFolder) = False Then
@@ -192,7 +192,7 @@ Module mdlInstallACARS
         Dim ZipSource As String = ""
         Dim DestFolder As String = ""
         ZipSource = Application.StartupPath & "\" & "ACARS.zip"
-        DestFolder = mySYS.config.hp("ProSim737.Folder") & "\" & "ACARS"
+        DestFolder = mySYS.config.getConfig("ProSim737.Folder") & "\" & "ACARS"
         Try
             If IO.File.Exists(ZipSource) = False Then
                 mySYS.log.addlog("ACARS.zip not found: " & ZipSource, clsLog2.Level.ERROR, installModule)
@@ -225,8 +225,8 @@ Module mdlInstallACARS
         Dim arrAcarsSystems As ArrayList
 
         Try
-            filename_ACARS_profile = mySYS.config.hp("ProSim737.Folder") & "/ACARS/ProSimUtils.xml"
-            filename_ACARS_menu = mySYS.config.hp("ProSim737.Folder") & "/ACARS/menu.xml"
+            filename_ACARS_profile = mySYS.config.getConfig("ProSim737.Folder") & "/ACARS/ProSimUtils.xml"
+            filename_ACARS_menu = mySYS.config.getConfig("ProSim737.Folder") & "/ACARS/menu.xml"
 
             ' Include order follows the order added here: nine fixed systems, then the optional
             ' ones whose config flags are set.
@@ -241,19 +241,19 @@ Module mdlInstallACARS
             arrAcarsSystems.Add("topcat")
             arrAcarsSystems.Add("pfpx")
             arrAcarsSystems.Add("dfdmu")
-            If mySYS.config.hp("General.CPDLCEnabled") Then
+            If mySYS.config.getConfig("General.CPDLCEnabled") Then
                 arrAcarsSystems.Add("cpdlc")
             End If
-            If mySYS.config.hp("General.HOPPIEEnabled") Then
+            If mySYS.config.getConfig("General.HOPPIEEnabled") Then
                 arrAcarsSystems.Add("hoppie")
             End If
-            If mySYS.config.hp("General.IVAOEnabled") Then
+            If mySYS.config.getConfig("General.IVAOEnabled") Then
                 arrAcarsSystems.Add("ivao")
             End If
-            If mySYS.config.hp("General.VATSIMEnabled") Then
+            If mySYS.config.getConfig("General.VATSIMEnabled") Then
                 arrAcarsSystems.Add("vatsim")
             End If
-            If mySYS.config.hp("ACARS.SATCOMEnabled") Then
+            If mySYS.config.getConfig("ACARS.SATCOMEnabled") Then
                 arrAcarsSystems.Add("satcom")
             End If
 
@@ -307,7 +307,7 @@ Module mdlInstallACARS
                 If xml_menuElement.HasAttribute("id") = True Then
                     If (xml_menuElement.GetAttribute("id") = "menu") Then
                         ' DLNK when CPDLC is enabled, otherwise ACARS.
-                        xml_menuElement.SetAttribute("subsystem", If(mySYS.config.hp("General.CPDLCEnabled"), "DLNK", "ACARS"))
+                        xml_menuElement.SetAttribute("subsystem", If(mySYS.config.getConfig("General.CPDLCEnabled"), "DLNK", "ACARS"))
                     End If
                 End If
             Next

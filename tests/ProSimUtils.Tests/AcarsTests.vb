@@ -20,7 +20,7 @@ Public Class AcarsTests
 
     ''' <summary>Changes a setting for this test; Dispose puts back the value it had.</summary>
     Private Sub setting(name As String, value As String)
-        If Not kept.ContainsKey(name) Then kept(name) = CStr(config.hp(name))
+        If Not kept.ContainsKey(name) Then kept(name) = CStr(config.getConfig(name))
         config.setConfig(name, value)
     End Sub
 
@@ -74,7 +74,7 @@ Public Class AcarsTests
 
     <Fact>
     Public Sub VirtualAirlineFlightIsFilledRoutedLoadedAndGetsItsLoadsheet()
-        Dim routes As String = Path.Combine(config.hp("ProSim737.Folder"), "companyroutes.xml"), routesKept As String = File.ReadAllText(routes)
+        Dim routes As String = Path.Combine(config.getConfig("ProSim737.Folder"), "companyroutes.xml"), routesKept As String = File.ReadAllText(routes)
         ' The virtual-airline stand-in gives pilot PSU001 the flight PSU456 EGLL-LFPG via DVR.
         setting("ACARS.SourceAOCINIT", "VA")
         setting("ACARS.SourceLOADSHEET", "HOPPIE")

@@ -116,7 +116,7 @@ Public Class HoppieTests
     Public Sub AnswersPositionRequestsAndShowsItsStatus()
         config.setConfig("HOPPIE.PosReqEnabled", "True")
         config.setConfig("HOPPIE.PosReqAutoResponder", "True")
-        Dim logon As String = config.hp("HOPPIE.Logon")
+        Dim logon As String = config.getConfig("HOPPIE.Logon")
         Try
             host("hoppie send LECM_CTR " & station & " posreq")
             waitFor(Function() printed("HOPPIE " & station & " LECM_CTR position /data1/") > 0)

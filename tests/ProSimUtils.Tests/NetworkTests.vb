@@ -43,7 +43,7 @@ Public Class NetworkTests
     End Sub
 
     Private Shared Sub setting(name As String, value As String, body As Action)
-        Dim kept As String = config.hp(name).ToString
+        Dim kept As String = config.getConfig(name).ToString
         config.setConfig(name, value)
         Try
             body()
@@ -128,7 +128,7 @@ Public Class NetworkTests
     <Fact>
     Public Sub AocInitFromTheOwnIvaoFlightLoadsItsRoute()
         online()
-        Dim file As String = Path.Combine(config.hp("ProSim737.Folder"), "companyroutes.xml"), kept As String = IO.File.ReadAllText(file)
+        Dim file As String = Path.Combine(config.getConfig("ProSim737.Folder"), "companyroutes.xml"), kept As String = IO.File.ReadAllText(file)
         setting("ACARS.SourceAOCINIT", "IVAO", Sub()
                                                    ProgramFixture.get("/acars?command=aoc.preflight.init.auto&ref=1")
                                                    With mySYS.ACARS.currentFlight

@@ -64,7 +64,7 @@ Public Class PageTests
 
     <Fact>
     Public Sub DispatchedFlightToAnAirportProSimDoesNotKnowIsNotLoaded()
-        Dim routes As String = Path.Combine(config.hp("ProSim737.Folder"), "companyroutes.xml"), routesKept As String = File.ReadAllText(routes)
+        Dim routes As String = Path.Combine(config.getConfig("ProSim737.Folder"), "companyroutes.xml"), routesKept As String = File.ReadAllText(routes)
         Try
             ' Neither the full route nor the direct fallback passes: LEBL is not in ProSim's navigation data.
             Assert.Equal("<PRE/>FLIGHT NOT LOADED", submit("/dispatch", "flightno=PSU789", "origin=EGLL", "destination=LEBL", "route=DVR"))

@@ -28,8 +28,8 @@ Public Class PfpxTests
     ''' TOPCAT on), then puts back the settings, the company routes and ProSim's FMS.
     ''' </summary>
     Private Shared Sub withSettings(act As Action, ParamArray nv() As String)
-        Dim routes As String = Path.Combine(config.hp("ProSim737.Folder"), "companyroutes.xml"), keptRoutes As String = File.ReadAllText(routes)
-        Dim kept = nv.Select(Function(v, i) If(i Mod 2 = 0, CStr(config.hp(v)), v)).ToArray
+        Dim routes As String = Path.Combine(config.getConfig("ProSim737.Folder"), "companyroutes.xml"), keptRoutes As String = File.ReadAllText(routes)
+        Dim kept = nv.Select(Function(v, i) If(i Mod 2 = 0, CStr(config.getConfig(v)), v)).ToArray
         For i = 0 To nv.Length - 1 Step 2
             config.configurationElements(nv(i)).set(nv(i + 1))
         Next
@@ -48,7 +48,7 @@ Public Class PfpxTests
 
     ''' <summary>Runs act with schedules.txt rewritten (as PFPX writes it) by change once the program has read it again.</summary>
     Private Shared Sub rewritten(change As Func(Of String, String), isRead As Func(Of Boolean), act As Action)
-        Dim file As String = Path.Combine(config.hp("PFPX.DataFolder"), "schedules.txt"), kept As String = IO.File.ReadAllText(file)
+        Dim file As String = Path.Combine(config.getConfig("PFPX.DataFolder"), "schedules.txt"), kept As String = IO.File.ReadAllText(file)
         IO.File.WriteAllText(file, change(kept))
         Try
             waitFor(isRead)

@@ -138,7 +138,7 @@ Public Class ProSimTests
 
     <Fact>
     Public Sub CompanyRouteIsSavedValidatedAndLoaded()
-        Dim file As String = Path.Combine(config.hp("ProSim737.Folder"), "companyroutes.xml"), kept As XDocument = XDocument.Load(file)
+        Dim file As String = Path.Combine(config.getConfig("ProSim737.Folder"), "companyroutes.xml"), kept As XDocument = XDocument.Load(file)
         kept.Root.Elements("route").Where(Function(r) r.@name = "PROSIMUTILS").Remove()
         Try
             Assert.True(prosim.saveRouteToCompanyRoutes("EGLL XAMPL LEMD"))
@@ -173,7 +173,7 @@ Public Class ProSimTests
 
     <Fact>
     Public Sub InstallAcarsFromTheMainWindowSatisfiesTheProfileCheck()
-        Dim folder As String = config.hp("ProSim737.Folder"), copy As String = Path.Combine(Path.GetTempPath, "h3prosim" & Guid.NewGuid.ToString("N"))
+        Dim folder As String = config.getConfig("ProSim737.Folder"), copy As String = Path.Combine(Path.GetTempPath, "h3prosim" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Path.Combine(copy, "ACARS"))
         IO.File.Copy(Path.Combine(folder, "config.xml"), Path.Combine(copy, "config.xml"))
         IO.File.WriteAllText(Path.Combine(copy, "ACARS", "ivap.xml"), "<ivap />")
@@ -200,7 +200,7 @@ Public Class ProSimTests
 
     <Fact>
     Public Sub WrongFolderShowsBothMessagesAndStartGoesOn()
-        Dim folder As String = config.hp("ProSim737.Folder"), made As clsProsim = Nothing, titles As New List(Of String)
+        Dim folder As String = config.getConfig("ProSim737.Folder"), made As clsProsim = Nothing, titles As New List(Of String)
         config.setConfig("ProSim737.Folder", Path.Combine(Path.GetTempPath, "h3nowhere"))
         Try
             Dim start As New Thread(Sub() made = New clsProsim)

@@ -91,7 +91,7 @@ Public Class SatcomTests
     End Sub
 
     Private Shared Function psu() As TcpClient
-        Return New TcpClient("127.0.0.1", CInt(config.hp("General.APPPort"))) With {.ReceiveTimeout = 5000}
+        Return New TcpClient("127.0.0.1", CInt(config.getConfig("General.APPPort"))) With {.ReceiveTimeout = 5000}
     End Function
 
     ''' <summary>Sends CR-ended lines and gives what the server answers (Nothing once it closed the connection).</summary>

@@ -32,14 +32,14 @@ Public Class StartTests
                                                         Return texts
                                                     End Function)
         ' Lists of numbers and the weather source show the current setting, and Save writes it back.
-        Assert.Equal(lists.Select(Function(k) CStr(config.hp(k))), shown)
+        Assert.Equal(lists.Select(Function(k) CStr(config.getConfig(k))), shown)
         Dim logTail As String = CStr(log.getLog()).Substring(logged)
         Assert.DoesNotContain(lists, Function(k) logTail.Contains("Invalid value () for element (" & k & ")"))
         Dim saved As String = File.ReadAllText(Path.Combine(ProgramFixture.Folder, "config", "config.xml"))
         Assert.Contains("<WWWPort>8085</WWWPort>", saved)
         clsLog2.minLevel = clsLog2.Level.INFO
         Dim reread As New clsConfig2
-        Assert.Equal("DEBUG", reread.hp("General.LogLevel"))
+        Assert.Equal("DEBUG", reread.getConfig("General.LogLevel"))
         Assert.Equal(clsLog2.Level.DEBUG, clsLog2.minLevel)
     End Sub
 

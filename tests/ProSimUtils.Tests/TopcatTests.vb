@@ -109,7 +109,7 @@ Public Class TopcatTests
 
     <Fact>
     Public Sub TopcatIsOfferedAsTodCldAndCgSource()
-        Dim kept = {CStr(config.hp("ACARS.SourceTODCLDC")), CStr(config.hp("WB.CGSource"))}
+        Dim kept = {CStr(config.getConfig("ACARS.SourceTODCLDC")), CStr(config.getConfig("WB.CGSource"))}
         Try
             Assert.StartsWith("Config element", config.setConfig("ACARS.SourceTODCLDC", "TOPCAT"))
             Assert.Contains("KG2", ProgramFixture.get("/acars?command=initialize"))
@@ -126,7 +126,7 @@ Public Class TopcatTests
 
     ''' <summary>A TOPCAT built as the program builds it at start, with the settings (name, value, ...) and TOPCAT.exe path.</summary>
     Private Shared Function started(exe As String, ParamArray nv() As String) As clsTOPCAT
-        Dim k = Registry.LocalMachine.OpenSubKey(AppPath, True), keptExe = k.GetValue(""), kept = nv.Select(Function(v, i) If(i Mod 2 = 0, CStr(config.hp(v)), v)).ToArray
+        Dim k = Registry.LocalMachine.OpenSubKey(AppPath, True), keptExe = k.GetValue(""), kept = nv.Select(Function(v, i) If(i Mod 2 = 0, CStr(config.getConfig(v)), v)).ToArray
         k.SetValue("", exe)
         For i = 0 To nv.Length - 1 Step 2
             config.configurationElements(nv(i)).set(nv(i + 1))

@@ -109,10 +109,10 @@ Public Class WebTests
         Dim page As String = [get]("/config?command=edit")
         Assert.Contains("/js/config.js", page)
         Assert.True(page.IndexOf("/js/jquery-1.10.2.js") < page.IndexOf("/js/jquery-ui.js"))
-        Dim kept As String = config.hp("ACARS.CompanyName")
+        Dim kept As String = config.getConfig("ACARS.CompanyName")
         Try
             Assert.Contains("<success>true</success>", [get]("/config?command=update&element=ACARS.CompanyName&value=Web%20Air%20%26%20Co"))
-            Assert.Equal("Web Air & Co", config.hp("ACARS.CompanyName"))
+            Assert.Equal("Web Air & Co", config.getConfig("ACARS.CompanyName"))
         Finally
             config.setConfig("ACARS.CompanyName", kept)
         End Try
@@ -125,7 +125,7 @@ Public Class WebTests
         Assert.Contains("<id>10001</id>", [get]("/config?command=update&element=No.Such&value=1"))
         Assert.Contains("MISSING PARAMETER: VALUE", [get]("/config?command=update&element=ACARS.CompanyName"))
         Assert.Equal("MISSING PARAMETER: NEWSOURCE", [get]("/config?command=initfplsource"))
-        Dim atis As String = CStr(config.hp("ACARS.SourceATIS")).ToUpper
+        Dim atis As String = CStr(config.getConfig("ACARS.SourceATIS")).ToUpper
         Assert.Equal(atis, [get]("/config?command=atissource&newsource=bogus"))
         Assert.Equal(atis, [get]("/config?command=atissource&newsource=" & atis.ToLower))
     End Sub
