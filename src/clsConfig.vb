@@ -12,7 +12,7 @@ Public Class clsConfig
     ''' </summary>
     Public Shared fileCreatedDate As DateTime = System.IO.File.GetLastWriteTime(Application.ExecutablePath)
 
-    Private configPath As String = Application.StartupPath.ToString & _
+    Private configPath As String = Application.StartupPath & _
     "\config\config.xml"
 
     Public Shared loglevel As Object = "INFO"
@@ -45,7 +45,7 @@ Public Class clsConfig
         ''' </summary>
         Public Function smallDate() As String
             Return clsConfig.fileCreatedDate.Day.ToString("#00") & _
-                MonthName(clsConfig.fileCreatedDate.Month, True).ToString.ToUpper & _
+                MonthName(clsConfig.fileCreatedDate.Month, True).ToUpper & _
                 clsConfig.fileCreatedDate.Year.ToString("#0000")
         End Function
 
@@ -54,7 +54,7 @@ Public Class clsConfig
         ''' </summary>
         Public Function longDate() As String
             Return clsConfig.fileCreatedDate.Day.ToString("#00") & _
-                MonthName(clsConfig.fileCreatedDate.Month, True).ToString.ToUpper & _
+                MonthName(clsConfig.fileCreatedDate.Month, True).ToUpper & _
                 clsConfig.fileCreatedDate.Year.ToString("#0000") & _
                 " - " & _
                 clsConfig.fileCreatedDate.Hour.ToString("#00") & _

@@ -13,10 +13,10 @@ Public Class clsConfig2
             Return Me.GetType.Assembly.GetName.Version.Major & "." & Me.GetType.Assembly.GetName.Version.Minor & "." & Me.GetType.Assembly.GetName.Version.Build & If(Me.GetType.Assembly.GetName.Version.Revision = 0, "", " Beta: " & longDate)
         End Function
         Function smallDate() As String
-            Return fileCreatedDate.Day.ToString("#00") & MonthName(fileCreatedDate.Month, True).ToString.ToUpper & fileCreatedDate.Year.ToString("#0000")
+            Return fileCreatedDate.Day.ToString("#00") & MonthName(fileCreatedDate.Month, True).ToUpper & fileCreatedDate.Year.ToString("#0000")
         End Function
         Function longDate() As String
-            Return fileCreatedDate.Day.ToString("#00") & MonthName(fileCreatedDate.Month, True).ToString.ToUpper & fileCreatedDate.Year.ToString("#0000") & " - " & fileCreatedDate.Hour.ToString("#00") & ":" & fileCreatedDate.Minute.ToString("#00")
+            Return fileCreatedDate.Day.ToString("#00") & MonthName(fileCreatedDate.Month, True).ToUpper & fileCreatedDate.Year.ToString("#0000") & " - " & fileCreatedDate.Hour.ToString("#00") & ":" & fileCreatedDate.Minute.ToString("#00")
         End Function
         Function dateVersion() As String
             Return fileCreatedDate.Year.ToString("#0000") & fileCreatedDate.Month.ToString("#00") & fileCreatedDate.Day.ToString("#00")
@@ -286,7 +286,7 @@ Public Class clsConfig2
 
     '__
     'Properties
-    Private configFile As String = Application.StartupPath.ToString & "\config\config.xml"
+    Private configFile As String = Application.StartupPath & "\config\config.xml"
     Private Shared logSource As String = "CONFIG"
     Public Shared fileCreatedDate As Date = IO.File.GetLastWriteTime(Application.ExecutablePath)
     Public configurationElements As New Dictionary(Of String, Object)

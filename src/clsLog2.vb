@@ -22,7 +22,7 @@ Public Class clsLog2
 
         'creates a new log entry with the given message
         Public Sub New(msg As String, lvl As Integer, _module As String)
-            lTimeStamp = CStr(mySYS.getTimeStamp())
+            lTimeStamp = mySYS.getTimeStamp()
             lThread = Thread.CurrentThread.ManagedThreadId
             lLevel = lvl
             lModule = _module

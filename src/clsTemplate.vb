@@ -130,7 +130,7 @@ Public Class clsTemplate
                     Case "txt"
                         ' Replaces every identical copy of the tag text at once, so a later match
                         ' of the same text has nothing left to replace.
-                        _templateOut = _templateOut.Replace(CStr(tplElement.ToString), processElement(element))
+                        _templateOut = _templateOut.Replace(tplElement.ToString, processElement(element))
                 End Select
 
             Next
@@ -190,12 +190,12 @@ err_:
                 For Each att As XAttribute In element.Attributes
                     Select Case att.Name
                         Case "text"
-                            _retval = CStr(att.Value)
+                            _retval = att.Value
                             mySYS.log.addlog(String.Format("Text In: {0}", _retval), clsLog2.Level.DEBUG, LOGSOURCE)
                         Case "attr"
                             ' Only the first letter and fill character count. For example, "R,-"
                             ' right-aligns with dashes and "L,." left-aligns with dots.
-                            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(CStr(att.Value), "(L|C|R),(\s|\-|\.)")
+                            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(att.Value, "(L|C|R),(\s|\-|\.)")
                             Dim attAlign As String = m.Groups(1).ToString()
                             Dim attChar As String = m.Groups(2).ToString()
                             Dim attTextIn As String = _retval
@@ -227,16 +227,16 @@ err_:
                     Select Case att.Name
                         Case "value"
                             mySYS.log.addlog("processing value...", clsLog2.Level.DEBUG, LOGSOURCE)
-                            _retval = processFunction(CStr(att.Value))
-                            mySYS.log.addlog(String.Format("Value In: {0} Value Out: {1}", CStr(att.Value), _retval), clsLog2.Level.DEBUG, LOGSOURCE)
+                            _retval = processFunction(att.Value)
+                            mySYS.log.addlog(String.Format("Value In: {0} Value Out: {1}", att.Value, _retval), clsLog2.Level.DEBUG, LOGSOURCE)
                         Case "format"
-                            mySYS.log.addlog(String.Format("Format: {0}", CStr(att.Value)), clsLog2.Level.DEBUG, LOGSOURCE)
-                            Dim format As String = CStr(att.Value)
+                            mySYS.log.addlog(String.Format("Format: {0}", att.Value), clsLog2.Level.DEBUG, LOGSOURCE)
+                            Dim format As String = att.Value
                             ' The implicit string-to-Double conversion follows the current
                             ' culture. For example, 12.345 with format "0.0" becomes 12.3 with the
                             ' culture's decimal sign.
                             Dim val As Double = _retval
-                            _retval = CStr(val.ToString(format))
+                            _retval = val.ToString(format)
                             mySYS.log.addlog(String.Format("Format: {0}({1}) = {2}", format, val, _retval), clsLog2.Level.DEBUG, LOGSOURCE)
                         Case "prefix"
                             Dim vprefix As String = processVariables(att.Value)
@@ -273,10 +273,10 @@ err_:
                 ' stored value unchanged.
                 If Not (IsNothing(element.Attribute("name"))) And Not (IsNothing(element.Attribute("value"))) Then
                     If Not mySYS.PFPX.pfpxVars.ContainsKey(CStr(element.Attribute("name"))) Then
-                        mySYS.PFPX.pfpxVars.Add(CStr(element.Attribute("name").Value), CStr(element.Attribute("value").Value))
-                        mySYS.log.addlog(String.Format("Creating Variable {0} = {1}", CStr(element.Attribute("name").Value), CStr(element.Attribute("value").Value)), clsLog2.Level.DEBUG, LOGSOURCE)
+                        mySYS.PFPX.pfpxVars.Add(element.Attribute("name").Value, element.Attribute("value").Value)
+                        mySYS.log.addlog(String.Format("Creating Variable {0} = {1}", element.Attribute("name").Value, element.Attribute("value").Value), clsLog2.Level.DEBUG, LOGSOURCE)
                     Else
-                        mySYS.log.addlog(String.Format("Variable {0} already exists", CStr(element.Attribute("name").Value)), clsLog2.Level.WARN, LOGSOURCE)
+                        mySYS.log.addlog(String.Format("Variable {0} already exists", element.Attribute("name").Value), clsLog2.Level.WARN, LOGSOURCE)
                     End If
                 End If
             Case "if"
@@ -298,7 +298,7 @@ err_:
                     End If
                 End If
             Case "trim"
-                Dim isEmpty = Text.RegularExpressions.Regex.Replace(data, "\s", "").ToString.Length = 0
+                Dim isEmpty = Text.RegularExpressions.Regex.Replace(data, "\s", "").Length = 0
                 If isEmpty Then
                     ' Returning Nothing makes String.Replace in the caller remove the tag
                     ' entirely.
@@ -397,16 +397,16 @@ err_:
                         Case "+"
                             ' Operands are read with "." or "," as decimal sign, whatever the culture.
                             result = convert2local(vals(0)) + convert2local(vals(1))
-                            _retval = CStr(result.ToString)
+                            _retval = result.ToString
                         Case "-"
                             result = convert2local(vals(0)) - convert2local(vals(1))
-                            _retval = CStr(result.ToString)
+                            _retval = result.ToString
                         Case "/"
                             result = convert2local(vals(0)) / convert2local(vals(1))
-                            _retval = CStr(result.ToString())
+                            _retval = result.ToString()
                         Case "*"
                             result = convert2local(vals(0)) * convert2local(vals(1))
-                            _retval = CStr(result.ToString())
+                            _retval = result.ToString()
                         Case Else
                             mySYS.log.addlog("Invalid arithmetic opperand: " & opTemplate, clsLog2.Level.ERROR, LOGSOURCE)
                     End Select
