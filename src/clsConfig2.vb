@@ -785,14 +785,13 @@ Public Class clsConfig2
     End Sub
     Public Sub saveWindowPos(ByVal windowPos As Point)
         Try
-            Dim inFile As String = configFile
             Dim xmlc As New XmlDocument
-            xmlc.Load(inFile)
+            xmlc.Load(configFile)
             Dim xmlR As XmlElement
             xmlR = xmlc.DocumentElement
             xmlR.SelectSingleNode("/Config/General/WindowX").InnerText = windowPos.X
             xmlR.SelectSingleNode("/Config/General/WindowY").InnerText = windowPos.Y
-            xmlc.Save(inFile)
+            xmlc.Save(configFile)
         Catch ex As Exception
             mySYS.log.addlog("Unable to save window position: " & ex.ToString(), clsLog2.Level.FATAL, logSource)
         End Try

@@ -14,7 +14,6 @@ Public Class clsJson
             Dim obj As JObject = New Newtonsoft.Json.Linq.JObject()
             Dim objItems = New Newtonsoft.Json.Linq.JObject()
             Dim rIdx As Integer = 0
-            Dim colIdx As Integer = 0
 
             For Each dr In DataRows
                 Dim row As JArray = New Newtonsoft.Json.Linq.JArray(dr.ItemArray())

@@ -230,7 +230,6 @@ Public Class clsLog2
 
 
             Dim lContent As String = ""
-            Dim rowContent As String = ""
 
             SyncLock log
                 If [module] = "ALL" Then
@@ -380,7 +379,6 @@ Public Class clsLog2
 
     Private Function deleteFromDir(ByVal dir As String) As Boolean
 
-        Dim lResult As String = ""
         Dim lFile As String = ""
         Try
             ' Every file directly in logDir is removed, not only .log.txt files, and
@@ -406,7 +404,6 @@ Public Class clsLog2
     Public Function ProcessHTTPRequest(request As Uri) As clsWebServer.httpResponse
         Dim response As New clsWebServer.httpResponse
         response.ContentType = ""
-        Dim lResult As String = ""
         Dim lCommand As String = ""
 
         Try
