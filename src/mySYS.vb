@@ -90,10 +90,10 @@ Module mySYS
     ''' Late-bound read of enabled. A null reference or a missing member returns False instead of
     ''' throwing.
     ''' </summary>
-    Function isEnabled(ByVal bb_object As Object) As Boolean
+    Function isEnabled(ByVal obj As Object) As Boolean
         'Sometimes the object is null but the object is declared, so a test of the enabled property fails.
         Try
-            Return bb_object.enabled
+            Return obj.enabled
         Catch
             Return False
         End Try
@@ -241,7 +241,7 @@ Module mySYS
         DotNetVersion = String.Format("DOT NET Version: {0}", Environment.Version.ToString())
     End Sub
     ''' <summary>
-    ''' Requires myDatabase to be set; if it is Nothing, the unload call throws.
+    ''' Requires DATABASE to be set; if it is Nothing, the unload call throws.
     ''' </summary>
     Public Sub unloadInfrastructure()
         messages = Nothing
