@@ -1,7 +1,5 @@
-Imports ProSimUtils
 Imports System.Net.Sockets
 
-Namespace Global.a
 ''' <summary>
 ''' Holds the shared subsystem instances and runs the startup and shutdown sequence.
 ''' </summary>
@@ -74,7 +72,7 @@ Module mySYS
     ''' <summary>
     ''' Major.Minor.Revision; the build number is left out.
     ''' </summary>
-    Friend appVersion As String = Global.ProSimUtils.My.Application.Info.Version.Major & "." & Global.ProSimUtils.My.Application.Info.Version.Minor & "." & Global.ProSimUtils.My.Application.Info.Version.Revision
+    Friend appVersion As String = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Revision
     Friend statusMessage As String = "SYSTEM: Starting..."
     Friend loadingCompleted As Boolean = False
 
@@ -92,10 +90,10 @@ Module mySYS
     ''' Late-bound read of enabled. A null reference or a missing member returns False instead of
     ''' throwing.
     ''' </summary>
-    Function isEnabled(ByVal bb_object As Object) As Boolean
+    Function isEnabled(ByVal obj As Object) As Boolean
         'Sometimes the object is null but the object is declared, so a test of the enabled property fails.
         Try
-            Return bb_object.enabled
+            Return obj.enabled
         Catch
             Return False
         End Try
@@ -137,7 +135,7 @@ Module mySYS
             showSystemInfo()
             statusMessage = "CONFIG: Loading..."
             config = New clsConfig2
-            airline.code = config.hp("ACARS.CompanyICAO")
+            airline.code = config.getConfig("ACARS.CompanyICAO")
             setModuleStatus("config", True)
             Threading.Thread.Sleep(sleepTime)
             'Local HTTPD sever for helpsystem and MCDU
@@ -243,7 +241,7 @@ Module mySYS
         DotNetVersion = String.Format("DOT NET Version: {0}", Environment.Version.ToString())
     End Sub
     ''' <summary>
-    ''' Requires myDatabase to be set; if it is Nothing, the unload call throws.
+    ''' Requires DATABASE to be set; if it is Nothing, the unload call throws.
     ''' </summary>
     Public Sub unloadInfrastructure()
         messages = Nothing
@@ -262,4 +260,3 @@ Module mySYS
         log.save()
     End Sub
 End Module
-End Namespace
