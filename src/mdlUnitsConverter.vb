@@ -1,5 +1,3 @@
-Imports ProSimUtils
-Namespace Global.a
 Module mdlUnitsConverter
     Public unitsModule = "UNITSCONVERTER"
     ''' <summary>
@@ -68,4 +66,3 @@ Module mdlUnitsConverter
         End Try
     End Function
 End Module
-End Namespace
