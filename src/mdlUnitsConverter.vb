@@ -5,9 +5,7 @@ Module mdlUnitsConverter
     ''' </summary>
     Function feet2meters(ByVal feet As Double) As Double
         Try
-            Dim meters As Double
-            meters = feet * 0.3048
-            Return meters
+            Return feet * 0.3048
         Catch ex As Exception
             handleException(ex, unitsModule, "feet2meters")
             Return 0
@@ -15,10 +13,8 @@ Module mdlUnitsConverter
     End Function
     Function meters2feet(ByVal meters As Double) As Double
         Try
-            Dim feet As Double
             ' Approximate reciprocal of 0.3048, so a round trip through feet2meters is not exact.
-            feet = meters * 3.2808399
-            Return feet
+            Return meters * 3.2808399
         Catch ex As Exception
             handleException(ex, unitsModule, "meters2feet")
             Return 0
