@@ -305,7 +305,6 @@ Public Class clsTOPCAT
         ''' happens for the error texts that getAircraft returns instead of a line.
         ''' </summary>
         Public Function load(aircraft As String) As Boolean
-            Dim SIMULATORNAME As String = "TOPCAT"
             Try
 
                 Me.ID = CInt(aircraft.Split(vbTab)(0))
@@ -344,13 +343,13 @@ Public Class clsTOPCAT
                 Me.fuelStations = New Dictionary(Of String, clsWeightAndBalance.Station)
                 Me.cargoStations = New Dictionary(Of String, clsWeightAndBalance.Station)
 
-                log.addlog("Aircraft loaded!", clsLog2.Level.VERB, SIMULATORNAME)
+                log.addlog("Aircraft loaded!", clsLog2.Level.VERB, moduleName)
                 Me.result = True
 
 
                 Return True
             Catch ex As Exception
-                handleException(ex, SIMULATORNAME, "LoadMyAircraft")
+                handleException(ex, moduleName, "LoadMyAircraft")
                 Me.result = False
                 Return False
             End Try
