@@ -556,7 +556,7 @@ Public Class clsTOPCAT
 
         ' Try to get data from Registry
         Try
-            Dim val() As String = Nothing
+            Dim record() As String = Nothing
 
             Dim SubKey As String = "Software\\" &
         "TOPCAT - Jordan Blake\\" &
@@ -576,20 +576,20 @@ Public Class clsTOPCAT
                 For Each valName In myKey.GetValueNames
                     value = myKey.GetValue(valName)
 
-                    ' With no matching record, val stays Nothing and the next index throws, so the
+                    ' With no matching record, record stays Nothing and the next index throws, so the
                     ' method returns False. If the key itself is absent, it returns True without
                     ' loading anything.
                     If value.Split(";")(0) = tail Then
-                        val = value.Split(";")
+                        record = value.Split(";")
                     End If
                 Next
                 myKey.Close()
 
                 ' Field 7 of the record is the fuel capacity in kg, and field 13 is the aircraft
                 ' file name.
-                myAircraft.fuelCapacity.kg = val(7)
+                myAircraft.fuelCapacity.kg = record(7)
 
-                loadAircraftFile(val(13))
+                loadAircraftFile(record(13))
             End If
 
             Return True
@@ -626,9 +626,9 @@ Public Class clsTOPCAT
             If mdlUtils.fileExists(fPath) Then
                 lines = System.IO.File.ReadAllLines(fPath)
             End If
-            Dim park As String = ""
-            Dim tp As String = ""
-            Dim up As String = ""
+            Dim section As String = ""
+            Dim rootChord As String = ""
+            Dim area As String = ""
             Dim span As String = ""
             Dim sweep As String = ""
             Dim apex As String = ""
@@ -641,22 +641,22 @@ Public Class clsTOPCAT
 
                 Select Case line
                     Case "[GENERAL]"
-                        park = "General"
+                        section = "General"
                     Case "[TRIM]"
-                        park = "trim"
+                        section = "trim"
                     Case "[PASSENGER_STATIONS]"
-                        park = "pax"
+                        section = "pax"
                     Case "[CARGO_STATIONS]"
-                        park = "cargo"
+                        section = "cargo"
                     Case "[FIXED_STATIONS]"
-                        park = "fixed"
+                        section = "fixed"
                     Case "[FUEL]"
-                        park = "fuel"
+                        section = "fuel"
                     ' Blank lines fall through here and are ignored.
                     Case ""
                     Case Else
 
-                        Select Case park
+                        Select Case section
                             Case "General"
 
                                 ' Option Compare Text makes this = comparison ignore case, so a
@@ -669,9 +669,9 @@ Public Class clsTOPCAT
                             Case "trim"
                                 Select Case line.Split("=")(0).ToLower.Trim
                                     Case "wing_root_chord"
-                                        tp = convert2local(line.Split("=")(1))
+                                        rootChord = convert2local(line.Split("=")(1))
                                     Case "wing_area"
-                                        up = convert2local(line.Split("=")(1))
+                                        area = convert2local(line.Split("=")(1))
                                     Case "wing_span"
                                         span = convert2local(line.Split("=")(1))
                                     Case "wing_sweep"
@@ -722,7 +722,7 @@ Public Class clsTOPCAT
 
             ' Span and area are halved, so a 34.3 span gives 17.15. If any trim value is missing,
             ' CDbl("") throws and neither wingParams nor the empty CG arm is set.
-            myAircraft.wingParams = {CDbl(span) / 2, CDbl(up) / 2, CDbl(tp), CDbl(sweep), CDbl(apex)}
+            myAircraft.wingParams = {CDbl(span) / 2, CDbl(area) / 2, CDbl(rootChord), CDbl(sweep), CDbl(apex)}
             myAircraft.balance.arm = CDbl(emptyCG)
         Catch ex As Exception
             log.addlog(String.Format("Unable to load aircraft file: {0} {1}", acft, ex.ToString), clsLog2.Level.FATAL, moduleName)
