@@ -840,10 +840,10 @@ Public Class clsTOPCAT
                         to_info.shortbegin = BIo.convert2USLocaleInteger(Math.Round(convert2local(to_info.shortbegin)))
                         to_info.shortend = BIo.convert2USLocaleInteger(Math.Round(convert2local(to_info.shortend)))
 
-                        Dim pph As New clsTakeOffPerformance(to_info)
-                        pph.calculate()
-                        pph.process()
-                        Dim performance As String = pph.TplResult
+                        Dim takeOff As New clsTakeOffPerformance(to_info)
+                        takeOff.calculate()
+                        takeOff.process()
+                        Dim performance As String = takeOff.TplResult
 
                         uplinkPerformance(performance)
 
@@ -869,10 +869,10 @@ Public Class clsTOPCAT
                         ' Landing has only a start shortening. LInfo has no shortend field.
                         l_info.shortbegin = BIo.convert2USLocaleInteger(Math.Round(convert2local(l_info.shortbegin)))
 
-                        Dim pph As New clsLandPerformance(l_info)
-                        pph.calculate()
-                        pph.process()
-                        Dim performance As String = pph.TplResult
+                        Dim landing As New clsLandPerformance(l_info)
+                        landing.calculate()
+                        landing.process()
+                        Dim performance As String = landing.TplResult
 
                         uplinkPerformance(performance)
 
@@ -885,19 +885,18 @@ Public Class clsTOPCAT
 
                         station = ParseQueryString(request.Query).Get("station1")
 
-                        Dim tmp As New ArrayList
-                        Dim cmd As String = ""
+                        Dim stations As New ArrayList
 
-                        tmp.Add(station)
+                        stations.Add(station)
 
-                        Dim metar As String = WeatherService.getMETAR(tmp)
+                        Dim metar As String = WeatherService.getMETAR(stations)
 
                         Dim wh As New clsWeatherHelper(metar)
 
-                        Dim tmp2 As Dictionary(Of String, ProSimUtilsCore.METAR) = wh.process
+                        Dim reports As Dictionary(Of String, ProSimUtilsCore.METAR) = wh.process
 
                         ' Only the present observation is used.
-                        Dim met As ProSimUtilsCore.METAR = tmp2("PRESENT")
+                        Dim met As ProSimUtilsCore.METAR = reports("PRESENT")
                         Dim press As String
 
                         ' A pressure already in hPa is passed through unchanged. Other units go
@@ -910,9 +909,7 @@ Public Class clsTOPCAT
 
                         ' The reply is wind direction, wind intensity, temperature padded to three
                         ' characters and pressure, joined with no separators.
-                        cmd = cmd & met.wind.direction & met.wind.intensity & met.temperature.PadLeft(3) & press
-
-                        Return cmd
+                        Return met.wind.direction & met.wind.intensity & met.temperature.PadLeft(3) & press
 
 
                     Case Else
