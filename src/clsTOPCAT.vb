@@ -418,17 +418,17 @@ Public Class clsTOPCAT
 
                         If aircraftID > -1 Then
                             log.addlog("Loading aircraft...", clsLog2.Level.VERB, moduleName)
-                            Dim s As String
-                            s = getAircraft(aircraftID)
+                            Dim aircraftLine As String
+                            aircraftLine = getAircraft(aircraftID)
 
-                            log.addlog("TOPCAT Aircraft selected: " & s, clsLog2.Level.VERB, moduleName)
+                            log.addlog("TOPCAT Aircraft selected: " & aircraftLine, clsLog2.Level.VERB, moduleName)
                             ' Order matters here. load sets ID and registration, loadAircraftData
                             ' needs ID, and loadAircraftDefinition needs registration and also
                             ' Info.path for the aircraft file.
-                            If myAircraft.load(s) Then
+                            If myAircraft.load(aircraftLine) Then
                                 loadAircraftData(myAircraft.ID)
                                 ' Field 1 of the aircraft line is the registration.
-                                Me.Info.aircraft = s.Split(vbTab)(1)
+                                Me.Info.aircraft = aircraftLine.Split(vbTab)(1)
                                 Me.Info.status = 0
                                 loadAircraftDefinition(myAircraft.registration)
                             Else
@@ -933,21 +933,21 @@ Public Class clsTOPCAT
     Public Sub uplinkPerformance(message As String)
 
         Try
-            Dim lsm As New clsMessages.DataLinkMessage
+            Dim uplink As New clsMessages.DataLinkMessage
 
             ' An empty result sends nothing.
             If Not message = "" Then
 
-                lsm.ProSimMessageID = "message.uplink.performance"
-                lsm.source = clsMessages.DataLinkMessage.messageNetwork.DATALINK
-                lsm.direction = clsMessages.DataLinkMessage.messageDirection.UPLINK
-                lsm.status = clsMessages.DataLinkMessage.MessageStatus.NEW
-                lsm.type = clsMessages.DataLinkMessage.messageType.PERFORMANCE
-                lsm.queue = clsMessages.DataLinkQueues.AOC
-                lsm.textContent = message
-                lsm.rawContent = lsm.toPERFORMANCEmessage
+                uplink.ProSimMessageID = "message.uplink.performance"
+                uplink.source = clsMessages.DataLinkMessage.messageNetwork.DATALINK
+                uplink.direction = clsMessages.DataLinkMessage.messageDirection.UPLINK
+                uplink.status = clsMessages.DataLinkMessage.MessageStatus.NEW
+                uplink.type = clsMessages.DataLinkMessage.messageType.PERFORMANCE
+                uplink.queue = clsMessages.DataLinkQueues.AOC
+                uplink.textContent = message
+                uplink.rawContent = uplink.toPERFORMANCEmessage
 
-                messages.send2Buffer(clsMessages.bufferQueues.UPLINK, lsm)
+                messages.send2Buffer(clsMessages.bufferQueues.UPLINK, uplink)
             End If
         Catch ex As Exception
             log.addlog("Unable to send loadsheet to buffer: " & ex.ToString, clsLog2.Level.FATAL, moduleName)
@@ -978,15 +978,15 @@ Public Class clsTOPCAT
             tmp = res.Split("|").Distinct.ToArray
 
             flip = True
-            For Each icao As String In tmp
+            For Each entry As String In tmp
 
                 If flip Then
                     ' Padding never truncates, so an entry longer than the width shifts the
                     ' columns that follow it.
-                    line = line & icao.PadRight(6)
+                    line = line & entry.PadRight(6)
                     flip = Not flip
                 Else
-                    line = line & icao.PadLeft(6)
+                    line = line & entry.PadLeft(6)
                     flip = Not flip
                 End If
 
@@ -1017,13 +1017,13 @@ Public Class clsTOPCAT
             tmp = res.Split("|").Distinct.ToArray
 
             flip = True
-            For Each icao As String In tmp
+            For Each entry As String In tmp
 
                 If flip Then
-                    line = line & icao.PadRight(3)
+                    line = line & entry.PadRight(3)
                     flip = Not flip
                 Else
-                    line = line & icao.PadLeft(3)
+                    line = line & entry.PadLeft(3)
                     flip = Not flip
                 End If
 
@@ -1087,13 +1087,13 @@ Public Class clsTOPCAT
     ''' only by load failing on it.
     ''' </summary>
     Private Function getAircraft(ByVal aircraftType As Integer) As String
-        Dim retValue As String = ""
+        Dim cmd As String = ""
 
 
         Try
-            retValue = "/AIRCRAFTLIST"
+            cmd = "/AIRCRAFTLIST"
 
-            Dim TOPCATdata As String = connect(retValue)
+            Dim TOPCATdata As String = connect(cmd)
             Dim TOPCATLines() As String
 
             Dim line As String
@@ -1134,18 +1134,18 @@ Public Class clsTOPCAT
         Dim cmd As String = "/AIRCRAFTLIST"
         Dim retValue As New ArrayList
         Try
-            Dim foo As String = connect(cmd)
-            Dim al() As String
+            Dim value As String = connect(cmd)
+            Dim lines() As String
 
-            If foo.StartsWith("OK") Then
+            If value.StartsWith("OK") Then
 
-                al = foo.Split(vbCr)
-                For j = 0 To UBound(al) - 3
-                    al(j) = al(j + 3)
+                lines = value.Split(vbCr)
+                For j = 0 To UBound(lines) - 3
+                    lines(j) = lines(j + 3)
                 Next
-                ReDim Preserve al(UBound(al) - 4)
+                ReDim Preserve lines(UBound(lines) - 4)
 
-                For Each line As String In al
+                For Each line As String In lines
 
                     ' Only lines containing "B737" are offered.
                     If line.Contains("B737") Then
@@ -1170,9 +1170,7 @@ Public Class clsTOPCAT
 
             ' Version.Parse throws on a missing or non-dotted file version. The returned error
             ' text then fails checkVersion.
-            Dim str As String = System.Version.Parse(FileVersionInfo.GetVersionInfo(path).FileVersion).ToString
-
-            Return str
+            Return System.Version.Parse(FileVersionInfo.GetVersionInfo(path).FileVersion).ToString
         Catch ex As Exception
             handleException(ex, moduleName, "GetTOPCATFileVersion")
             Return "CANNOT GET TOPCAT VERSION"
