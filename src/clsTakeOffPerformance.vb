@@ -42,7 +42,7 @@ Public Class clsTakeOffPerformance
         Me.myAircraft = mySYS.TOPCAT.myAircraft
         ' Option Compare Text makes this comparison case-insensitive, so "kg" also counts; any
         ' other value means pounds.
-        weightsInKG = If(mySYS.config.hp("TOPCAT.WeightUnits") = "KG", True, False)
+        weightsInKG = mySYS.config.hp("TOPCAT.WeightUnits") = "KG"
 
     End Sub
     'Structure to store result data
@@ -90,8 +90,7 @@ Public Class clsTakeOffPerformance
                 Dim runwayList() As String
                 Dim perfResult As String
                 Dim speeds() As String
-                Dim chk As String
-                Dim wq As String
+                Dim runwayReply As String
                 Dim rwyDir As Integer
 
                 mySYS.log.addlog("Parsing results... ", clsLog2.Level.INFO, mySource)
@@ -100,8 +99,7 @@ Public Class clsTakeOffPerformance
                 EngOut = result(5).Trim(vbTab, vbCr, vbLf)
                 mySYS.log.addlog("Engout: " & EngOut, clsLog2.Level.DEBUG, mySource)
                 'Flaps
-                chk = result(4)
-                flaps = chk.Split(vbTab)(0).Trim(vbTab, vbCr, vbLf)
+                flaps = result(4).Split(vbTab)(0).Trim(vbTab, vbCr, vbLf)
                 mySYS.log.addlog("Flaps: " & flaps, clsLog2.Level.DEBUG, mySource)
                 'TOLimit
                 perfResult = result(6)
@@ -134,9 +132,9 @@ Public Class clsTakeOffPerformance
                 V2 = speeds(7)
                 mySYS.log.addlog("V2: " & V2, clsLog2.Level.DEBUG, mySource)
                 'rwy directions
-                wq = mySYS.TOPCAT.connect("/RUNWAYLIST AIRPORT=" & _toInfo.airport, False)
-                If wq.StartsWith("OK") Then
-                    runwayList = wq.Split(vbNewLine)
+                runwayReply = mySYS.TOPCAT.connect("/RUNWAYLIST AIRPORT=" & _toInfo.airport, False)
+                If runwayReply.StartsWith("OK") Then
+                    runwayList = runwayReply.Split(vbNewLine)
                     ' Rows from index 3 on are runway records: column 2 is matched against the
                     ' runway name, and column 7 is the heading.
                     For i = 3 To runwayList.Length - 1
@@ -271,7 +269,7 @@ Public Class clsTakeOffPerformance
         Dim aircond As String
         Dim antiice As String
         Dim contamin As String
-        Dim textline As String = ""
+        Dim REQSHORT As String = ""
 
         Dim wu As String
         Dim rwyID As Integer = 0
@@ -300,7 +298,7 @@ Public Class clsTakeOffPerformance
                     REQSTATUS = "REGISTRATION=" & myAircraft.registration & " WU=" & wu & " DU=M"
 
                     ' The shortening values are sent unconverted.
-                    textline = "SHORTBEGIN=" & toInfo.shortbegin & " SHORTEND=" & toInfo.shortend
+                    REQSHORT = "SHORTBEGIN=" & toInfo.shortbegin & " SHORTEND=" & toInfo.shortend
 
                     ' The parts are joined with single spaces; req3 has no leading space of its
                     ' own.
@@ -309,7 +307,7 @@ Public Class clsTakeOffPerformance
                     REQ &= req3 & " "
                     REQ &= REQTO & " "
                     REQ &= REQSTATUS & " "
-                    REQ &= textline
+                    REQ &= REQSHORT
 
                     ' Every path leaves myRawResult set, either to the reply or to a text starting
                     ' with "ERROR".
