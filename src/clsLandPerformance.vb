@@ -143,8 +143,8 @@ Public Class clsLandPerformance
                 If trwID >= 0 Then ' runway ID
                     ' Options are sent as their positions in the aircraft's LandingData lists, not
                     ' as text. A value that is not in the list gives -1.
-                    Dim trdirection As String = Array.IndexOf(myAircraft.LandingData.Flaps, myLInfo.flaps)
-                    Dim tvisibility As String = Array.IndexOf(myAircraft.LandingData.Aircond, myLInfo.aircond)
+                    Dim tflaps As String = Array.IndexOf(myAircraft.LandingData.Flaps, myLInfo.flaps)
+                    Dim taircond As String = Array.IndexOf(myAircraft.LandingData.Aircond, myLInfo.aircond)
                     Dim tantiice As String = Array.IndexOf(myAircraft.LandingData.AntiIce, myLInfo.antiice)
                     Dim tcontam As String = Array.IndexOf(myAircraft.LandingData.RunwayCond, myLInfo.runwaycond)
                     Dim tldgmode As String = Array.IndexOf(myAircraft.LandingData.LandingMode, myLInfo.landingmode)
@@ -154,7 +154,7 @@ Public Class clsLandPerformance
                     ' Weights always go to the service in kg, and the entered LW is converted from
                     ' pounds when needed.
                     modeWEIGHT = " LDW=" & If(isKG, myLInfo.LW, myLBS.lbsToKg(myLInfo.LW)) & " MAXLDW=" & myAircraft.weights.MLW.kg
-                    modeTXT = " FLAPS=" & trdirection & " AIRCOND=" & tvisibility & " ANTIICE=" & tantiice & " CONTAMIN=" & tcontam & " LDGMODE=" & tldgmode
+                    modeTXT = " FLAPS=" & tflaps & " AIRCOND=" & taircond & " ANTIICE=" & tantiice & " CONTAMIN=" & tcontam & " LDGMODE=" & tldgmode
                     modeREGISTRATION = " REGISTRATION=" & myAircraft.registration & " WU=" & wUnit & " DU=M"
                     ' shortbegin goes out as entered, because landTpl converts it to metres only
                     ' later.
