@@ -232,23 +232,20 @@ Public Class clsLandPerformance
                 mySYS.log.addlog("Parsing results... ", clsLog2.Level.DEBUG, conMod)
                 Dim vResult() As String = result.Split(vbCr)
                 GoAround = vResult(6).Trim(vbTab, vbCr, vbLf)
-                Dim aa As String = vResult(5) ' vapp
-                Dim flp As String = vResult(4)
-                Dim strFlaps As String = flp.Split(vbTab)(0).Trim(vbTab, vbCr, vbLf)
-                flaps = strFlaps
-                mySYS.log.addlog("Flaps: " & strFlaps, clsLog2.Level.DEBUG, conMod)
-                Dim strGALimit = aa.Split(vbTab)(2)
-                GALimit = strGALimit
-                mySYS.log.addlog("GALimit: " & strGALimit, clsLog2.Level.DEBUG, conMod)
-                Dim strLimitLW As String = aa.Split(vbTab)(1)
+                Dim perfLine As String = vResult(5) ' vapp
+                flaps = vResult(4).Split(vbTab)(0).Trim(vbTab, vbCr, vbLf)
+                mySYS.log.addlog("Flaps: " & flaps, clsLog2.Level.DEBUG, conMod)
+                GALimit = perfLine.Split(vbTab)(2)
+                mySYS.log.addlog("GALimit: " & GALimit, clsLog2.Level.DEBUG, conMod)
+                Dim strLimitLW As String = perfLine.Split(vbTab)(1)
                 mySYS.log.addlog("LimitLW(IN): " & strLimitLW, clsLog2.Level.DEBUG, conMod)
                 limitLW = Math.Round(mdlUtils.convert2local(strLimitLW))
                 limitLW = If(isKG, limitLW, myMeters.toLocalWeight(limitLW))
                 mySYS.log.addlog("LimitLW(OUT): " & limitLW, clsLog2.Level.DEBUG, conMod)
-                Dim strVREF As String = aa.Split(vbTab)(3)
+                Dim strVREF As String = perfLine.Split(vbTab)(3)
                 VREF = strVREF
                 mySYS.log.addlog("VREF: " & strVREF, clsLog2.Level.DEBUG, conMod)
-                Dim strVAPP As String = aa.Split(vbTab)(4)
+                Dim strVAPP As String = perfLine.Split(vbTab)(4)
                 VAPP = strVAPP
                 mySYS.log.addlog("VAPP: " & strVAPP, clsLog2.Level.DEBUG, conMod)
 
@@ -269,15 +266,15 @@ Public Class clsLandPerformance
                         mySYS.log.addlog("Margin: " & distMargin, clsLog2.Level.DEBUG, conMod)
                     End If
                 Next
-                Dim abc As String = mySYS.TOPCAT.connect("/RUNWAYLIST AIRPORT=" & LInfo.airport, False)
-                If abc.StartsWith("OK") Then
-                    Dim dbc As String() = abc.Split(vbCr)
-                    For i As Integer = 3 To dbc.Length - 1
-                        If dbc(i).Split(vbTab)(2) = LInfo.runway Then
-                            Me.distAvailable = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(dbc(i).Split(vbTab)(3)))))
+                Dim runwayReply As String = mySYS.TOPCAT.connect("/RUNWAYLIST AIRPORT=" & LInfo.airport, False)
+                If runwayReply.StartsWith("OK") Then
+                    Dim runwayLines As String() = runwayReply.Split(vbCr)
+                    For i As Integer = 3 To runwayLines.Length - 1
+                        If runwayLines(i).Split(vbTab)(2) = LInfo.runway Then
+                            Me.distAvailable = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(runwayLines(i).Split(vbTab)(3)))))
                             mySYS.log.addlog("LDA: " & distAvailable, clsLog2.Level.DEBUG, conMod)
                             Dim rwheading As Integer
-                            rwheading = mdlUtils.convert2local(dbc(i).Split(vbTab)(7))
+                            rwheading = mdlUtils.convert2local(runwayLines(i).Split(vbTab)(7))
                             mySYS.log.addlog("RWY Direction: " & rwheading, clsLog2.Level.DEBUG, conMod)
                             mySYS.log.addlog("Wind Direction: " & LInfo.winddir, clsLog2.Level.DEBUG, conMod)
                             mySYS.log.addlog("Wind Speed: " & LInfo.windspeed, clsLog2.Level.DEBUG, conMod)
