@@ -88,7 +88,7 @@ Public Class clsLandPerformance
             ' stay above that line. The entered feet are kept for the next report or calculation.
             Dim shortBegin As Integer = Math.Round(myMeters.toMeters(mdlUtils.convert2local(myLInfo.shortbegin)))
 
-            If CDbl(shortBegin) > 0 Then
+            If shortBegin > 0 Then
                 Dim shrtTXT As String = ""
                 shrtTXT &= "TEMPO RWY SHORTENING" & vbCrLf
                 shrtTXT &= shortBegin & " M" & vbCrLf
@@ -102,7 +102,7 @@ Public Class clsLandPerformance
 
             ' The available length is the landing distance minus the shortening. For example, 2800
             ' m minus 400 m gives 2600.
-            tplData = tplData.Replace("{RWYAVL}", LResult.distAvailable - CInt(shortBegin))
+            tplData = tplData.Replace("{RWYAVL}", LResult.distAvailable - shortBegin)
             tplData = tplData.Replace("{RWYREQ}", LResult.distREQ)
             tplData = tplData.Replace("{RWYACT}", LResult.distACT)
             tplData = tplData.Replace("{MARGIN}", LResult.distMargin)
