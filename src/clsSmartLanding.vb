@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.Threading
 
 Public Class clsSmartLanding
-    Private lab As String = "SMARTLANDING"
+    Private label As String = "SMARTLANDING"
 
     Public Info As _INFO
     Public SmartRunway As clsSmartRunway 'smartrunway module
@@ -24,7 +24,7 @@ Public Class clsSmartLanding
     End Sub
 
     Public Sub New()
-        mySYS.log.addlog("Initializing SmartLanding module", clsLog2.Level.INFO, Me.lab)
+        mySYS.log.addlog("Initializing SmartLanding module", clsLog2.Level.INFO, Me.label)
         Me.SmartRunway = New clsSmartRunway
         Me.CallRestartSys()
     End Sub
@@ -36,9 +36,7 @@ Public Class clsSmartLanding
         Dim whazzupPath As String
         Dim url0 As ArrayList
         Public Function lblStatus() As String
-            Dim tmpString As String = "smartlanding"
-            tmpString &= Me.message
-            Return tmpString
+            Return "smartlanding" & Me.message
         End Function
     End Structure
 
@@ -54,9 +52,7 @@ Public Class clsSmartLanding
             Dim status As Integer
             Dim message As String
             Public Function lblStatus() As String
-                Dim tmpString As String = "smartrunway"
-                tmpString &= Me.message
-                Return tmpString
+                Return "smartrunway" & Me.message
             End Function
         End Structure
     End Class
