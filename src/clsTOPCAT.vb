@@ -1046,7 +1046,7 @@ Public Class clsTOPCAT
         Dim line As String = ""
 
         runwaylist = New List(Of clsRunway)
-        Dim rwyn As clsRunway
+        Dim rwy As clsRunway
 
         Try
             ' Only ASCII letters and digits of the airport code reach the command line, and a
@@ -1063,9 +1063,9 @@ Public Class clsTOPCAT
                 ReDim Preserve lines(UBound(lines) - 4)
 
                 For Each line In lines
-                    rwyn = New clsRunway(line)
+                    rwy = New clsRunway(line)
 
-                    Me.runwaylist.Add(rwyn)
+                    Me.runwaylist.Add(rwy)
 
 
                 Next
