@@ -88,7 +88,7 @@ Public Class clsLandPerformance
             ' stay above that line. The entered feet are kept for the next report or calculation.
             Dim shortBegin As Integer = Math.Round(myMeters.toMeters(mdlUtils.convert2local(myLInfo.shortbegin)))
 
-            If CDbl(shortBegin) > 0 Then
+            If shortBegin > 0 Then
                 Dim shrtTXT As String = ""
                 shrtTXT &= "TEMPO RWY SHORTENING" & vbCrLf
                 shrtTXT &= shortBegin & " M" & vbCrLf
@@ -102,7 +102,7 @@ Public Class clsLandPerformance
 
             ' The available length is the landing distance minus the shortening. For example, 2800
             ' m minus 400 m gives 2600.
-            tplData = tplData.Replace("{RWYAVL}", LResult.distAvailable - CInt(shortBegin))
+            tplData = tplData.Replace("{RWYAVL}", LResult.distAvailable - shortBegin)
             tplData = tplData.Replace("{RWYREQ}", LResult.distREQ)
             tplData = tplData.Replace("{RWYACT}", LResult.distACT)
             tplData = tplData.Replace("{MARGIN}", LResult.distMargin)
@@ -143,8 +143,8 @@ Public Class clsLandPerformance
                 If trwID >= 0 Then ' runway ID
                     ' Options are sent as their positions in the aircraft's LandingData lists, not
                     ' as text. A value that is not in the list gives -1.
-                    Dim trdirection As String = Array.IndexOf(myAircraft.LandingData.Flaps, myLInfo.flaps)
-                    Dim tvisibility As String = Array.IndexOf(myAircraft.LandingData.Aircond, myLInfo.aircond)
+                    Dim tflaps As String = Array.IndexOf(myAircraft.LandingData.Flaps, myLInfo.flaps)
+                    Dim taircond As String = Array.IndexOf(myAircraft.LandingData.Aircond, myLInfo.aircond)
                     Dim tantiice As String = Array.IndexOf(myAircraft.LandingData.AntiIce, myLInfo.antiice)
                     Dim tcontam As String = Array.IndexOf(myAircraft.LandingData.RunwayCond, myLInfo.runwaycond)
                     Dim tldgmode As String = Array.IndexOf(myAircraft.LandingData.LandingMode, myLInfo.landingmode)
@@ -154,7 +154,7 @@ Public Class clsLandPerformance
                     ' Weights always go to the service in kg, and the entered LW is converted from
                     ' pounds when needed.
                     modeWEIGHT = " LDW=" & If(isKG, myLInfo.LW, myLBS.lbsToKg(myLInfo.LW)) & " MAXLDW=" & myAircraft.weights.MLW.kg
-                    modeTXT = " FLAPS=" & trdirection & " AIRCOND=" & tvisibility & " ANTIICE=" & tantiice & " CONTAMIN=" & tcontam & " LDGMODE=" & tldgmode
+                    modeTXT = " FLAPS=" & tflaps & " AIRCOND=" & taircond & " ANTIICE=" & tantiice & " CONTAMIN=" & tcontam & " LDGMODE=" & tldgmode
                     modeREGISTRATION = " REGISTRATION=" & myAircraft.registration & " WU=" & wUnit & " DU=M"
                     ' shortbegin goes out as entered, because landTpl converts it to metres only
                     ' later.
@@ -232,23 +232,20 @@ Public Class clsLandPerformance
                 mySYS.log.addlog("Parsing results... ", clsLog2.Level.DEBUG, conMod)
                 Dim vResult() As String = result.Split(vbCr)
                 GoAround = vResult(6).Trim(vbTab, vbCr, vbLf)
-                Dim aa As String = vResult(5) ' vapp
-                Dim flp As String = vResult(4)
-                Dim strFlaps As String = flp.Split(vbTab)(0).Trim(vbTab, vbCr, vbLf)
-                flaps = strFlaps
-                mySYS.log.addlog("Flaps: " & strFlaps, clsLog2.Level.DEBUG, conMod)
-                Dim strGALimit = aa.Split(vbTab)(2)
-                GALimit = strGALimit
-                mySYS.log.addlog("GALimit: " & strGALimit, clsLog2.Level.DEBUG, conMod)
-                Dim strLimitLW As String = aa.Split(vbTab)(1)
+                Dim perfLine As String = vResult(5) ' vapp
+                flaps = vResult(4).Split(vbTab)(0).Trim(vbTab, vbCr, vbLf)
+                mySYS.log.addlog("Flaps: " & flaps, clsLog2.Level.DEBUG, conMod)
+                GALimit = perfLine.Split(vbTab)(2)
+                mySYS.log.addlog("GALimit: " & GALimit, clsLog2.Level.DEBUG, conMod)
+                Dim strLimitLW As String = perfLine.Split(vbTab)(1)
                 mySYS.log.addlog("LimitLW(IN): " & strLimitLW, clsLog2.Level.DEBUG, conMod)
                 limitLW = Math.Round(mdlUtils.convert2local(strLimitLW))
                 limitLW = If(isKG, limitLW, myMeters.toLocalWeight(limitLW))
                 mySYS.log.addlog("LimitLW(OUT): " & limitLW, clsLog2.Level.DEBUG, conMod)
-                Dim strVREF As String = aa.Split(vbTab)(3)
+                Dim strVREF As String = perfLine.Split(vbTab)(3)
                 VREF = strVREF
                 mySYS.log.addlog("VREF: " & strVREF, clsLog2.Level.DEBUG, conMod)
-                Dim strVAPP As String = aa.Split(vbTab)(4)
+                Dim strVAPP As String = perfLine.Split(vbTab)(4)
                 VAPP = strVAPP
                 mySYS.log.addlog("VAPP: " & strVAPP, clsLog2.Level.DEBUG, conMod)
 
@@ -269,15 +266,15 @@ Public Class clsLandPerformance
                         mySYS.log.addlog("Margin: " & distMargin, clsLog2.Level.DEBUG, conMod)
                     End If
                 Next
-                Dim abc As String = mySYS.TOPCAT.connect("/RUNWAYLIST AIRPORT=" & LInfo.airport, False)
-                If abc.StartsWith("OK") Then
-                    Dim dbc As String() = abc.Split(vbCr)
-                    For i As Integer = 3 To dbc.Length - 1
-                        If dbc(i).Split(vbTab)(2) = LInfo.runway Then
-                            Me.distAvailable = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(dbc(i).Split(vbTab)(3)))))
+                Dim runwayReply As String = mySYS.TOPCAT.connect("/RUNWAYLIST AIRPORT=" & LInfo.airport, False)
+                If runwayReply.StartsWith("OK") Then
+                    Dim runwayLines As String() = runwayReply.Split(vbCr)
+                    For i As Integer = 3 To runwayLines.Length - 1
+                        If runwayLines(i).Split(vbTab)(2) = LInfo.runway Then
+                            Me.distAvailable = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(runwayLines(i).Split(vbTab)(3)))))
                             mySYS.log.addlog("LDA: " & distAvailable, clsLog2.Level.DEBUG, conMod)
                             Dim rwheading As Integer
-                            rwheading = mdlUtils.convert2local(dbc(i).Split(vbTab)(7))
+                            rwheading = mdlUtils.convert2local(runwayLines(i).Split(vbTab)(7))
                             mySYS.log.addlog("RWY Direction: " & rwheading, clsLog2.Level.DEBUG, conMod)
                             mySYS.log.addlog("Wind Direction: " & LInfo.winddir, clsLog2.Level.DEBUG, conMod)
                             mySYS.log.addlog("Wind Speed: " & LInfo.windspeed, clsLog2.Level.DEBUG, conMod)

@@ -305,7 +305,6 @@ Public Class clsTOPCAT
         ''' happens for the error texts that getAircraft returns instead of a line.
         ''' </summary>
         Public Function load(aircraft As String) As Boolean
-            Dim SIMULATORNAME As String = "TOPCAT"
             Try
 
                 Me.ID = CInt(aircraft.Split(vbTab)(0))
@@ -344,13 +343,13 @@ Public Class clsTOPCAT
                 Me.fuelStations = New Dictionary(Of String, clsWeightAndBalance.Station)
                 Me.cargoStations = New Dictionary(Of String, clsWeightAndBalance.Station)
 
-                log.addlog("Aircraft loaded!", clsLog2.Level.VERB, SIMULATORNAME)
+                log.addlog("Aircraft loaded!", clsLog2.Level.VERB, moduleName)
                 Me.result = True
 
 
                 Return True
             Catch ex As Exception
-                handleException(ex, SIMULATORNAME, "LoadMyAircraft")
+                handleException(ex, moduleName, "LoadMyAircraft")
                 Me.result = False
                 Return False
             End Try
@@ -419,17 +418,17 @@ Public Class clsTOPCAT
 
                         If aircraftID > -1 Then
                             log.addlog("Loading aircraft...", clsLog2.Level.VERB, moduleName)
-                            Dim s As String
-                            s = getAircraft(aircraftID)
+                            Dim aircraftLine As String
+                            aircraftLine = getAircraft(aircraftID)
 
-                            log.addlog("TOPCAT Aircraft selected: " & s, clsLog2.Level.VERB, moduleName)
+                            log.addlog("TOPCAT Aircraft selected: " & aircraftLine, clsLog2.Level.VERB, moduleName)
                             ' Order matters here. load sets ID and registration, loadAircraftData
                             ' needs ID, and loadAircraftDefinition needs registration and also
                             ' Info.path for the aircraft file.
-                            If myAircraft.load(s) Then
+                            If myAircraft.load(aircraftLine) Then
                                 loadAircraftData(myAircraft.ID)
                                 ' Field 1 of the aircraft line is the registration.
-                                Me.Info.aircraft = s.Split(vbTab)(1)
+                                Me.Info.aircraft = aircraftLine.Split(vbTab)(1)
                                 Me.Info.status = 0
                                 loadAircraftDefinition(myAircraft.registration)
                             Else
@@ -557,7 +556,7 @@ Public Class clsTOPCAT
 
         ' Try to get data from Registry
         Try
-            Dim val() As String = Nothing
+            Dim record() As String = Nothing
 
             Dim SubKey As String = "Software\\" &
         "TOPCAT - Jordan Blake\\" &
@@ -577,20 +576,20 @@ Public Class clsTOPCAT
                 For Each valName In myKey.GetValueNames
                     value = myKey.GetValue(valName)
 
-                    ' With no matching record, val stays Nothing and the next index throws, so the
+                    ' With no matching record, record stays Nothing and the next index throws, so the
                     ' method returns False. If the key itself is absent, it returns True without
                     ' loading anything.
                     If value.Split(";")(0) = tail Then
-                        val = value.Split(";")
+                        record = value.Split(";")
                     End If
                 Next
                 myKey.Close()
 
                 ' Field 7 of the record is the fuel capacity in kg, and field 13 is the aircraft
                 ' file name.
-                myAircraft.fuelCapacity.kg = val(7)
+                myAircraft.fuelCapacity.kg = record(7)
 
-                loadAircraftFile(val(13))
+                loadAircraftFile(record(13))
             End If
 
             Return True
@@ -627,9 +626,9 @@ Public Class clsTOPCAT
             If mdlUtils.fileExists(fPath) Then
                 lines = System.IO.File.ReadAllLines(fPath)
             End If
-            Dim park As String = ""
-            Dim tp As String = ""
-            Dim up As String = ""
+            Dim section As String = ""
+            Dim rootChord As String = ""
+            Dim area As String = ""
             Dim span As String = ""
             Dim sweep As String = ""
             Dim apex As String = ""
@@ -642,22 +641,22 @@ Public Class clsTOPCAT
 
                 Select Case line
                     Case "[GENERAL]"
-                        park = "General"
+                        section = "General"
                     Case "[TRIM]"
-                        park = "trim"
+                        section = "trim"
                     Case "[PASSENGER_STATIONS]"
-                        park = "pax"
+                        section = "pax"
                     Case "[CARGO_STATIONS]"
-                        park = "cargo"
+                        section = "cargo"
                     Case "[FIXED_STATIONS]"
-                        park = "fixed"
+                        section = "fixed"
                     Case "[FUEL]"
-                        park = "fuel"
+                        section = "fuel"
                     ' Blank lines fall through here and are ignored.
                     Case ""
                     Case Else
 
-                        Select Case park
+                        Select Case section
                             Case "General"
 
                                 ' Option Compare Text makes this = comparison ignore case, so a
@@ -670,9 +669,9 @@ Public Class clsTOPCAT
                             Case "trim"
                                 Select Case line.Split("=")(0).ToLower.Trim
                                     Case "wing_root_chord"
-                                        tp = convert2local(line.Split("=")(1))
+                                        rootChord = convert2local(line.Split("=")(1))
                                     Case "wing_area"
-                                        up = convert2local(line.Split("=")(1))
+                                        area = convert2local(line.Split("=")(1))
                                     Case "wing_span"
                                         span = convert2local(line.Split("=")(1))
                                     Case "wing_sweep"
@@ -723,7 +722,7 @@ Public Class clsTOPCAT
 
             ' Span and area are halved, so a 34.3 span gives 17.15. If any trim value is missing,
             ' CDbl("") throws and neither wingParams nor the empty CG arm is set.
-            myAircraft.wingParams = {CDbl(span) / 2, CDbl(up) / 2, CDbl(tp), CDbl(sweep), CDbl(apex)}
+            myAircraft.wingParams = {CDbl(span) / 2, CDbl(area) / 2, CDbl(rootChord), CDbl(sweep), CDbl(apex)}
             myAircraft.balance.arm = CDbl(emptyCG)
         Catch ex As Exception
             log.addlog(String.Format("Unable to load aircraft file: {0} {1}", acft, ex.ToString), clsLog2.Level.FATAL, moduleName)
@@ -841,10 +840,10 @@ Public Class clsTOPCAT
                         to_info.shortbegin = BIo.convert2USLocaleInteger(Math.Round(convert2local(to_info.shortbegin)))
                         to_info.shortend = BIo.convert2USLocaleInteger(Math.Round(convert2local(to_info.shortend)))
 
-                        Dim pph As New clsTakeOffPerformance(to_info)
-                        pph.calculate()
-                        pph.process()
-                        Dim performance As String = pph.TplResult
+                        Dim takeOff As New clsTakeOffPerformance(to_info)
+                        takeOff.calculate()
+                        takeOff.process()
+                        Dim performance As String = takeOff.TplResult
 
                         uplinkPerformance(performance)
 
@@ -870,10 +869,10 @@ Public Class clsTOPCAT
                         ' Landing has only a start shortening. LInfo has no shortend field.
                         l_info.shortbegin = BIo.convert2USLocaleInteger(Math.Round(convert2local(l_info.shortbegin)))
 
-                        Dim pph As New clsLandPerformance(l_info)
-                        pph.calculate()
-                        pph.process()
-                        Dim performance As String = pph.TplResult
+                        Dim landing As New clsLandPerformance(l_info)
+                        landing.calculate()
+                        landing.process()
+                        Dim performance As String = landing.TplResult
 
                         uplinkPerformance(performance)
 
@@ -886,19 +885,18 @@ Public Class clsTOPCAT
 
                         station = ParseQueryString(request.Query).Get("station1")
 
-                        Dim tmp As New ArrayList
-                        Dim cmd As String = ""
+                        Dim stations As New ArrayList
 
-                        tmp.Add(station)
+                        stations.Add(station)
 
-                        Dim metar As String = WeatherService.getMETAR(tmp)
+                        Dim metar As String = WeatherService.getMETAR(stations)
 
                         Dim wh As New clsWeatherHelper(metar)
 
-                        Dim tmp2 As Dictionary(Of String, ProSimUtilsCore.METAR) = wh.process
+                        Dim reports As Dictionary(Of String, ProSimUtilsCore.METAR) = wh.process
 
                         ' Only the present observation is used.
-                        Dim met As ProSimUtilsCore.METAR = tmp2("PRESENT")
+                        Dim met As ProSimUtilsCore.METAR = reports("PRESENT")
                         Dim press As String
 
                         ' A pressure already in hPa is passed through unchanged. Other units go
@@ -911,9 +909,7 @@ Public Class clsTOPCAT
 
                         ' The reply is wind direction, wind intensity, temperature padded to three
                         ' characters and pressure, joined with no separators.
-                        cmd = cmd & met.wind.direction & met.wind.intensity & met.temperature.PadLeft(3) & press
-
-                        Return cmd
+                        Return met.wind.direction & met.wind.intensity & met.temperature.PadLeft(3) & press
 
 
                     Case Else
@@ -937,21 +933,21 @@ Public Class clsTOPCAT
     Public Sub uplinkPerformance(message As String)
 
         Try
-            Dim lsm As New clsMessages.DataLinkMessage
+            Dim uplink As New clsMessages.DataLinkMessage
 
             ' An empty result sends nothing.
             If Not message = "" Then
 
-                lsm.ProSimMessageID = "message.uplink.performance"
-                lsm.source = clsMessages.DataLinkMessage.messageNetwork.DATALINK
-                lsm.direction = clsMessages.DataLinkMessage.messageDirection.UPLINK
-                lsm.status = clsMessages.DataLinkMessage.MessageStatus.NEW
-                lsm.type = clsMessages.DataLinkMessage.messageType.PERFORMANCE
-                lsm.queue = clsMessages.DataLinkQueues.AOC
-                lsm.textContent = message
-                lsm.rawContent = lsm.toPERFORMANCEmessage
+                uplink.ProSimMessageID = "message.uplink.performance"
+                uplink.source = clsMessages.DataLinkMessage.messageNetwork.DATALINK
+                uplink.direction = clsMessages.DataLinkMessage.messageDirection.UPLINK
+                uplink.status = clsMessages.DataLinkMessage.MessageStatus.NEW
+                uplink.type = clsMessages.DataLinkMessage.messageType.PERFORMANCE
+                uplink.queue = clsMessages.DataLinkQueues.AOC
+                uplink.textContent = message
+                uplink.rawContent = uplink.toPERFORMANCEmessage
 
-                messages.send2Buffer(clsMessages.bufferQueues.UPLINK, lsm)
+                messages.send2Buffer(clsMessages.bufferQueues.UPLINK, uplink)
             End If
         Catch ex As Exception
             log.addlog("Unable to send loadsheet to buffer: " & ex.ToString, clsLog2.Level.FATAL, moduleName)
@@ -982,15 +978,15 @@ Public Class clsTOPCAT
             tmp = res.Split("|").Distinct.ToArray
 
             flip = True
-            For Each icao As String In tmp
+            For Each entry As String In tmp
 
                 If flip Then
                     ' Padding never truncates, so an entry longer than the width shifts the
                     ' columns that follow it.
-                    line = line & icao.PadRight(6)
+                    line = line & entry.PadRight(6)
                     flip = Not flip
                 Else
-                    line = line & icao.PadLeft(6)
+                    line = line & entry.PadLeft(6)
                     flip = Not flip
                 End If
 
@@ -1021,13 +1017,13 @@ Public Class clsTOPCAT
             tmp = res.Split("|").Distinct.ToArray
 
             flip = True
-            For Each icao As String In tmp
+            For Each entry As String In tmp
 
                 If flip Then
-                    line = line & icao.PadRight(3)
+                    line = line & entry.PadRight(3)
                     flip = Not flip
                 Else
-                    line = line & icao.PadLeft(3)
+                    line = line & entry.PadLeft(3)
                     flip = Not flip
                 End If
 
@@ -1050,7 +1046,7 @@ Public Class clsTOPCAT
         Dim line As String = ""
 
         runwaylist = New List(Of clsRunway)
-        Dim rwyn As clsRunway
+        Dim rwy As clsRunway
 
         Try
             ' Only ASCII letters and digits of the airport code reach the command line, and a
@@ -1067,9 +1063,9 @@ Public Class clsTOPCAT
                 ReDim Preserve lines(UBound(lines) - 4)
 
                 For Each line In lines
-                    rwyn = New clsRunway(line)
+                    rwy = New clsRunway(line)
 
-                    Me.runwaylist.Add(rwyn)
+                    Me.runwaylist.Add(rwy)
 
 
                 Next
@@ -1091,13 +1087,13 @@ Public Class clsTOPCAT
     ''' only by load failing on it.
     ''' </summary>
     Private Function getAircraft(ByVal aircraftType As Integer) As String
-        Dim retValue As String = ""
+        Dim cmd As String = ""
 
 
         Try
-            retValue = "/AIRCRAFTLIST"
+            cmd = "/AIRCRAFTLIST"
 
-            Dim TOPCATdata As String = connect(retValue)
+            Dim TOPCATdata As String = connect(cmd)
             Dim TOPCATLines() As String
 
             Dim line As String
@@ -1138,18 +1134,18 @@ Public Class clsTOPCAT
         Dim cmd As String = "/AIRCRAFTLIST"
         Dim retValue As New ArrayList
         Try
-            Dim foo As String = connect(cmd)
-            Dim al() As String
+            Dim value As String = connect(cmd)
+            Dim lines() As String
 
-            If foo.StartsWith("OK") Then
+            If value.StartsWith("OK") Then
 
-                al = foo.Split(vbCr)
-                For j = 0 To UBound(al) - 3
-                    al(j) = al(j + 3)
+                lines = value.Split(vbCr)
+                For j = 0 To UBound(lines) - 3
+                    lines(j) = lines(j + 3)
                 Next
-                ReDim Preserve al(UBound(al) - 4)
+                ReDim Preserve lines(UBound(lines) - 4)
 
-                For Each line As String In al
+                For Each line As String In lines
 
                     ' Only lines containing "B737" are offered.
                     If line.Contains("B737") Then
@@ -1174,9 +1170,7 @@ Public Class clsTOPCAT
 
             ' Version.Parse throws on a missing or non-dotted file version. The returned error
             ' text then fails checkVersion.
-            Dim str As String = System.Version.Parse(FileVersionInfo.GetVersionInfo(path).FileVersion).ToString
-
-            Return str
+            Return System.Version.Parse(FileVersionInfo.GetVersionInfo(path).FileVersion).ToString
         Catch ex As Exception
             handleException(ex, moduleName, "GetTOPCATFileVersion")
             Return "CANNOT GET TOPCAT VERSION"
