@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Threading
 
 Public Class clsFDR
-    Dim jc As String = "FDR"
+    Dim moduleName As String = "FDR"
     Dim _ruta As String = Application.StartupPath & "\fdr"
     Dim _archivo As String = "test.txt"
     Private Timer As New System.Windows.Forms.Timer
@@ -21,7 +21,7 @@ Public Class clsFDR
             AddHandler Timer.Tick, AddressOf AccionTimer
 
         Catch ex As Exception
-            handleException(ex, jc, "setTimer")
+            handleException(ex, moduleName, "setTimer")
         End Try
     End Sub
 
@@ -33,7 +33,7 @@ Public Class clsFDR
         Try
             If mySYS.fs.Info.status = FSUIPC.simStatusType.CONNECTED Then saveData(buffer.getData)
         Catch ex As Exception
-            handleException(ex, jc, "tmrTick")
+            handleException(ex, moduleName, "tmrTick")
         End Try
     End Sub
 
@@ -46,27 +46,27 @@ Public Class clsFDR
             __history.WriteLine(buff.Registro.ias & "|" & buff.Registro.alt & "|" & buff.Registro.lat & "|" & buff.Registro.lon)
             __history.Close()
         Catch ex As Exception
-            handleException(ex, jc, "saveData")
+            handleException(ex, moduleName, "saveData")
         End Try
     End Sub
 
     Private Sub checkDir()
         Try
-            mySYS.log.addlog("Checking for FDR directory...", clsLog2.Level.DEBUG, jc)
+            mySYS.log.addlog("Checking for FDR directory...", clsLog2.Level.DEBUG, moduleName)
 
             ' Does path exist?
             If Not System.IO.Directory.Exists(_ruta) Then
-                mySYS.log.addlog("FDR directory not found. Creating it...", clsLog2.Level.WARN, jc)
+                mySYS.log.addlog("FDR directory not found. Creating it...", clsLog2.Level.WARN, moduleName)
                 ' Create the directory
                 System.IO.Directory.CreateDirectory(_ruta)
                 Return
             End If
 
             'File directory exists. We are done.
-            mySYS.log.addlog("FDR directory found.", clsLog2.Level.INFO, jc)
+            mySYS.log.addlog("FDR directory found.", clsLog2.Level.INFO, moduleName)
 
         Catch ex As Exception
-            handleException(ex, jc, "checkDir (" & _ruta & ")")
+            handleException(ex, moduleName, "checkDir (" & _ruta & ")")
         End Try
     End Sub
 

@@ -6,10 +6,10 @@ Public Class clsPSUServer
     Private server As TcpListener
     Private listenerTHR As Threading.Thread
     Private listClients As New List(Of clsConnectedClient)
-    Private Shared lz As String = "SERVER"
+    Private Shared moduleName As String = "SERVER"
 
     Public Sub New()
-        mySYS.log.addlog("Loading application server", clsLog2.Level.INFO, lz)
+        mySYS.log.addlog("Loading application server", clsLog2.Level.INFO, moduleName)
 
         Dim serverPort As Integer = mySYS.config.hp("General.APPPort")
         Me.server = New TcpListener(Net.IPAddress.Any, serverPort)
@@ -33,7 +33,7 @@ Public Class clsPSUServer
     Public Sub removeClient(ByVal client As clsConnectedClient)
         SyncLock Me.listClients
             If Me.listClients.Contains(client) Then
-                mySYS.log.addlog("Closing client : " & client.clientName, clsLog2.Level.DEBUG, lz)
+                mySYS.log.addlog("Closing client : " & client.clientName, clsLog2.Level.DEBUG, moduleName)
                 client.stop()
                 Me.listClients.Remove(client)
             End If
@@ -48,7 +48,7 @@ Public Class clsPSUServer
                 Dim clnt = Me.getConnectedClient(data(1))
                 If clnt Is Nothing Then
                     sender.clientName = data(1)
-                    mySYS.log.addlog("Client name: " & sender.clientName, clsLog2.Level.DEBUG, lz)
+                    mySYS.log.addlog("Client name: " & sender.clientName, clsLog2.Level.DEBUG, moduleName)
                 End If
                 sender.SendMessage(sender.clientName)
             Case "DISCONNECT"

@@ -1,7 +1,7 @@
 Option Compare Text
 
 Public Class clsRefuel
-    Private Shared lz As String = "REFUEL"
+    Private Shared moduleName As String = "REFUEL"
 
     Private _refuelRate As Integer = 400
     Private Sub tmrRefuel_tickEH()
