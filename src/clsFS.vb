@@ -21,7 +21,7 @@ Public Class clsFS
     Inherits ProSimUtilsCore.ProSimUtilsService
 
     Private moduleName As String = "FS"
-    Private Const LB As Double = 0.45359237
+    Private Const KG_PER_LB As Double = 0.45359237
     Private Const TWO32 As Double = 4294967296.0
 
     Public Structure _INFO
@@ -128,10 +128,10 @@ Public Class clsFS
             link.Process(stations)
 
             With aircraft.weights
-                .FUEL.kg = Val(oFuel.Value) * LB
-                .ZFW.kg = Val(oZFW.Value) / 256 * LB
-                .GW.kg = Val(oGW.Value) * LB
-                .PAYLOAD.kg = stations.Sum(Function(s) Val(s.Value)) * LB
+                .FUEL.kg = Val(oFuel.Value) * KG_PER_LB
+                .ZFW.kg = Val(oZFW.Value) / 256 * KG_PER_LB
+                .GW.kg = Val(oGW.Value) * KG_PER_LB
+                .PAYLOAD.kg = stations.Sum(Function(s) Val(s.Value)) * KG_PER_LB
                 .EW.kg = .ZFW.kg - .PAYLOAD.kg
                 If mySYS.Aircraft IsNot Nothing Then mySYS.Aircraft.weights.EW = .EW
             End With
