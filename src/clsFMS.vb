@@ -43,24 +43,24 @@ Public Class clsFMS
     Private WithEvents refCruiseLevel As New DataRef("aircraft.fms.cruiseLevel", link)
 
     Sub New()
-        Info.status = 2
+        Info.status = mdlUtils.STATUS.FAIL
         mySYS.log.addlog("Loading FMS module", clsLog2.Level.INFO, moduleName)
     End Sub
 
     Public Sub connectFMS()
         Try
-            Info.status = 1
+            Info.status = mdlUtils.STATUS.WARN
             link.Connect(mySYS.config.hp("ProSim737.IPAddress"), True)
             mySYS.log.addlog("Connected to ProSim FMS", clsLog2.Level.INFO, moduleName)
             fms_onDataChange()
         Catch ex As Exception
-            Info.status = 2
+            Info.status = mdlUtils.STATUS.FAIL
             handleException(ex, moduleName, "connectFMS")
         End Try
     End Sub
 
     Public Sub disconnectFMS()
-        Info.status = 2
+        Info.status = mdlUtils.STATUS.FAIL
         mySYS.log.addlog("Disconnected from ProSim FMS", clsLog2.Level.WARN, moduleName)
     End Sub
 
@@ -78,7 +78,7 @@ Public Class clsFMS
             leg.Destination = Trim(CStr(refDestination.value))
             leg.Route = Trim(CStr(refRoute.value))
             leg.CruiseLevel = Trim(CStr(refCruiseLevel.value))
-            If Info.status <> 2 Then Info.status = If(leg.FlightNumber = "" Or leg.origin = "" Or leg.Destination = "", 1, 0)
+            If Info.status <> mdlUtils.STATUS.FAIL Then Info.status = If(leg.FlightNumber = "" Or leg.origin = "" Or leg.Destination = "", mdlUtils.STATUS.WARN, mdlUtils.STATUS.OK)
         Catch ex As Exception
             handleException(ex, moduleName, "fms_onDataChange")
         End Try

@@ -31,7 +31,7 @@ Public Class clsProsim
                 ' overwritten with 1 every time the label is built. Otherwise status keeps the
                 ' value set elsewhere: 0 after a good connect, 1 for a problem, 2 when not
                 ' connected.
-                status = If(correctACARSProfile And correctFolder, status, 1)
+                status = If(correctACARSProfile And correctFolder, status, mdlUtils.STATUS.WARN)
 
                 address = mySYS.config.hp("ProSim737.IPAddress")
 
@@ -222,11 +222,11 @@ Public Class clsProsim
             If simConnected.value Then
                 mySYS.log.addlog("SIM_CONNECTED", clsLog2.Level.DEBUG, moduleName)
                 ' Writes go to the instance held in mySYS.prosim, not to Me.
-                mySYS.prosim.Info.status = 0
+                mySYS.prosim.Info.status = mdlUtils.STATUS.OK
                 mySYS.prosim.Info.message = ""
             Else
                 mySYS.log.addlog("SIM_DISCONNECTED", clsLog2.Level.DEBUG, moduleName)
-                mySYS.prosim.Info.status = 1
+                mySYS.prosim.Info.status = mdlUtils.STATUS.WARN
                 mySYS.prosim.Info.message = "SIM NOT RUNNING"
             End If
         End If
@@ -247,7 +247,7 @@ Public Class clsProsim
     Sub New()
 
         _isRunning = False
-        Info.status = 2
+        Info.status = mdlUtils.STATUS.FAIL
         Info.version = "-"
         Info.correctFolder = False
         Info.correctACARSProfile = False
@@ -478,7 +478,7 @@ Public Class clsProsim
             loadFailures()
 
             If isProsimRecent() = True Then
-                Info.status = 0
+                Info.status = mdlUtils.STATUS.OK
             Else
                 Dim strTemp As String = "Incorrect ProSim version." & vbCrLf _
                     & "Current: " & Info.version & vbCrLf _
@@ -486,7 +486,7 @@ Public Class clsProsim
 
                 ' An old version still connects and sets _isRunning. Only the status and the
                 ' message flag it.
-                Info.status = 1
+                Info.status = mdlUtils.STATUS.WARN
                 Info.message = "INCORRECT VERSION"
 
                 mySYS.log.addlog(strTemp, clsLog2.Level.WARN, moduleName)
@@ -507,7 +507,7 @@ Public Class clsProsim
     Private Sub onDisconnect() Handles link.onDisconnect
         mySYS.log.addlog("Connection lost to ProSim on " & strIP & "!", clsLog2.Level.WARN, moduleName)
         Info.version = "-"
-        Info.status = 2
+        Info.status = mdlUtils.STATUS.FAIL
         ' Status 2 makes send2CDU and sendDataPacket2CDU return False without sending anything.
         _isRunning = False
 
@@ -698,7 +698,7 @@ Public Class clsProsim
             ' activity.
             frmConfig.registerActivity("")
 
-            If mySYS.prosim.Info.status = 2 Then Return False
+            If mySYS.prosim.Info.status = mdlUtils.STATUS.FAIL Then Return False
 
             ' Only the content is encoded. ProSimMessageID goes into the URL as it is.
             Dim newMessage As String = System.Web.HttpUtility.UrlEncode(msg.rawContent)
@@ -734,7 +734,7 @@ Public Class clsProsim
         Try
             mySYS.log.addlog("Sending data packet: " & msg.data, clsLog2.Level.INFO, moduleName)
 
-            If mySYS.prosim.Info.status = 2 Then Return False
+            If mySYS.prosim.Info.status = mdlUtils.STATUS.FAIL Then Return False
 
             ' Unlike send2CDU, the data is not URL-encoded, so packet data must already be
             ' URL-safe.
@@ -774,7 +774,7 @@ Public Class clsProsim
             ' an unknown name.
             If isRunning Then
                 If mdlUtils.validKey("command", request) = False Then
-                    fResponse.ResponseString = clsXML.fromError(9001, request.ToString, "", "")
+                    fResponse.ResponseString = clsXML.fromError(ErrorID.missing_command, request.ToString, "", "")
                     Return fResponse
                 End If
 
@@ -795,7 +795,7 @@ Public Class clsProsim
                                 fResponse.ResponseString = getDataRef({r("dataref")}, request.ToString)
                             End If
                         Else
-                            fResponse.ResponseString = clsXML.fromError(199, request.ToString, "", r("errorMessage"))
+                            fResponse.ResponseString = clsXML.fromError(ErrorID.missing_paramater, request.ToString, "", r("errorMessage"))
                         End If
                     Case "writedataref"
                         Dim r = mdlUtils.validateHTTPRequest(request, {"dataref", "value"}, False, True)
@@ -803,7 +803,7 @@ Public Class clsProsim
                         If r("result") = "True" Then
                             fResponse.ResponseString = setDataRef(r("dataref"), r("value"), request.ToString)
                         Else
-                            fResponse.ResponseString = clsXML.fromError(199, request.ToString, "", r("errorMessage"))
+                            fResponse.ResponseString = clsXML.fromError(ErrorID.missing_paramater, request.ToString, "", r("errorMessage"))
                         End If
                     Case "listdatarefs"
                         Dim k As String = "<pre>"
@@ -821,7 +821,7 @@ Public Class clsProsim
                         fResponse.ResponseString = listActiveFailures()
                         fResponse.ContentType = "text/html"
                     Case Else
-                        fResponse.ResponseString = clsXML.fromError(9002, request.ToString, "", "")
+                        fResponse.ResponseString = clsXML.fromError(ErrorID.invalid_command, request.ToString, "", "")
                 End Select
             Else
                 fResponse.ResponseString = clsXML.fromError(150, request.ToString, "", "")

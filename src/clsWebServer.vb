@@ -112,7 +112,7 @@ Public Class clsWebServer
         listener.Close()
         log.addlog("Stoping HTTP Server...", clsLog2.Level.INFO, myModule)
 
-        mySYS.Info.status = 2
+        mySYS.Info.status = mdlUtils.STATUS.FAIL
 
     End Sub
 
@@ -154,7 +154,7 @@ Public Class clsWebServer
 
             AsynchronousListener({"http://+:" & WWWListeningPort & "/"})
 
-            mySYS.Info.status = 0
+            mySYS.Info.status = mdlUtils.STATUS.OK
             mySYS.Info.message = ""
 
         Catch ex As ThreadAbortException ' stopServer: it logs the stop and sets the status
@@ -163,7 +163,7 @@ Public Class clsWebServer
 
             log.addlog("Could not start HTTP server: " & ex.Message, clsLog2.Level.FATAL, myModule)
 
-            mySYS.Info.status = 2
+            mySYS.Info.status = mdlUtils.STATUS.FAIL
             mySYS.Info.message = ex.Message
 
         End Try
@@ -190,7 +190,7 @@ Public Class clsWebServer
 
         While runServer
 
-            mySYS.Info.status = 0
+            mySYS.Info.status = mdlUtils.STATUS.OK
 
             Dim result As IAsyncResult = listener.BeginGetContext(New AsyncCallback(AddressOf AsynchronousListenerCallback), listener)
             result.AsyncWaitHandle.WaitOne()
@@ -198,7 +198,7 @@ Public Class clsWebServer
         End While
 
         listener.Close()
-        mySYS.Info.status = 2
+        mySYS.Info.status = mdlUtils.STATUS.FAIL
 
     End Sub
 
@@ -698,20 +698,20 @@ Public Class clsWebServer
             Dim txt As String = ""
 
             Select Case fs.Info.status
-                Case 2
+                Case FSUIPC.simStatusType.NOT_RUNNING
                     txt = txt & "FS NOT RUNNING!" & vbNewLine
-                Case 1
+                Case FSUIPC.simStatusType.NOT_READY
                     txt = txt & "FS Running but not ready: " & fs.Info.message & vbNewLine
-                Case 0
+                Case FSUIPC.simStatusType.CONNECTED
                     txt = txt & "FS FOUND: " & fs.Info.FS & "(FSUIPC: " & fs.Info.FSUIPC & ")" & vbNewLine
             End Select
 
             Select Case prosim.Info.status
-                Case 2
+                Case mdlUtils.STATUS.FAIL
                     txt = txt & "PROSIM NOT FOUND!" & vbNewLine
-                Case 1
+                Case mdlUtils.STATUS.WARN
                     txt = txt & "PROSIM PROBLEM: " & prosim.Info.message & vbNewLine
-                Case 0
+                Case mdlUtils.STATUS.OK
                     txt = txt & "PROSIM FOUND: " & prosim.Info.version & vbNewLine
             End Select
 
@@ -933,7 +933,7 @@ Public Class clsWebServer
 
         Try
 
-            If prosim.Info.status = 2 Then
+            If prosim.Info.status = mdlUtils.STATUS.FAIL Then
                 Exit Sub
             End If
 
