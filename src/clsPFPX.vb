@@ -835,11 +835,11 @@ Public Class clsPFPX
                         ' The first character is a status: 0 means the route follows, 1 means
                         ' invalid waypoints, 2 means not found and 9 means another result. A
                         ' failed save returns text with no status digit.
-                        Case 0
+                        Case clsProsim.prosimFlightPlanError.ALL_OK
                             Return "0" & varValue
-                        Case 1
+                        Case clsProsim.prosimFlightPlanError.VALIDATION_ERROR
                             Return "1INVALID WAYPOINTS FOUND. ROUTE NOT LOADED."
-                        Case 2
+                        Case clsProsim.prosimFlightPlanError.PATH_NOT_FOUND
                             Return "2ROUTE NOT FOUND"
                         Case Else
                             Return "9OPERATIONS SERVER ERROR"

@@ -102,15 +102,15 @@ Public Class clsVirtualAirline
             If mySYS.prosim.saveRouteToCompanyRoutes(s) Then
                 Threading.Thread.Sleep(5000)
                 Select Case mySYS.prosim.validateRoute
-                    Case 0
+                    Case clsProsim.prosimFlightPlanError.ALL_OK
                         mySYS.log.addlog("Route OK", clsLog2.Level.VERB, moduleName)
                         Return "0" & s
-                    Case 1
+                    Case clsProsim.prosimFlightPlanError.VALIDATION_ERROR
                         If small Then Return "1INVALID WAYPOINTS FOUND. ROUTE NOT LOADED."
                         mySYS.log.addlog("Invalid waypoints found. Reloading just Origin and Destination", clsLog2.Level.WARN, moduleName)
                         ' Retries the save with origin and destination only.
                         Return getRoute(FlightID, True)
-                    Case 2
+                    Case clsProsim.prosimFlightPlanError.PATH_NOT_FOUND
                         mySYS.log.addlog("Route not found", clsLog2.Level.WARN, moduleName)
                         Return "2ROUTE NOT FOUND"
                 End Select
