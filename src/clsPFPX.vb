@@ -12,17 +12,17 @@ Public Class clsPFPX
     ''' Built from config when the field is initialised. The watcher filter below must name the same
     ''' file.
     ''' </summary>
-    Private PFPX_VARS_FILE As String = mySYS.config.hp("PFPX.DataFolder") & "\schedules.txt"
+    Private SCHEDULES_FILE As String = mySYS.config.hp("PFPX.DataFolder") & "\schedules.txt"
     ''' <summary>
     ''' Holds only flights that have a Release and AircraftType B738, keyed 1..n in file order. Key
     ''' 0 never occurs, so callers use 0 for "no service".
     ''' </summary>
-    Private _schedules As New Dictionary(Of Integer, ai)
+    Private _schedules As New Dictionary(Of Integer, _scheduledFlight)
     ''' <summary>
     ''' Holds every FLIGHT in the file with its own 1..n keys, so its keys do not line up with
     ''' _schedules.
     ''' </summary>
-    Private _schedules4LS As New Dictionary(Of Integer, ai)
+    Private _allSchedules As New Dictionary(Of Integer, _scheduledFlight)
     ''' <summary>
     ''' Maps a candidate's 1-based position to its _schedules key. It is rebuilt on every hasService
     ''' call.
@@ -39,7 +39,7 @@ Public Class clsPFPX
             Info.status = 2
             If mySYS.config.hp("General.PFPXEnabled") Then
                 mySYS.log.addlog("Loading PFPX module...", clsLog2.Level.INFO, serviceName)
-                If File.Exists(PFPX_VARS_FILE) Then
+                If File.Exists(SCHEDULES_FILE) Then
                     mySYS.log.addlog("PFPX Data Folder found! Starting PFPX Service...", clsLog2.Level.INFO, serviceName)
                     ' Schedules are read before the watcher is enabled, so the first load never
                     ' races a reload.
@@ -158,9 +158,9 @@ Public Class clsPFPX
                             Case "xml"
                                 'Check for default Airport filter
                                 If Not rvals.ContainsKey("AIRPORT") Then rvals("AIRPORT") = "ZZZZ"
-                                ' XML lists every flight from _schedules4LS, while the table lists
+                                ' XML lists every flight from _allSchedules, while the table lists
                                 ' only the loadable flights from _schedules.
-                                response.ResponseString = getSchedules(_schedules4LS.Values, rvals("AIRPORT"))
+                                response.ResponseString = getSchedules(_allSchedules.Values, rvals("AIRPORT"))
                                 response.ContentType = "text/xml"
                             Case Else 'Table is the default, also for an invalid format
                                 Dim DT As New DataTable
@@ -189,13 +189,13 @@ Public Class clsPFPX
         Return response
     End Function
 
-    Private Function getSchedules(services As Dictionary(Of Integer, ai).ValueCollection, airport As String) As String
+    Private Function getSchedules(services As Dictionary(Of Integer, _scheduledFlight).ValueCollection, airport As String) As String
         Try
             Dim result As String = ""
             Dim flightRoot = New XElement("Flights")
             Dim Origin As XElement
             Dim Destination As XElement
-            For Each schedule As ai In services
+            For Each schedule As _scheduledFlight In services
                 Origin = New XElement("Origin")
                 Destination = New XElement("Destination")
 
@@ -317,7 +317,7 @@ Public Class clsPFPX
                 mySYS.log.addlog("SCHEDULE IS EMPTY", clsLog2.Level.WARN, serviceName)
                 Return False
             End If
-            For Each service As KeyValuePair(Of Integer, ai) In _schedules
+            For Each service As KeyValuePair(Of Integer, _scheduledFlight) In _schedules
                 'revisamos si el vuelo existe
                 If flightNumber.Contains(service.Value.flightNumber) Then
                     mySYS.log.addlog(String.Format("Flight {0} found!", flightNumber), clsLog2.Level.VERB, serviceName)
@@ -473,9 +473,9 @@ Public Class clsPFPX
     ''' &lt;X/&gt; is also childless, so its empty InnerText is stored under the parent's name, not
     ''' its own. Attributes are never read.
     ''' </summary>
-    Private Function loadVar(ByVal root As Xml.XmlNode, ByVal serialize As String) As Boolean
+    Private Function loadVar(ByVal root As Xml.XmlNode, ByVal parentName As String) As Boolean
         Try
-            Dim resultVar = serialize
+            Dim resultVar = parentName
             resultVar &= "." & root.LocalName.ToUpper
             For Each node As Xml.XmlNode In root
                 Dim isItem = False
@@ -862,12 +862,12 @@ Public Class clsPFPX
     Private Function ReadSchedules() As Boolean
         Try
             _schedules.Clear()
-            _schedules4LS.Clear()
+            _allSchedules.Clear()
             Dim doc As New Xml.XmlDocument()
             doc.XmlResolver = Nothing
             Dim Is_OFP = False
             Dim DataLines = ""
-            For Each line As String In File.ReadAllLines(PFPX_VARS_FILE)
+            For Each line As String In File.ReadAllLines(SCHEDULES_FILE)
                 ' Lines from an <ofp> line through its </ofp> line are dropped, including the
                 ' closing line. A one-line <ofp>...</ofp> is dropped as well.
                 If line.Trim.ToLower.StartsWith("<ofp>") Then Is_OFP = True
@@ -887,12 +887,12 @@ Public Class clsPFPX
             Dim stdHour = ""
             Dim stdMinutes = ""
             Dim NumFlights = 1
-            Dim NumFlights2 = 1
-            Dim origin As DataRow = Nothing
+            Dim NumAllFlights = 1
+            Dim airportRow As DataRow = Nothing
             Dim whereClause = "AirportICAO='{0}'"
             For Each flightNode As Xml.XmlNode In root.SelectNodes("FLIGHT")
 
-                Dim Service = New ai
+                Dim Service = New _scheduledFlight
                 Service.airline = If(IsNothing(flightNode.SelectSingleNode("Airline")),
                     "",
                     flightNode.SelectSingleNode("Airline").InnerText)
@@ -914,15 +914,15 @@ Public Class clsPFPX
                     flightNode.SelectSingleNode("CommercialFlightNumber").InnerText)
 
                 'Add Airport Data
-                origin = mySYS.DATABASE.tables("airports").table.Select(String.Format(whereClause, Service.origin.Replace("'", "''")))(0)
-                Service.fromEX.ICAO = origin(5)
-                Service.fromEX.IATA = origin(4)
-                Service.fromEX.NAME = origin(1).ToString.ToUpper
+                airportRow = mySYS.DATABASE.tables("airports").table.Select(String.Format(whereClause, Service.origin.Replace("'", "''")))(0)
+                Service.fromEX.ICAO = airportRow(5)
+                Service.fromEX.IATA = airportRow(4)
+                Service.fromEX.NAME = airportRow(1).ToString.ToUpper
 
-                origin = mySYS.DATABASE.tables("airports").table.Select(String.Format(whereClause, Service.destination.Replace("'", "''")))(0)
-                Service.toEX.ICAO = origin(5)
-                Service.toEX.IATA = origin(4)
-                Service.toEX.NAME = origin(1).ToString.ToUpper
+                airportRow = mySYS.DATABASE.tables("airports").table.Select(String.Format(whereClause, Service.destination.Replace("'", "''")))(0)
+                Service.toEX.ICAO = airportRow(5)
+                Service.toEX.IATA = airportRow(4)
+                Service.toEX.NAME = airportRow(1).ToString.ToUpper
 
                 'Cargo las horas
                 Service.STD = CDate(flightNode.SelectSingleNode("STD").InnerXml)
@@ -930,19 +930,19 @@ Public Class clsPFPX
 
                 If Not (IsNothing(flightNode.SelectSingleNode("Release"))) Then
                     ' Only these flights get an OFP, which loadFlightByIDX needs. Every flight
-                    ' still reaches _schedules4LS.
+                    ' still reaches _allSchedules.
                     If flightNode.SelectSingleNode("AircraftType").InnerText = "B738" Then
                         Service.OFP = flightNode.OuterXml
                         _schedules.Add(NumFlights, Service)
                         NumFlights += 1
                     End If
                 End If
-                ' ai is a Structure, so each dictionary holds its own copy of Service.
-                _schedules4LS.Add(NumFlights2, Service)
-                NumFlights2 += 1
+                ' _scheduledFlight is a Structure, so each dictionary holds its own copy of Service.
+                _allSchedules.Add(NumAllFlights, Service)
+                NumAllFlights += 1
             Next
 
-            For Each service As KeyValuePair(Of Integer, ai) In _schedules
+            For Each service As KeyValuePair(Of Integer, _scheduledFlight) In _schedules
                 Dim Day As String = service.Value.STD.ToString("dd")
                 Dim Time As String = service.Value.STD.ToString("HHmm")
                 mySYS.log.addlog(String.Format("IDX: {0} DAY: {1} TIME: {2} FLTNO: {3}{4} AIRCRAFT: {5} ORIGIN: {6} DESTINATION: {7}",
@@ -1015,14 +1015,14 @@ Public Class clsPFPX
                                            TimeHelper.toUtcHHMM(Now, False), Now.ToString("HH:mm")),
                                            clsLog2.Level.DEBUG, serviceName)
             _IDXs.Clear()
-            Dim MaxDayDiff As Integer = CInt(mySYS.config.hp("PFPX.TimeFrameBefore"))
-            Dim MinDayDiff As Integer = CInt(mySYS.config.hp("PFPX.TimeFrameAfter"))
+            Dim timeFrameBefore As Integer = CInt(mySYS.config.hp("PFPX.TimeFrameBefore"))
+            Dim timeFrameAfter As Integer = CInt(mySYS.config.hp("PFPX.TimeFrameAfter"))
             Dim srv As Integer = 1
-            Dim daysdiff As Integer
+            Dim hoursToSTD As Integer
             If _schedules.Count > 0 Then
-                For Each service As KeyValuePair(Of Integer, ai) In _schedules
-                    daysdiff = DateDiff(DateInterval.Hour, Now.ToUniversalTime, service.Value.STD)
-                    If (service.Value.origin = origin Or origin = "") And (daysdiff < MinDayDiff And daysdiff > MaxDayDiff) Then
+                For Each service As KeyValuePair(Of Integer, _scheduledFlight) In _schedules
+                    hoursToSTD = DateDiff(DateInterval.Hour, Now.ToUniversalTime, service.Value.STD)
+                    If (service.Value.origin = origin Or origin = "") And (hoursToSTD < timeFrameAfter And hoursToSTD > timeFrameBefore) Then
                         _IDXs.Add(srv, service.Key)
                         mySYS.log.addlog(String.Format("TIME: {0} FLTNO: {1}{2} AIRCRAFT: {3} ORIGIN: {4} DESTINATION: {5}",
                             _schedules(service.Key).STD.ToString("HHmm"),
@@ -1059,7 +1059,7 @@ Public Class clsPFPX
         Try
             mySYS.log.addlog(String.Format("Looking for service: {0} {1}/{2}", params(0), params(1), params(2)), clsLog2.Level.DEBUG, serviceName)
             If _schedules.Count > 0 Then
-                For Each service As KeyValuePair(Of Integer, ai) In _schedules
+                For Each service As KeyValuePair(Of Integer, _scheduledFlight) In _schedules
                     ' Matches when the given text contains the schedule number, so "ABC123"
                     ' matches 123. The first match in key order wins.
                     If params(0).ToString.Contains(service.Value.flightNumber) And
@@ -1129,7 +1129,7 @@ Public Class clsPFPX
     ''' One scheduled flight. OFP is the FLIGHT element's OuterXml, and fromEX and toEX come from
     ''' the airports table.
     ''' </summary>
-    Private Structure ai
+    Private Structure _scheduledFlight
         Dim airline As String
         Dim flightNumber As String
         Dim flightNumberIATA As String
