@@ -36,7 +36,7 @@ Public Class clsPFPX
     Public Sub New()
         Try
             ' Status stays 2 until ReadSchedules succeeds and sets it to 0.
-            Info.status = 2
+            Info.status = STATUS.FAIL
             If mySYS.config.hp("General.PFPXEnabled") Then
                 mySYS.log.addlog("Loading PFPX module...", clsLog2.Level.INFO, serviceName)
                 If File.Exists(SCHEDULES_FILE) Then
@@ -53,7 +53,7 @@ Public Class clsPFPX
                 Else
                     mySYS.log.addlog("Schedules.txt file NOT FOUND on (" & mySYS.config.hp("PFPX.DataFolder") & ")! Disabling module...", clsLog2.Level.ERROR, serviceName)
                     Info.message = "PFPX FOLDER ERR"
-                    Info.status = 2
+                    Info.status = STATUS.FAIL
                     ' Message 781 flags a missing schedules file; ReadSchedules uses 782 for a
                     ' failed parse.
                     mySYS.status.messages.set(781)
@@ -191,7 +191,6 @@ Public Class clsPFPX
 
     Private Function getSchedules(services As Dictionary(Of Integer, _scheduledFlight).ValueCollection, airport As String) As String
         Try
-            Dim result As String = ""
             Dim flightRoot = New XElement("Flights")
             Dim Origin As XElement
             Dim Destination As XElement
@@ -220,9 +219,7 @@ Public Class clsPFPX
                     flightRoot.Add(New XElement("Flight", flightNode, Origin, Destination))
                 End If
             Next
-            Dim xdoc As XDocument = New XDocument(flightRoot)
-            result = xdoc.ToString
-            Return result
+            Return New XDocument(flightRoot).ToString
         Catch ex As Exception
             mySYS.log.addlog("Error creating XML: " & ex.ToString, clsLog2.Level.FATAL, serviceName)
             Return "ERROR"
@@ -270,7 +267,6 @@ Public Class clsPFPX
 
     Private Function ListVars() As String
         Try
-            Dim result = ""
             Dim vars = ""
             If Not pfpxVars.Count = 0 Then
                 For Each var As KeyValuePair(Of String, String) In pfpxVars
@@ -280,8 +276,7 @@ Public Class clsPFPX
                 vars &= "No flight loaded. Load a flight first!"
             End If
             ' The output is prefixed with "<pre>" so the line breaks show in a browser.
-            result = "<pre>" & vars
-            Return result
+            Return "<pre>" & vars
         Catch ex As Exception
             handleException(ex, serviceName, "Error listing vars")
             Return ex.ToString
@@ -478,7 +473,6 @@ Public Class clsPFPX
             Dim resultVar = parentName
             resultVar &= "." & root.LocalName.ToUpper
             For Each node As Xml.XmlNode In root
-                Dim isItem = False
                 If node.HasChildNodes Then
                     loadVar(node, resultVar)
                 Else
@@ -952,15 +946,14 @@ Public Class clsPFPX
                     service.Value.origin, service.Value.destination),
                     clsLog2.Level.DEBUG, serviceName)
             Next
-            Dim LastUpdate = Now
-            Info.status = 0
+            Info.status = STATUS.OK
             mySYS.status.messages.unset(782)
             Info.message = "SCHEDULES.TXT OK"
             Info.message &= vbNewLine & _schedules.Count & " FLIGHT(S)"
             Return True
         Catch ex As System.Exception
             mySYS.log.addlog("UNABLE TO LOAD SCHEDULES: " & ex.ToString, clsLog2.Level.FATAL, serviceName)
-            Info.status = 2
+            Info.status = STATUS.FAIL
             mySYS.status.messages.set(782)
             Info.message = "SCHED FILE ERR"
             Return False
