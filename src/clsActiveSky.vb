@@ -10,7 +10,7 @@ Imports System.Text.RegularExpressions
 ''' </summary>
 Public Class clsActiveSky
 
-    Dim fc As String = "ACTIVESKY"
+    Dim moduleName As String = "ACTIVESKY"
 
     Dim weatherProgram As String = ""
     Dim ASFile As String = "current_wx_snapshot.txt"
@@ -21,7 +21,7 @@ Public Class clsActiveSky
 
     Sub New()
         'initialize
-        mySYS.log.addlog("Loading Active Sky...", clsLog2.Level.INFO, fc)
+        mySYS.log.addlog("Loading Active Sky...", clsLog2.Level.INFO, moduleName)
 
         Try
 
@@ -30,13 +30,13 @@ Public Class clsActiveSky
             ASCurrentFile = mySYS.config.hp("ACARS.WeatherProgramFolder") & "\" & ASFile
 
             'List AS Files
-            mySYS.log.addlog("Checking AS Directory...", clsLog2.Level.INFO, fc)
+            mySYS.log.addlog("Checking AS Directory...", clsLog2.Level.INFO, moduleName)
 
             If Directory.Exists(mySYS.config.hp("ACARS.WeatherProgramFolder")) Then
-                mySYS.log.addlog("Directory exists", clsLog2.Level.INFO, fc)
+                mySYS.log.addlog("Directory exists", clsLog2.Level.INFO, moduleName)
 
             Else
-                mySYS.log.addlog("Directory not found", clsLog2.Level.ERROR, fc)
+                mySYS.log.addlog("Directory not found", clsLog2.Level.ERROR, moduleName)
 
             End If
 
@@ -44,12 +44,12 @@ Public Class clsActiveSky
             ' If the folder is missing, GetFiles throws and the catch logs it. ASCurrentFile is
             ' already set by then, so lookups work once the file appears.
             For Each f In Directory.GetFiles(mySYS.config.hp("ACARS.WeatherProgramFolder"), "*.txt")
-                mySYS.log.addlog(">> file: " & f, clsLog2.Level.DEBUG, fc)
+                mySYS.log.addlog(">> file: " & f, clsLog2.Level.DEBUG, moduleName)
             Next
 
 
         Catch ex As Exception
-            mySYS.log.addlog("Unable to load ActiveSky module: " & ex.ToString, clsLog2.Level.FATAL, fc)
+            mySYS.log.addlog("Unable to load ActiveSky module: " & ex.ToString, clsLog2.Level.FATAL, moduleName)
         End Try
 
     End Sub
@@ -65,20 +65,20 @@ Public Class clsActiveSky
         Try
 
             Dim ret As String = ""
-            Dim lines() As String
+            Dim fields() As String
 
-            mySYS.log.addlog("Request METAR: " & ICAO, clsLog2.Level.DEBUG, fc)
+            mySYS.log.addlog("Request METAR: " & ICAO, clsLog2.Level.DEBUG, moduleName)
 
             If loadSnapShot() Then
 
                 For Each l In asContents
 
-                    lines = Regex.Split(l, "::")
-                    If lines(0) = ICAO Then
-                        If lines(1) = "*" Then
+                    fields = Regex.Split(l, "::")
+                    If fields(0) = ICAO Then
+                        If fields(1) = "*" Then
                             ret = "METAR UNAVAILABLE FOR " & ICAO
                         Else
-                            ret = lines(1)
+                            ret = fields(1)
                         End If
                     End If
 
@@ -90,13 +90,13 @@ Public Class clsActiveSky
                 ret = "METAR SERVICE UNAVAILABLE"
             End If
 
-            mySYS.log.addlog("Response: " & ret, clsLog2.Level.DEBUG, fc)
+            mySYS.log.addlog("Response: " & ret, clsLog2.Level.DEBUG, moduleName)
 
             ' Only replies built here end in CRLF; the reply from the catch does not.
             Return ret & vbCrLf
 
         Catch ex As Exception
-            mySYS.log.addlog("getMetar: " & vbCrLf & ex.ToString, clsLog2.Level.VERB, fc)
+            mySYS.log.addlog("getMetar: " & vbCrLf & ex.ToString, clsLog2.Level.VERB, moduleName)
             Return "METAR SERVICE UNAVAILABLE"
         End Try
 
@@ -109,20 +109,20 @@ Public Class clsActiveSky
         Try
 
             Dim ret As String = ""
-            Dim lines() As String
+            Dim fields() As String
 
-            mySYS.log.addlog("Request TAF: " & ICAO, clsLog2.Level.DEBUG, fc)
+            mySYS.log.addlog("Request TAF: " & ICAO, clsLog2.Level.DEBUG, moduleName)
 
             If loadSnapShot() Then
 
                 For Each l In asContents
 
-                    lines = Regex.Split(l, "::")
-                    If lines(0) = ICAO Then
-                        If lines(2) = "*" Then
+                    fields = Regex.Split(l, "::")
+                    If fields(0) = ICAO Then
+                        If fields(2) = "*" Then
                             ret = "TAF UNAVAILABLE FOR " & ICAO
                         Else
-                            ret = lines(2)
+                            ret = fields(2)
                         End If
                     End If
 
@@ -135,12 +135,12 @@ Public Class clsActiveSky
                 ret = "TAF SERVICE UNAVAILABLE"
             End If
 
-            mySYS.log.addlog("Response: " & ret, clsLog2.Level.DEBUG, fc)
+            mySYS.log.addlog("Response: " & ret, clsLog2.Level.DEBUG, moduleName)
 
             Return ret & vbCrLf
 
         Catch ex As Exception
-            mySYS.log.addlog("getTAF: " & vbCrLf & ex.ToString, clsLog2.Level.VERB, fc)
+            mySYS.log.addlog("getTAF: " & vbCrLf & ex.ToString, clsLog2.Level.VERB, moduleName)
             Return "TAF SERVICE UNAVAILABLE"
         End Try
 
@@ -151,33 +151,33 @@ Public Class clsActiveSky
 
             If validatePath() Then
 
-                Dim f As Date = File.GetLastWriteTime(ASCurrentFile)
+                Dim lastWriteTime As Date = File.GetLastWriteTime(ASCurrentFile)
 
                 ' ASLastUpdate starts at the default date, so the first call always reads the
                 ' file. An unchanged file keeps the cached lines and still returns True.
-                If ASLastUpdate <> f Then
-                    mySYS.log.addlog("New AS file detected, loading...", clsLog2.Level.DEBUG, fc)
+                If ASLastUpdate <> lastWriteTime Then
+                    mySYS.log.addlog("New AS file detected, loading...", clsLog2.Level.DEBUG, moduleName)
 
                     'read contents to array
                     asContents = File.ReadAllLines(ASCurrentFile)
 
                     ' Stamped only after ReadAllLines succeeds, so a failed read is retried on the
                     ' next request.
-                    ASLastUpdate = f
+                    ASLastUpdate = lastWriteTime
 
                 Else
-                    mySYS.log.addlog("No changes detected in AS file. Using cached file.", clsLog2.Level.DEBUG, fc)
+                    mySYS.log.addlog("No changes detected in AS file. Using cached file.", clsLog2.Level.DEBUG, moduleName)
 
                 End If
 
                 Return True
             Else
-                mySYS.log.addlog(String.Format("Active Sky path not valid {0}", ASCurrentFile), clsLog2.Level.ERROR, fc)
+                mySYS.log.addlog(String.Format("Active Sky path not valid {0}", ASCurrentFile), clsLog2.Level.ERROR, moduleName)
                 Return False
             End If
 
         Catch ex As Exception
-            mySYS.log.addlog("loadSnapShot: " & vbCrLf & ex.ToString, clsLog2.Level.FATAL, fc)
+            mySYS.log.addlog("loadSnapShot: " & vbCrLf & ex.ToString, clsLog2.Level.FATAL, moduleName)
             Return False
         End Try
 
@@ -185,18 +185,18 @@ Public Class clsActiveSky
     Private Function validatePath() As Boolean
 
         Try
-            mySYS.log.addlog("Looking for AS file...", clsLog2.Level.DEBUG, fc)
+            mySYS.log.addlog("Looking for AS file...", clsLog2.Level.DEBUG, moduleName)
             If mdlUtils.fileExists(ASCurrentFile) Then
-                mySYS.log.addlog("Active Sky file found!", clsLog2.Level.VERB, fc)
+                mySYS.log.addlog("Active Sky file found!", clsLog2.Level.VERB, moduleName)
                 Return True
             Else
-                mySYS.log.addlog(String.Format("Active Sky file ({0}) NOT found in {1}", ASFile, mySYS.config.hp("ACARS.WeatherProgramFolder")), clsLog2.Level.ERROR, fc)
+                mySYS.log.addlog(String.Format("Active Sky file ({0}) NOT found in {1}", ASFile, mySYS.config.hp("ACARS.WeatherProgramFolder")), clsLog2.Level.ERROR, moduleName)
                 Return False
             End If
 
 
         Catch ex As Exception
-            mySYS.log.addlog("validatePath: " & vbCrLf & ex.ToString, clsLog2.Level.FATAL, fc)
+            mySYS.log.addlog("validatePath: " & vbCrLf & ex.ToString, clsLog2.Level.FATAL, moduleName)
             Return False
         End Try
 
