@@ -548,7 +548,7 @@ Public Class clsPFPX
                 g += 1
                 l = 1
                 GroupName = ".GROUP" & g
-                For Each line In grp.Split(Chr(10))
+                For Each line In grp.Split(vbLf)
                     i = 0
                     ' Removes \r so CRLF and LF files give the same items.
                     line = Regex.Replace(line, "[\r\n]", "")
@@ -564,7 +564,7 @@ Public Class clsPFPX
                     End If
 
                     mySYS.log.addlog("TABS: " & tabs, clsLog2.Level.DEBUG, serviceName)
-                    For Each item In line.Split(Chr(9))
+                    For Each item In line.Split(vbTab)
                         i += 1
                         ItemName = ".ITEM" & i
                         varName = RELEASE_VAR & GroupName & LineName & ItemName
@@ -600,12 +600,12 @@ Public Class clsPFPX
             Dim index As Integer
             Dim lineVar As String()
             Dim value As String
-            For Each line In release.Split(Chr(10))
+            For Each line In release.Split(vbLf)
                 mySYS.log.addlog("Line: " & line, clsLog2.Level.DEBUG, serviceName)
                 line = Regex.Replace(line, "[\n\r]", "")
                 If Regex.Matches(line, "\t").Count > 2 Then
                     index = 1
-                    lineVar = line.Split(Chr(9))
+                    lineVar = line.Split(vbTab)
                     'Identificar si se procesa la linea de FUEL o de LOAD
                     If lineVar(0).ToUpper.StartsWith("FUEL PLAN") Then
                         valueType = "FUEL"

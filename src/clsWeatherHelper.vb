@@ -52,9 +52,9 @@ Public Class clsWeatherHelper
 
             ' Line breaks become spaces so the report splits into words. Repeated spaces yield
             ' empty words, and those match no pattern.
-            _metar = Trim(_metar).Replace(Chr(13), " ").Replace(Chr(10), " ").Replace(vbNewLine, " ")
+            _metar = Trim(_metar).Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbNewLine, " ")
 
-            For Each word As String In _metar.Split(Chr(32))
+            For Each word As String In _metar.Split(" "c)
                 'METAR STATION
                 If IsNothing(metar.station) Or metar.station = "" Then
                     pattern = "^[A-Z]{4}$"
