@@ -85,26 +85,26 @@ Public Class clsVirtualAirline
         Try
 
 
-            Dim s As String = ""
+            Dim routeToLoad As String = ""
             If small Then
                 ' Fallback form is "ORIGIN DEST", for example "EGLL LFPG", with the route
                 ' dropped.
-                s = String.Format("{0} {1}",
+                routeToLoad = String.Format("{0} {1}",
                                   mySYS.ACARS.currentFlight.Origin,
                      mySYS.ACARS.currentFlight.Destination)
             Else
-                s = String.Format("{0} {1} {2}",
+                routeToLoad = String.Format("{0} {1} {2}",
                                   mySYS.ACARS.currentFlight.Origin,
                      mySYS.ACARS.currentFlight.Route,
                      mySYS.ACARS.currentFlight.Destination)
             End If
 
-            If mySYS.prosim.saveRouteToCompanyRoutes(s) Then
+            If mySYS.prosim.saveRouteToCompanyRoutes(routeToLoad) Then
                 Threading.Thread.Sleep(5000)
                 Select Case mySYS.prosim.validateRoute
                     Case clsProsim.prosimFlightPlanError.ALL_OK
                         mySYS.log.addlog("Route OK", clsLog2.Level.VERB, moduleName)
-                        Return "0" & s
+                        Return "0" & routeToLoad
                     Case clsProsim.prosimFlightPlanError.VALIDATION_ERROR
                         If small Then Return "1INVALID WAYPOINTS FOUND. ROUTE NOT LOADED."
                         mySYS.log.addlog("Invalid waypoints found. Reloading just Origin and Destination", clsLog2.Level.WARN, moduleName)
@@ -132,7 +132,6 @@ Public Class clsVirtualAirline
             End If
 
             mySYS.log.addlog("Looking for flight... ", clsLog2.Level.DEBUG, moduleName)
-            Dim pid As String = ""
             Dim xmlDOC As XmlDocument = New XmlDocument()
             ' Load takes a file path as well as a URL, hence the file-not-found handler below.
             xmlDOC.Load(VA_ServicePath)
