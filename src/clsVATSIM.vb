@@ -81,7 +81,7 @@ Public Class clsVATSIM
             Info.message = "VATSIM DATA ERROR"
             Exit Sub
         End Try
-        If mySYS.fs.Info.status = 0 And mySYS.config.hp("CPDLC.Source") = "VATSIM" Then getClosestStations()
+        If mySYS.fs.Info.status = FSUIPC.simStatusType.CONNECTED And mySYS.config.hp("CPDLC.Source") = "VATSIM" Then getClosestStations()
     End Sub
 
     ''' <summary>Records (fields split on ":") of the !CLIENTS section of the local data file.</summary>
