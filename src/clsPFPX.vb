@@ -594,17 +594,14 @@ Public Class clsPFPX
             Dim groupName = ""
             Dim release = pfpxVars("PFPX.FLIGHT.RELEASE")
             Dim RELEASE_VAR = "PFPX.FLIGHT.RELEASE"
-            Dim subgroup = ""
             Dim subVar = ""
             Dim valueType = ""
-            Dim index As Integer
             Dim lineVar As String()
             Dim value As String
             For Each line In release.Split(vbLf)
                 mySYS.log.addlog("Line: " & line, clsLog2.Level.DEBUG, serviceName)
                 line = Regex.Replace(line, "[\n\r]", "")
                 If Regex.Matches(line, "\t").Count > 2 Then
-                    index = 1
                     lineVar = line.Split(vbTab)
                     'Identificar si se procesa la linea de FUEL o de LOAD
                     If lineVar(0).ToUpper.StartsWith("FUEL PLAN") Then
@@ -878,8 +875,6 @@ Public Class clsPFPX
             Next
             doc.LoadXml(DataLines)
             Dim root = doc.DocumentElement.SelectSingleNode("/PFPX_FLIGHT_LIST")
-            Dim stdHour = ""
-            Dim stdMinutes = ""
             Dim NumFlights = 1
             Dim NumAllFlights = 1
             Dim airportRow As DataRow = Nothing
