@@ -2,7 +2,7 @@
 ' (ProSim737, the flight simulator, network servers): one file each, all started by this console program.
 ' Usage: Hosts.exe [program folder]. With the program's folder it points the program's config\config.xml at
 ' the stand-ins on 127.0.0.1. A tester changes the simulated state with "host command ..." lines on standard
-' input or through each host's HTTP control route (see the host's file).
+' input (see the host's file).
 Module Program
     Public ReadOnly Here As String = AppDomain.CurrentDomain.BaseDirectory
 

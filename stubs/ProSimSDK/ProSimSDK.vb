@@ -1,5 +1,5 @@
 ' Stand-in for ProSimSDK, the .NET SDK of ProSim737 (the cockpit-avionics host program).
-' This is a stand-in: it has only the members src/clsProsim.vb uses. It is a small TCP client.
+' This is a stand-in: it has only the members src/clsProsim.vb and src/clsFMS.vb use. It is a small TCP client.
 ' Connect(host) opens TCP <host>:8082. Both sides send text lines (UTF-8, LF-ended):
 '   client -> host                       host -> client
 '   SUB <name>          subscribe        VAL <name> <value>   after SUB, on each change, and as the GET answer
