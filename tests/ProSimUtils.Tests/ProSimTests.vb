@@ -173,7 +173,7 @@ Public Class ProSimTests
 
     <Fact>
     Public Sub InstallAcarsFromTheMainWindowSatisfiesTheProfileCheck()
-        Dim folder As String = config.hp("ProSim737.Folder"), copy As String = Path.Combine(Path.GetTempPath, "h3prosim" & Guid.NewGuid.ToString("N"))
+        Dim folder As String = config.hp("ProSim737.Folder"), copy As String = Path.Combine(Path.GetTempPath, "prosimcopy" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Path.Combine(copy, "ACARS"))
         IO.File.Copy(Path.Combine(folder, "config.xml"), Path.Combine(copy, "config.xml"))
         IO.File.WriteAllText(Path.Combine(copy, "ACARS", "ivap.xml"), "<ivap />")
@@ -201,7 +201,7 @@ Public Class ProSimTests
     <Fact>
     Public Sub WrongFolderShowsBothMessagesAndStartGoesOn()
         Dim folder As String = config.hp("ProSim737.Folder"), made As clsProsim = Nothing, titles As New List(Of String)
-        config.setConfig("ProSim737.Folder", Path.Combine(Path.GetTempPath, "h3nowhere"))
+        config.setConfig("ProSim737.Folder", Path.Combine(Path.GetTempPath, "prosimnowhere"))
         Try
             Dim start As New Thread(Sub() made = New clsProsim)
             start.Start()
