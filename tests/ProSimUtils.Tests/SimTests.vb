@@ -63,7 +63,7 @@ Public Class SimTests
     <Fact>
     Public Sub CgAndTrimFromTheAircraftAndStations()
         Assert.Equal({14.1, -3.88}, {Math.Round(CDbl(Aircraft.wing.mac), 2), Math.Round(CDbl(Aircraft.wing.lemac), 2)})
-        ' Near the first commit's fixed load (46, 48, 48+47 passengers, 10000 lb fuel), then an empty cabin.
+        ' Near the fixed load the wb command once used (46, 48, 48+47 passengers, 10000 lb fuel), then an empty cabin.
         Assert.Equal("CG 18.5 - TRIM 5.26", ProgramFixture.get("/acars?command=wb&fuel=10000&ypax=96&fpax=46&bpax=48"))
         Assert.Equal("CG 37.14 - TRIM .61", ProgramFixture.get("/acars?command=wb&fuel=10000&ypax=0&fpax=0&bpax=0"))
         ' PFPX: EW 40000 kg at -9 from the simulator, 10000 kg fuel (7800 wings at -9, 2200 centre at -5) give 35.06 %MAC.
