@@ -25,8 +25,8 @@ Public Class SatcomTests
         enable(False)
     End Sub
 
-    Private Shared Sub enable(one As Boolean)
-        ProgramFixture.get("/config?command=update&element=ACARS.SATCOMEnabled&value=" & one)
+    Private Shared Sub enable(enabled As Boolean)
+        ProgramFixture.get("/config?command=update&element=ACARS.SATCOMEnabled&value=" & enabled)
     End Sub
 
     Private Shared Function sat(query As String) As String
