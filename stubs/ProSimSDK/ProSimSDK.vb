@@ -19,9 +19,9 @@ Namespace ProSimSDK
         Public Const Port As Integer = 8082
         Public Event onConnect()
         Public Event onDisconnect()
-        Private client As TcpClient, w As StreamWriter
+        Private client As TcpClient, writer As StreamWriter
         Private ReadOnly refs As New List(Of DataRef), armed As New Dictionary(Of String, ArmedFailure)
-        Private ReadOnly ask As New Object, done As New AutoResetEvent(False)
+        Private ReadOnly requestLock As New Object, done As New AutoResetEvent(False)
         Private reply As List(Of String) ' collects lines while a GET/DESC/FAILURES answer is awaited
 
         ''' <summary>Throws if nothing listens on host:8082. wait=True raises onConnect before returning; False raises it on a pool thread.</summary>
@@ -30,7 +30,7 @@ Namespace ProSimSDK
             c.Connect(host, Port)
             SyncLock Me
                 client = c
-                w = New StreamWriter(c.GetStream) With {.AutoFlush = True, .NewLine = vbLf}
+                writer = New StreamWriter(c.GetStream) With {.AutoFlush = True, .NewLine = vbLf}
             End SyncLock
             Dim t As New Thread(Sub() readLoop(c)) With {.IsBackground = True}
             t.Start()
@@ -64,7 +64,7 @@ Namespace ProSimSDK
         Friend Sub register(r As DataRef)
             SyncLock refs
                 refs.Add(r)
-                If w IsNot Nothing Then subscribe(r)
+                If writer IsNot Nothing Then subscribe(r)
             End SyncLock
         End Sub
 
@@ -75,21 +75,21 @@ Namespace ProSimSDK
 
         Friend Sub send(line As String)
             SyncLock Me
-                If w Is Nothing Then Throw New InvalidOperationException("Not connected to ProSim")
-                w.WriteLine(line)
+                If writer Is Nothing Then Throw New InvalidOperationException("Not connected to ProSim")
+                writer.WriteLine(line)
             End SyncLock
         End Sub
 
         ''' <summary>Sends one request and returns every line received until its END (3 s timeout).</summary>
         Private Function request(line As String) As List(Of String)
-            SyncLock ask
+            SyncLock requestLock
                 Dim lines As New List(Of String)
                 done.Reset()
                 reply = lines
                 Try
                     send(line)
                     If Not done.WaitOne(3000) Then Throw New TimeoutException("ProSim did not answer " & line)
-                    If w Is Nothing Then Throw New IOException("Connection to ProSim lost")
+                    If writer Is Nothing Then Throw New IOException("Connection to ProSim lost")
                 Finally
                     reply = Nothing
                 End Try
@@ -116,7 +116,7 @@ Namespace ProSimSDK
             SyncLock Me
                 If client IsNot c Then Return ' a newer Connect replaced this connection
                 client = Nothing
-                w = Nothing
+                writer = Nothing
             End SyncLock
             SyncLock refs
                 For Each r In refs
