@@ -14,12 +14,12 @@ Imports Microsoft.Win32
 Module Program
     ReadOnly data As String()() = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "topcat.txt")).
         Where(Function(l) l <> "" AndAlso Not l.StartsWith(";")).Select(Function(l) l.Split(CChar(vbTab))).ToArray
-    ReadOnly p As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    ReadOnly parameters As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     Sub Main(args As String())
         For Each a In args.Skip(1)
             Dim kv = a.Split({"="c}, 2)
-            p(kv(0)) = If(kv.Length > 1, kv(1), "")
+            parameters(kv(0)) = If(kv.Length > 1, kv(1), "")
         Next
         Dim reply As String()
         Try
@@ -32,7 +32,7 @@ Module Program
     End Sub
 
     Function v(key As String) As String
-        Return If(p.ContainsKey(key), p(key), "")
+        Return If(parameters.ContainsKey(key), parameters(key), "")
     End Function
 
     Function rows(kind As String) As IEnumerable(Of String())
