@@ -168,7 +168,7 @@ Partial Public Class clsACARS
 
 
                         'VALIDATE REF
-                        toolz.uplinkMessage(_outgoingMessage)
+                        uplinkMessage(_outgoingMessage)
 
                         'IF FLIGHT INFORMATION IS OK PRINT IT IN TO ACARS PRINTER 
                         Select Case config.getConfig("ACARS.SourceAOCINIT").ToLower
@@ -276,7 +276,7 @@ Partial Public Class clsACARS
                                     Return ""
                             End Select
 
-                            Return toolz.uplinkMessage(quickRoute)
+                            Return uplinkMessage(quickRoute)
                         Else
                             Return resultList("errorMessage")
                         End If
@@ -319,18 +319,18 @@ Partial Public Class clsACARS
 
                         Dim weightsReply As String = ""
 
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.EW.toKg).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.FUEL.toKg).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.PAYLOAD.toKg).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.ZFW.toKg).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.GW.toKg).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.EW.toKg).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.FUEL.toKg).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.PAYLOAD.toKg).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.ZFW.toKg).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.GW.toKg).PadLeft(5, " ")
 
 
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.EW.toLbs).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.FUEL.toLbs).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.PAYLOAD.toLbs).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.ZFW.toLbs).PadLeft(5, " ")
-                        weightsReply &= toolz.fn(mySYS.fs.aircraft.weights.GW.toLbs).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.EW.toLbs).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.FUEL.toLbs).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.PAYLOAD.toLbs).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.ZFW.toLbs).PadLeft(5, " ")
+                        weightsReply &= wholeNumber(mySYS.fs.aircraft.weights.GW.toLbs).PadLeft(5, " ")
 
                         Return weightsReply
 
@@ -1316,10 +1316,10 @@ Partial Public Class clsACARS
         Public Sub convertTimes()
             Try
                 'CONVERTS THE DATEANDTIME TYPE REPRESENTING EVENT TIMES TO STRING DISPLAYING HHMM GMT
-                mySYS.ACARS.VARS._OUT = If(_OUT = Nothing, Nothing, f_LDT(_OUT, True))
-                mySYS.ACARS.VARS._OFF = If(_OFF = Nothing, Nothing, f_LDT(_OFF, True))
-                mySYS.ACARS.VARS._ON = If(_ON = Nothing, Nothing, f_LDT(_ON, True))
-                mySYS.ACARS.VARS._IN = If(_IN = Nothing, Nothing, f_LDT(_IN, True))
+                mySYS.ACARS.VARS._OUT = If(_OUT = Nothing, Nothing, formatTimestamp(_OUT, True))
+                mySYS.ACARS.VARS._OFF = If(_OFF = Nothing, Nothing, formatTimestamp(_OFF, True))
+                mySYS.ACARS.VARS._ON = If(_ON = Nothing, Nothing, formatTimestamp(_ON, True))
+                mySYS.ACARS.VARS._IN = If(_IN = Nothing, Nothing, formatTimestamp(_IN, True))
             Catch ex As Exception
                 handleException(ex, moduleName, "convertTimes: ")
             End Try
@@ -1335,7 +1335,7 @@ Partial Public Class clsACARS
                 convertTimes()
 
                 Dim retVal As String = ""
-                f_LDT(Now, True)
+                formatTimestamp(Now, True)
 
                 ' Fixed-width reply: the 3-character event name, four time fields, then block and
                 ' flight time padded to 4. A missing time becomes four spaces so later fields keep

@@ -624,9 +624,6 @@ Public Class clsConfig2
         End Try
 
     End Function
-    Friend Function getConfigValue(ByVal nam As String) As Object
-        Return getConfig(nam)
-    End Function
     Friend Function updateConfig(ByVal nam As String, ByVal vl As String) As setConfigItemResult
         Dim r As New setConfigItemResult
         Try

@@ -376,7 +376,7 @@ Public Class clsHoppie
 
                 End Select
 
-                Return xmlUtils.URLEncode(relayed)
+                Return Web.HttpUtility.UrlEncode(relayed)
             Case "poll"
                 response = ""
                 Try

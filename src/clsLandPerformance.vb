@@ -41,8 +41,8 @@ Public Class clsLandPerformance
             Dim tplPath As String = templateFolder & "topcat.land.txt"
             Dim tplData As String = File.ReadAllText(tplPath)
             mySYS.log.addlog("Applying template: " & tplPath, clsLog2.Level.INFO, conMod)
-            Dim curDate As String = airportTimeConvertor.myTime.getDate()
-            Dim curTime As String = airportTimeConvertor.myTime.getTime(Now, True)
+            Dim curDate As String = getDateString()
+            Dim curTime As String = formatTimestamp(Now, True)
             tplData = tplData.Replace("{REG}", myAircraft.registration)
             tplData = tplData.Replace("{AIRCRAFT}", myAircraft.shortName & " " & myAircraft.engines)
             tplData = tplData.Replace("{FLTNO}", mySYS.FMS.leg.FlightNumber)
@@ -86,7 +86,7 @@ Public Class clsLandPerformance
 
             ' shortbegin is converted to metres before {RWYAVL} subtracts it, so this step must
             ' stay above that line. The entered feet are kept for the next report or calculation.
-            Dim shortBegin As Integer = Math.Round(myMeters.toMeters(mdlUtils.convert2local(myLInfo.shortbegin)))
+            Dim shortBegin As Integer = Math.Round(feet2meters(mdlUtils.convert2local(myLInfo.shortbegin)))
 
             If shortBegin > 0 Then
                 Dim shrtTXT As String = ""
@@ -109,7 +109,7 @@ Public Class clsLandPerformance
             ' MLW is held in kg. It is rounded first, then converted to pounds when the configured
             ' unit is not KG.
             Dim rMlw As String = Math.Round(CInt(mdlUtils.convert2local(myAircraft.weights.MLW.kg)))
-            rMlw = CStr(If(isKG, rMlw, Math.Round(myLBS.kgToLbs(rMlw))))
+            rMlw = CStr(If(isKG, rMlw, Math.Round(kg2lb(rMlw))))
             tplData = tplData.Replace("{MLW}", rMlw)
             tplData = tplData.Replace("{LW}", myLInfo.LW)
             tplData = tplData.Replace("{WU}", mySYS.config.getConfig("TOPCAT.WeightUnits"))
@@ -153,7 +153,7 @@ Public Class clsLandPerformance
                     modeWIND = " WINDDIR=" & myLInfo.winddir & " WINDSPEED=" & myLInfo.windspeed & " TEMP=" & myLInfo.temperature & " PRESSURE=" & myLInfo.pressure
                     ' Weights always go to the service in kg, and the entered LW is converted from
                     ' pounds when needed.
-                    modeWEIGHT = " LDW=" & If(isKG, myLInfo.LW, myLBS.lbsToKg(myLInfo.LW)) & " MAXLDW=" & myAircraft.weights.MLW.kg
+                    modeWEIGHT = " LDW=" & If(isKG, myLInfo.LW, lb2kg(myLInfo.LW)) & " MAXLDW=" & myAircraft.weights.MLW.kg
                     modeTXT = " FLAPS=" & tflaps & " AIRCOND=" & taircond & " ANTIICE=" & tantiice & " CONTAMIN=" & tcontam & " LDGMODE=" & tldgmode
                     modeREGISTRATION = " REGISTRATION=" & myAircraft.registration & " WU=" & wUnit & " DU=M"
                     ' shortbegin goes out as entered, because landTpl converts it to metres only
@@ -240,7 +240,7 @@ Public Class clsLandPerformance
                 Dim strLimitLW As String = perfLine.Split(vbTab)(1)
                 mySYS.log.addlog("LimitLW(IN): " & strLimitLW, clsLog2.Level.DEBUG, conMod)
                 limitLW = Math.Round(mdlUtils.convert2local(strLimitLW))
-                limitLW = If(isKG, limitLW, myMeters.toLocalWeight(limitLW))
+                limitLW = If(isKG, limitLW, kg2lb(limitLW))
                 mySYS.log.addlog("LimitLW(OUT): " & limitLW, clsLog2.Level.DEBUG, conMod)
                 Dim strVREF As String = perfLine.Split(vbTab)(3)
                 VREF = strVREF
@@ -258,11 +258,11 @@ Public Class clsLandPerformance
                     vResult(i) = vResult(i).Trim(vbTab, vbLf, vbCr)
                     If vResult(i).Split(vbTab)(0) = bMode Then
                         mySYS.log.addlog("-->> " & vResult(i), clsLog2.Level.DEBUG, conMod)
-                        Me.distACT = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(vResult(i).Split(vbTab)(1)))))
+                        Me.distACT = Math.Round(feet2meters(CInt(mdlUtils.convert2local(vResult(i).Split(vbTab)(1)))))
                         mySYS.log.addlog("Actual Distance required: " & distACT, clsLog2.Level.DEBUG, conMod)
-                        Me.distREQ = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(vResult(i).Split(vbTab)(2)))))
+                        Me.distREQ = Math.Round(feet2meters(CInt(mdlUtils.convert2local(vResult(i).Split(vbTab)(2)))))
                         mySYS.log.addlog("Distance Required: " & distREQ, clsLog2.Level.DEBUG, conMod)
-                        Me.distMargin = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(vResult(i).Split(vbTab)(3)))))
+                        Me.distMargin = Math.Round(feet2meters(CInt(mdlUtils.convert2local(vResult(i).Split(vbTab)(3)))))
                         mySYS.log.addlog("Margin: " & distMargin, clsLog2.Level.DEBUG, conMod)
                     End If
                 Next
@@ -271,7 +271,7 @@ Public Class clsLandPerformance
                     Dim runwayLines As String() = runwayReply.Split(vbCr)
                     For i As Integer = 3 To runwayLines.Length - 1
                         If runwayLines(i).Split(vbTab)(2) = LInfo.runway Then
-                            Me.distAvailable = Math.Round(myMeters.toMeters(CInt(mdlUtils.convert2local(runwayLines(i).Split(vbTab)(3)))))
+                            Me.distAvailable = Math.Round(feet2meters(CInt(mdlUtils.convert2local(runwayLines(i).Split(vbTab)(3)))))
                             mySYS.log.addlog("LDA: " & distAvailable, clsLog2.Level.DEBUG, conMod)
                             Dim rwheading As Integer
                             rwheading = mdlUtils.convert2local(runwayLines(i).Split(vbTab)(7))
@@ -281,9 +281,9 @@ Public Class clsLandPerformance
 
                             ' Variable wind, given as VRB, is treated as direction 0 for the wind
                             ' components.
-                            Me.XW = Math.Round(myMath.crossWind(rwheading, If(LInfo.winddir = "VRB", 0, LInfo.winddir), LInfo.windspeed))
+                            Me.XW = Math.Round(CalcXW(rwheading, If(LInfo.winddir = "VRB", 0, LInfo.winddir), LInfo.windspeed))
                             mySYS.log.addlog("XW: " & XW, clsLog2.Level.DEBUG, conMod)
-                            Me.HW = Math.Round(myMath.headWind(rwheading, If(LInfo.winddir = "VRB", 0, LInfo.winddir), LInfo.windspeed))
+                            Me.HW = Math.Round(CalcHW(rwheading, If(LInfo.winddir = "VRB", 0, LInfo.winddir), LInfo.windspeed))
                             mySYS.log.addlog("HW: " & HW, clsLog2.Level.DEBUG, conMod)
                             ' Only the first matching runway row is used. Without a match, the
                             ' closing line break has too few fields and the result is an error.

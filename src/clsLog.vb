@@ -68,7 +68,7 @@ Public Class clsLog
 
 			' Example line: "7 - <timestamp> | 12 | JSON | ERROR | message". ShowErrors matches
 			' the "| ERROR |" and "| FATAL |" separators, so keep this layout.
-			Dim scratchStr = lineNumber & " - " & Helpers.Clock.getTimeStamp() & " | " & Threading.Thread.CurrentThread.ManagedThreadId & " | " & _module & " | " & LogLevelStr & " | " & message & vbCrLf
+			Dim scratchStr = lineNumber & " - " & mySYS.getTimeStamp() & " | " & Threading.Thread.CurrentThread.ManagedThreadId & " | " & _module & " | " & LogLevelStr & " | " & message & vbCrLf
 
 			If Level >= minLoglevel Then
 				strLog &= scratchStr
@@ -77,7 +77,7 @@ Public Class clsLog
 
 		Catch ex As Exception
 			Dim ex_str As String = ex.ToString()
-			Dim excep As String = Helpers.Clock.getTimeStamp() & ex_str
+			Dim excep As String = mySYS.getTimeStamp() & ex_str
 			strLog &= excep & vbLf
 			dumpException(ex_str)
 			mySYS.debug.WriteToErrorLog(ex.Message, ex.ToString(), "titulo")

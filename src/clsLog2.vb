@@ -100,7 +100,7 @@ Public Class clsLog2
         logTimer.Enabled = True
 
 
-        logDir = mdlSettings.appDataPath
+        logDir = mySYS.logPath
         ensureLogDirExists()
 
 

@@ -178,7 +178,7 @@ Public Class clsMessages
 
                 m = m & CInt(queue)
                 m = m & ID.PadLeft(15, " ")
-                m = m & GenericTime(Now, False).PadLeft(5)
+                m = m & formatTimestamp(Now, False).PadLeft(5)
                 m = m & (status.ToString).PadLeft(8)
                 m = m & textContent
 
@@ -212,7 +212,7 @@ Public Class clsMessages
 
                 m = m & CInt(queue)
                 m = m & ID.PadLeft(15, " ")
-                m = m & GenericTime(Now, False).PadLeft(5)
+                m = m & formatTimestamp(Now, False).PadLeft(5)
                 m = m & (source.ToString).PadLeft(10)
                 ' address must be set; a Nothing address throws here and the function returns an
                 ' empty string.
@@ -265,7 +265,7 @@ Public Class clsMessages
 
                 m = m & CInt(queue)
                 m = m & ID.PadLeft(15, " ")
-                m = m & GenericTime(Now, False).PadLeft(5)
+                m = m & formatTimestamp(Now, False).PadLeft(5)
                 m = m & (status.ToString).PadLeft(8)
                 m = m & textContent
 
@@ -283,7 +283,7 @@ Public Class clsMessages
 
                 m = m & CInt(queue)
                 m = m & ID.PadLeft(15, " ")
-                m = m & GenericTime(Now, False).PadLeft(5)
+                m = m & formatTimestamp(Now, False).PadLeft(5)
                 m = m & (status.ToString).PadLeft(8)
                 m = m & textContent
 
@@ -359,7 +359,7 @@ Public Class clsMessages
             Try
                 ' The timestamp is taken when the message is stored, not when it was created;
                 ' direction is stored as its enum value.
-                queue.Rows.Add(msg.ID, msg.type.ToString, msg.direction, msg.address, GenericNow(), msg.textContent, msg.wrap)
+                queue.Rows.Add(msg.ID, msg.type.ToString, msg.direction, msg.address, mySYS.getTimeStamp(), msg.textContent, msg.wrap)
                 mySYS.log.addlog("Message stored", clsLog2.Level.DEBUG, _classname)
             Catch ex As Exception
                 mySYS.log.addlog("Unable to store the message: " & ex.ToString, clsLog2.Level.FATAL, _classname)

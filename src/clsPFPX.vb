@@ -204,8 +204,8 @@ Public Class clsPFPX
                         New XElement("Airline", schedule.airline),
                         New XElement("FlightNumber", schedule.flightNumber),
                         New XElement("FlightNumberIATA", schedule.flightNumberIATA),
-                        New XElement("STD", TimeHelper.dateTimeToHHMM(schedule.STD, False)),
-                        New XElement("STA", TimeHelper.dateTimeToHHMM(schedule.STA, False))
+                        New XElement("STD", formatTimestamp(schedule.STD, False)),
+                        New XElement("STA", formatTimestamp(schedule.STA, False))
                         }
 
                     Origin.Add(New XElement("ICAO", schedule.fromEX.ICAO))
@@ -1000,7 +1000,7 @@ Public Class clsPFPX
         Try
             mySYS.log.addlog("Looking for suitable services...", clsLog2.Level.DEBUG, serviceName)
             mySYS.log.addlog(String.Format("Current UTC time: {0} | Current Local Time: {1}",
-                                           TimeHelper.toUtcHHMM(Now, False), Now.ToString("HH:mm")),
+                                           formatTimestamp(Now, True), Now.ToString("HH:mm")),
                                            clsLog2.Level.DEBUG, serviceName)
             _IDXs.Clear()
             Dim timeFrameBefore As Integer = CInt(mySYS.config.getConfig("PFPX.TimeFrameBefore"))

@@ -362,8 +362,8 @@ Public Class clsTOPCAT
     Public database As clsTOPCATDatabase
 
     Public Info As New _INFO
-    Private aircraftID As Integer = CInt(config.getConfigValue("TOPCAT.AircraftID"))
-    Private applyCOMDelay As Boolean = CBool(config.getConfigValue("ACARS.ApplyCOMDelay"))
+    Private aircraftID As Integer = CInt(config.getConfig("TOPCAT.AircraftID"))
+    Private applyCOMDelay As Boolean = CBool(config.getConfig("ACARS.ApplyCOMDelay"))
     Public myAircraft As aircraft
     Public runwaylist As List(Of clsRunway)
 
@@ -386,7 +386,7 @@ Public Class clsTOPCAT
         Me.Info.DBVersion = ""
 
 
-        If CBool(config.getConfigValue("General.TOPCATEnabled")) Then
+        If CBool(config.getConfig("General.TOPCATEnabled")) Then
             log.addlog("Loading TOPCAT module...", clsLog2.Level.INFO, moduleName)
 
             If GetPath() Then
@@ -823,7 +823,7 @@ Public Class clsTOPCAT
                         to_info.airport = ParseQueryString(request.Query).Get("AIRPORT")
                         to_info.runway = ParseQueryString(request.Query).Get("RUNWAY")
                         to_info.flaps = ParseQueryString(request.Query).Get("FLAPS")
-                        to_info.TOW = BIo.convert2USLocale(ParseQueryString(request.Query).Get("TOW"))
+                        to_info.TOW = convert2USLocale(ParseQueryString(request.Query).Get("TOW"))
                         to_info.thrust = ParseQueryString(request.Query).Get("THRUST")
                         to_info.antiice = ParseQueryString(request.Query).Get("ANTIICE")
                         to_info.aircond = ParseQueryString(request.Query).Get("AIRCOND")
@@ -837,8 +837,8 @@ Public Class clsTOPCAT
 
                         ' Shortened-runway distances are rounded to whole numbers before sending,
                         ' so 152.6 becomes 153.
-                        to_info.shortbegin = BIo.convert2USLocaleInteger(Math.Round(convert2local(to_info.shortbegin)))
-                        to_info.shortend = BIo.convert2USLocaleInteger(Math.Round(convert2local(to_info.shortend)))
+                        to_info.shortbegin = convert2USLocaleInteger(Math.Round(convert2local(to_info.shortbegin)))
+                        to_info.shortend = convert2USLocaleInteger(Math.Round(convert2local(to_info.shortend)))
 
                         Dim takeOff As New clsTakeOffPerformance(to_info)
                         takeOff.calculate()
@@ -854,7 +854,7 @@ Public Class clsTOPCAT
                         l_info.airport = ParseQueryString(request.Query).Get("AIRPORT")
                         l_info.runway = ParseQueryString(request.Query).Get("RUNWAY")
                         l_info.flaps = ParseQueryString(request.Query).Get("FLAPS")
-                        l_info.LW = BIo.convert2USLocale(ParseQueryString(request.Query).Get("LW"))
+                        l_info.LW = convert2USLocale(ParseQueryString(request.Query).Get("LW"))
                         l_info.landingmode = ParseQueryString(request.Query).Get("LANDINGMODE")
                         l_info.brakingmode = ParseQueryString(request.Query).Get("BRAKINGMODE")
                         l_info.antiice = ParseQueryString(request.Query).Get("ANTIICE")
@@ -867,7 +867,7 @@ Public Class clsTOPCAT
                         l_info.shortbegin = ParseQueryString(request.Query).Get("SHORTBEGIN")
 
                         ' Landing has only a start shortening. LInfo has no shortend field.
-                        l_info.shortbegin = BIo.convert2USLocaleInteger(Math.Round(convert2local(l_info.shortbegin)))
+                        l_info.shortbegin = convert2USLocaleInteger(Math.Round(convert2local(l_info.shortbegin)))
 
                         Dim landing As New clsLandPerformance(l_info)
                         landing.calculate()
@@ -904,7 +904,7 @@ Public Class clsTOPCAT
                         If met.pressure.ishPa = True Then
                             press = met.pressure.value
                         Else
-                            press = BIo.convert2USLocaleInteger(met.pressure.value)
+                            press = convert2USLocaleInteger(met.pressure.value)
                         End If
 
                         ' The reply is wind direction, wind intensity, temperature padded to three

@@ -110,7 +110,7 @@ Public Class clsTakeOffPerformance
                 mySYS.log.addlog("Thrust: " & thrust, clsLog2.Level.DEBUG, mySource)
                 'Max margin
                 mySYS.log.addlog("Margin(IN): " & perfResult.Split(vbTab)(8), clsLog2.Level.DEBUG, mySource)
-                margin = Math.Round(ft2m(CInt(convert2local(perfResult.Split(vbTab)(8)))))
+                margin = Math.Round(feet2meters(CInt(convert2local(perfResult.Split(vbTab)(8)))))
                 mySYS.log.addlog("Margin(OUT): " & margin, clsLog2.Level.DEBUG, mySource)
                 'Limit TOW
                 mySYS.log.addlog("LimitTOW(IN): " & perfResult.Split(vbTab)(2), clsLog2.Level.DEBUG, mySource)
@@ -174,7 +174,7 @@ Public Class clsTakeOffPerformance
             mySYS.log.addlog("Applying template: " & tplFile, clsLog2.Level.INFO, mySource)
 
             DEPDT = getDateString()
-            DEPTIME = getTimeString(Now, True)
+            DEPTIME = formatTimestamp(Now, True)
             'Completamos el template
             myTpl = myTpl.Replace("{REG}", myAircraft.registration)
             myTpl = myTpl.Replace("{AIRCRAFT}", myAircraft.shortName & " " & myAircraft.engines)
@@ -219,8 +219,8 @@ Public Class clsTakeOffPerformance
 
             'shorten runway
             ' In metres for the report only; toInfo keeps the entered feet.
-            Dim shortBegin As Integer = Math.Round(ft2m(convert2local(toInfo.shortbegin)))
-            Dim shortEnd As Integer = Math.Round(ft2m(convert2local(toInfo.shortend)))
+            Dim shortBegin As Integer = Math.Round(feet2meters(convert2local(toInfo.shortbegin)))
+            Dim shortEnd As Integer = Math.Round(feet2meters(convert2local(toInfo.shortend)))
             If shortBegin > 0 Or shortEnd > 0 Then
                 Dim shortStr As String = ""
                 shortStr &= "************************" & vbNewLine

@@ -341,7 +341,7 @@ err_:
                         _retval = Math.Round(convert2local(_retval), 0)
                     Case "lb"
                         _retval = doArithmetics(myMatch.Groups(2).Value, mathOp.Success)
-                        _retval = PASSTheMath.ArrondiLb(convert2local(_retval))
+                        _retval = kg2lb(convert2local(_retval))
                     Case "concat"
                         ' Only the "+" operator joins. For example, "concat(a+b)" appends the
                         ' value of a to the value of b with nothing in between.

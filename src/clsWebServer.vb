@@ -68,7 +68,7 @@ Public Class clsWebServer
 
 
             'check for custom file, if it exists load it to dictionary
-            Dim customFile As String = PSU.opsPath & "\contentType.xml"
+            Dim customFile As String = mySYS.configPath & "\contentType.xml"
             Dim xml As String
             Dim extension As String
             Dim type As String
@@ -549,7 +549,7 @@ Public Class clsWebServer
             With _return
                 .AppendLine("<html>")
                 .AppendLine("<head>")
-                .AppendLine(String.Format("<title>{0} {1}</title>", PSU.CONST_psu_label, config.version.longVersion))
+                .AppendLine(String.Format("<title>{0} {1}</title>", mySYS.name, config.version.longVersion))
                 .AppendLine("</head>")
                 .AppendLine("<body style=""font-family: sans-serif;"">")
 
@@ -618,13 +618,13 @@ Public Class clsWebServer
             With _return
                 .AppendLine("<html>")
                 .AppendLine("<head>")
-                .AppendLine(String.Format("<title>{0} {1}</title>", PSU.CONST_psu_label, config.version.longVersion))
+                .AppendLine(String.Format("<title>{0} {1}</title>", mySYS.name, config.version.longVersion))
                 .AppendLine("</head>")
                 .AppendLine("<body style=""font-family: sans-serif;"">")
 
                 .AppendLine("<center>")
                 .AppendLine("<img src=""/images/ProSimUtils1.png"" /><br>")
-                .AppendLine(String.Format("<h2>{0} {1}</h2>", PSU.CONST_psu_label, config.version.longVersion))
+                .AppendLine(String.Format("<h2>{0} {1}</h2>", mySYS.name, config.version.longVersion))
                 .AppendLine("<br /><br />")
                 .AppendLine("GATE MONITOR")
                 .AppendLine("<br />")

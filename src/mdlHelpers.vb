@@ -1,24 +1,6 @@
 Imports System.Globalization
 Imports System.IO
 
-Module mdlSettings
-    ''' <summary>The program's log folder.</summary>
-    Public appDataPath As String = mySYS.logPath
-End Module
-
-Namespace Helpers
-    Module Clock
-        Function getTimeStamp() As String
-            Return mySYS.getTimeStamp
-        End Function
-    End Module
-End Namespace
-
-Module PSU
-    Public opsPath As String = mySYS.configPath
-    Public CONST_psu_label As String = mySYS.name
-End Module
-
 Module mdlHelpers
     ReadOnly Property appIcon As Icon
         Get
@@ -50,10 +32,6 @@ Module mdlHelpers
         Return 3440.065 * Math.Acos(Math.Min(1, Math.Sin(lat1 * r) * Math.Sin(lat2 * r) + Math.Cos(lat1 * r) * Math.Cos(lat2 * r) * Math.Cos((lon2 - lon1) * r)))
     End Function
 
-    Function ft2m(ft As Double) As Double
-        Return feet2meters(ft)
-    End Function
-
     Function lb2kg(lb As Double) As Double
         Return lb / 2.2046
     End Function
@@ -67,61 +45,17 @@ Module mdlHelpers
     Function CalcHW(rwyHdg As Double, windDir As Double, windSpeed As Double) As Double
         Return windSpeed * Math.Cos((windDir - rwyHdg) * Math.PI / 180)
     End Function
-End Module
 
-Module myMeters
-    Function toMeters(ft As Double) As Double
-        Return feet2meters(ft)
-    End Function
-    Function toLocalWeight(kg As Double) As Double
-        Return kg2lb(kg)
-    End Function
-End Module
-
-Module myLBS
-    Function kgToLbs(kg As Double) As Double
-        Return kg2lb(kg)
-    End Function
-    Function lbsToKg(lb As Double) As Double
-        Return lb2kg(lb)
-    End Function
-End Module
-
-Module myMath
-    Function crossWind(rwyHdg As Double, windDir As Double, windSpeed As Double) As Double
-        Return CalcXW(rwyHdg, windDir, windSpeed)
-    End Function
-    Function headWind(rwyHdg As Double, windDir As Double, windSpeed As Double) As Double
-        Return CalcHW(rwyHdg, windDir, windSpeed)
-    End Function
-End Module
-
-Module PASSTheMath
-    ''' <summary>kg to whole lb.</summary>
-    Function ArrondiLb(kg As Double) As Double
-        Return kg2lb(kg)
-    End Function
-End Module
-
-''' <summary>Numbers as sent to TOPCAT: "." decimals, no grouping.</summary>
-Module BIo
+    ''' <summary>A number as sent to TOPCAT: "." decimals, no grouping.</summary>
     Function convert2USLocale(s As String) As String
         Return convert2local(s).ToString(CultureInfo.InvariantCulture)
     End Function
+    ''' <summary>A whole number as sent to TOPCAT.</summary>
     Function convert2USLocaleInteger(v As Object) As String
         Return CLng(convert2local(v)).ToString(CultureInfo.InvariantCulture)
     End Function
-End Module
-
-Module xmlUtils
-    Function URLEncode(s As String) As String
-        Return Web.HttpUtility.UrlEncode(s)
-    End Function
-End Module
-
-Module toolz
     ''' <summary>A number as a whole-number field.</summary>
-    Function fn(v As Double) As String
+    Function wholeNumber(v As Double) As String
         Return Format(v, "0")
     End Function
     ''' <summary>Text as the CDU shows it (upper case).</summary>
@@ -135,21 +69,6 @@ Module mdlDateUtils
     Function formatTimestamp(d As Date, utc As Boolean) As String
         Return If(utc, d.ToUniversalTime, d).ToString("HHmm")
     End Function
-    Function f_LDT(d As Date, utc As Boolean) As String
-        Return formatTimestamp(d, utc)
-    End Function
-    Function GenericTime(d As Date, utc As Boolean) As String
-        Return formatTimestamp(d, utc)
-    End Function
-    Function formatTime(d As Date, utc As Boolean) As String
-        Return formatTimestamp(d, utc)
-    End Function
-    Function getTimeString(d As Date, utc As Boolean) As String
-        Return formatTimestamp(d, utc)
-    End Function
-    Function GenericNow() As String
-        Return mySYS.getTimeStamp
-    End Function
     ''' <summary>Today's UTC date as DDMMMYY, e.g. 05MAR24.</summary>
     Function getDateString() As String
         Return Now.ToUniversalTime.ToString("ddMMMyy", CultureInfo.InvariantCulture).ToUpper
@@ -159,26 +78,6 @@ Module mdlDateUtils
         Return (later - earlier).ToString("hhmm")
     End Function
 End Module
-
-Module TimeHelper
-    Function dateTimeToHHMM(d As Date, utc As Boolean) As String
-        Return formatTimestamp(d, utc)
-    End Function
-    ''' <summary>d in UTC as HHMM; isUtc tells that d is UTC already.</summary>
-    Function toUtcHHMM(d As Date, isUtc As Boolean) As String
-        Return formatTimestamp(d, Not isUtc)
-    End Function
-End Module
-
-Public Class airportTimeConvertor
-    Public Shared myTime As New airportTimeConvertor
-    Function getDate() As String
-        Return getDateString()
-    End Function
-    Function getTime(d As Date, utc As Boolean) As String
-        Return getTimeString(d, utc)
-    End Function
-End Class
 
 Public Enum PrintCodes
     ok_print = 0

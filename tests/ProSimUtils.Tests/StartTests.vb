@@ -59,7 +59,7 @@ Public Class StartTests
     Public Sub LogSaveWritesEntries()
         log.addlog("entry to keep", clsLog2.Level.FATAL, "TEST")
         log.save()
-        Dim saved = Directory.GetFiles(mdlSettings.appDataPath).Select(Function(f) File.ReadAllText(f))
+        Dim saved = Directory.GetFiles(mySYS.logPath).Select(Function(f) File.ReadAllText(f))
         Assert.Contains(saved, Function(t) t.Contains("entry to keep"))
     End Sub
 
